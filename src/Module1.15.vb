@@ -596,7 +596,7 @@ Partial Module Module1
     End Sub
 
     Private Function JsStringEscape(value As String) As String
-        Dim sb As New StringBuilder()
+        Dim sb As New System.Text.StringBuilder()
         For Each ch As Char In If(value, "")
             If Char.IsLetterOrDigit(ch) OrElse ch = " "c OrElse ch = "-"c OrElse ch = "_"c OrElse ch = "."c OrElse ch = "*"c Then
                 sb.Append(ch)

@@ -366,18 +366,5 @@ Partial Module Module1 'inicio de public_module
 
     End Sub
 
-    Private Function JsStringEncode(ByVal value As String) As String
-        Dim sb As New StringBuilder()
-        If value Is Nothing Then Return ""
-        For Each c As Char In value
-            If (c >= "0"c AndAlso c <= "9"c) OrElse (c >= "A"c AndAlso c <= "Z"c) OrElse (c >= "a"c AndAlso c <= "z"c) Then
-                sb.Append(c)
-            Else
-                sb.Append("\u").Append(AscW(c).ToString("x4"))
-            End If
-        Next
-        Return sb.ToString()
-    End Function
-
 
 End Module 'Public Module

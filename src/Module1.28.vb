@@ -2,17 +2,10 @@ Imports PDFlib_com
 
 Partial Module Module1
 
-    Public Declare Function AllocConsole Lib "kernel32" () As Boolean
-    Public Declare Function AttachConsole Lib "kernel32" (ByVal ProcessId As Integer) As Boolean
-    Public Declare Function GetStdHandle Lib "kernel32" (ByVal StdHandle As Integer) As IntPtr
-
     Private Sub Run_End_Of_CGI()
         On Error Resume Next
-        ' Obtener el identificador de la consola
-        Dim handle As IntPtr = GetStdHandle(-11)
-
-        ' Crear un objeto Microsoft.Win32.SafeHandles.SafeFileHandle
-        Dim fileHandle As New Microsoft.Win32.SafeHandles.SafeFileHandle(handle, True)
+        ' La salida estándar del proceso
+        Dim stdOut As System.IO.Stream = Console.OpenStandardOutput()
 
         REAL_ctSend("HTTP/1.0 200 OK" & vbCrLf)
         REAL_ctSend("Content-Type: text/html" & vbCrLf & vbCrLf)
@@ -24,13 +17,12 @@ Partial Module Module1
         REAL_ctSend(temp_HtmlResult)
 
         If Enable_Write_Output <> 0 Then
-            ' Crear un StreamWriter y pasarle el SafeFileHandle
-            Using sw As New System.IO.StreamWriter(New System.IO.FileStream(fileHandle, IO.FileAccess.Write))
+            Using sw As New System.IO.StreamWriter(stdOut)
                 sw.Write(HtmlResult)
                 sw.Close()
             End Using
         Else
-            Using sw As New System.IO.StreamWriter(New System.IO.FileStream(fileHandle, IO.FileAccess.Write))
+            Using sw As New System.IO.StreamWriter(stdOut)
                 sw.WriteLine(HtmlResult)
                 sw.Close()
             End Using
@@ -56,10 +48,6 @@ Partial Module Module1
         RunTimeMsecs = Timer
 
         oPDF.set_parameter("license", "YOUR_PDFLIB_LICENSE_KEY")
-
-        If Not AttachConsole(-1) Then
-            AllocConsole()
-        End If
 
         Get_CGI_Vars()
         LoadInitialVariables()

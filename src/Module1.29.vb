@@ -120,7 +120,7 @@ Partial Module Module1
 #End Region
 
 #Region "Eltatix_SetTimer"
-    Public Sub Eltatix_SetTimer(nMsecs As Double, GeneralTimer As Integer)
+    Public Sub Luc_SetTimer(nMsecs As Double, GeneralTimer As Integer)
         If GeneralTimer <> 0 Then
             gTimer = New Timers.Timer()
             gTimer.Interval = nMsecs
