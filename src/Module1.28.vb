@@ -232,7 +232,7 @@ Partial Module Module1
                     WarningError = False
                     If Tmp_Path <> "" Then FileCode = ReadBinaryFromDisk(Tmp_Path)
                     Tmp_Code = FileCode
-                    Tmp_Code = Replace(Replace(Replace(Replace(Tmp_Code, vbCr, "~~[CHAR13]~~"), vbLf, "~~[CHAR10]~~"), "'", "~~[CHAR39]~~"), """", "~~[CHAR34]~~").ToString
+                    Tmp_Code = Replace(Replace(Replace(Replace(Tmp_Code, vbCr, "~~[CHAR13]~~"), vbLf, "~~[CHAR10]~~"), "'", "~~[CHAR39]~~"), """", "~~[CHAR34]~~")
                     Dim TmpLen As Long = 0
                     Try
                         TmpLen = Tmp_Code.Length
