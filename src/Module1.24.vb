@@ -529,6 +529,7 @@ LOOP_STATEMENTS:
                             Case "__TIMER"
                                 N_pos = 0
                                 tx = EACText(Palabra1, tx)
+                                Operador = MoreFormula
                                 If Operador = "" Then
                                     ResultadoOperacion = Timer.ToString
                                 Else
@@ -539,6 +540,7 @@ LOOP_STATEMENTS:
                                 N_pos = 0
                                 Randomize(Timer)
                                 tx = EACText(Palabra1, tx)
+                                Operador = MoreFormula
                                 If Operador = "" Then
                                     ResultadoOperacion = Rnd(Timer).ToString
                                 Else

@@ -34,8 +34,8 @@ Partial Module Module1
         Dim nDollar As Double, nCents As Double
         Dim SDollar As String
 
-        nDollar = Int(nAmount)
-        nCents = (Math.Abs(nAmount) * 100) Mod 100
+        nDollar = Fix(nAmount)
+        nCents = Math.Round(Math.Abs(nAmount) * 100) Mod 100
         SDollar = NumToString(nDollar) + " dollar"
         If Math.Abs(nDollar) <> 1 Then SDollar = SDollar & "s"
         ' " and" needs no trailing space because NumToString output begins with one.
@@ -180,7 +180,7 @@ Partial Module Module1
                 ' nothing. 300 gives " three hundred", not " three hundred zero".
                 bHas0 = True
             End If
-            nNumber = nNumber - (CDbl(nNumber) \ 100 * 100)
+            nNumber = nNumber - ((CDbl(nNumber) \ 100) * 100)
             bLessThan20 = False
             nTen = CDbl(nNumber) \ 10
             Select Case nTen

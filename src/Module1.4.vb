@@ -94,9 +94,9 @@ Partial Friend Module Module1
                     0, _
                     iVariableSize)
 
-                    ' Bytes are turned into text with the system default code page, one chunk at a
-                    ' time.
-                    Dim charData() As Char = Encoding.Default.GetChars(bBuffer, 0, iRead)
+                    ' Bytes are turned into text one character each, with the ANSI code page 1252 of
+                    ' the Windows host, so that Asc() gives the bytes back (__SAVEBINARY).
+                    Dim charData() As Char = Encoding.GetEncoding(1252).GetChars(bBuffer, 0, iRead)
                     sMsg = sMsg & New String(charData)
 
                     charData = Nothing
@@ -114,7 +114,7 @@ Partial Friend Module Module1
 
                     If iRead <= 0 Then Exit Do ' end of input before the announced length
 
-                    Dim charData() As Char = Encoding.Default.GetChars(bBuffer, 0, iRead)
+                    Dim charData() As Char = Encoding.GetEncoding(1252).GetChars(bBuffer, 0, iRead)
                     sMsg = sMsg & New String(charData)
                     charData = Nothing
 
@@ -125,9 +125,13 @@ Partial Friend Module Module1
                 End If
             Loop Until iVariableSize = 0
 
-            ' The whole body goes through the plain parser. A body containing CRLF is split by
-            ' lines there.
-            StorePairs(sMsg)
+            ' A multipart body (a form with files) goes to its own parser; any other body goes
+            ' through the plain parser, which splits a body containing CRLF by lines.
+            If InStr(CGI_ContentType, "multipart/form-data", CompareMethod.Text) <> 0 Then
+                StorePairs_MultiFormData(sMsg)
+            Else
+                StorePairs(sMsg)
+            End If
 
         End If
 

@@ -393,6 +393,8 @@ Partial Module Module1
                             _gl_Source(_i_goto) = sError
                         End If
                         _Repeat = ""
+                        _Case_Int = 0
+                        _CaseElse_Defined = 0
                     Else
                         _Cuantos = -1
                     End If
@@ -1460,7 +1462,7 @@ __MAXSIZEIMAGE:
         _destination = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destination)))
         _destinationtype = sError
         _destinationtype = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destinationtype)))
-        Call MaxSizeImage(_source, _maxwidth, _maxheight, _destination, _destinationtype)
+        Call MaxSizeImage(_source, _maxwidth, _maxheight, _destinationtype, _destination)
         GoTo NextCompiledLine
 __FIXEDSIZEIMAGE:
         '__FIXEDSIZEIMAGE [source] [width] [height] [destination] [destinationtype]
@@ -1484,7 +1486,7 @@ __FIXEDSIZEIMAGE:
         _destination_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destination_1)))
         _destinationtype_1 = sError
         _destinationtype_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destinationtype_1)))
-        Call FixedSizeImage(_source_1, _width, _height, _destination_1, _destinationtype_1)
+        Call FixedSizeImage(_source_1, _width, _height, _destinationtype_1, _destination_1)
         GoTo NextCompiledLine
 __FORMATIMAGE:
         '__FORMATIMAGE [source] [destination] [destinationtype]
@@ -1498,7 +1500,7 @@ __FORMATIMAGE:
         _destination_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destination_1)))
         _destinationtype_1 = sError
         _destinationtype_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destinationtype_1)))
-        Call FormatImage(_source_1, _destination_1, _destinationtype_1)
+        Call FormatImage(_source_1, _destinationtype_1, _destination_1)
         GoTo NextCompiledLine
 __SHOWSCREEN:
         Call ScreenShow()
