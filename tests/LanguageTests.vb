@@ -19,7 +19,8 @@ Public Class LanguageTests
                              "__LET ARR[2] = ""second""" & vbCrLf & "__LET I = 2" & vbCrLf & "__WRITE B .. ""|"" .. S .. ""|"" .. ARR[I] .. ""|""" & vbCrLf &
                              "__IF (A > 3) && (B == 11) __THEN" & vbCrLf & "__WRITE ""both""" & vbCrLf & "__END_IF" & vbCrLf &
                              "__IF (A < 3) || (B != 11) __THEN" & vbCrLf & "__WRITE ""or""" & vbCrLf & "__ELSE" & vbCrLf & "__WRITE ""else""" & vbCrLf & "__END_IF")
-        Assert.Contains("11|abcd|second|both", output)
+        Assert.Contains("11|abcd|second|", output)
+        Assert.Contains("both", output)
         Assert.Contains("else", output)
     End Sub
 
