@@ -65,4 +65,124 @@ Public Class LanguageTests
         Dim output = RunPage("lang_timeout", "__TIMEOUT 1000" & vbCrLf & "__LINE_LABEL L" & vbCrLf & "__GOTO L")
         Assert.Contains("App Timeout. It was set 1000 ms", output)
     End Sub
+
+    <Fact>
+    Public Sub FileCommands()
+        Dim dir = Path.Combine(SiteFolder, "ft")
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        Dim output = RunPage("lang_files", String.Join(vbCrLf, {
+            "__MAKEDIR """ & dir & """", "__SAVETEXT ""hello file"", """ & dir & "/a.txt""", "__LOADTEXT T, """ & dir & "/a.txt""", "__WRITE ""["" .. T .. ""]""",
+            "__SAVEBINARY ""AB"", """ & dir & "/c.bin""",
+            "__FILECOPY """ & dir & "/a.txt"", """ & dir & "/b.txt""", "__WRITE ""e="" .. __FILEEXIST(""" & dir & "/b.txt"") .. "" s="" .. __FILESIZE(""" & dir & "/b.txt"")",
+            "__KILL """ & dir & "/*.txt""", "__WRITE "" after="" .. __FILEEXIST(""" & dir & "/b.txt"")", "__KILL """ & dir & "/c.bin""", "__REMOVEDIR """ & dir & """",
+            "__LOADTEXT T, """ & dir & "/none.txt""", "__WRITE "" w="" .. WARNINGERROR .. "" m="" .. WARNINGERRORMESSAGE"}))
+        Assert.Contains("[hello file", output)
+        Assert.Contains("e=True s=10 after=False", output)
+        Assert.Contains(" w=T m=", output)
+        Assert.Contains("ReadFromDisk", output)
+        Assert.False(Directory.Exists(dir))
+    End Sub
+
+    <Fact>
+    Public Sub ImageCommands()
+        Dim source = Path.Combine(SiteFolder, "img_src.png")
+        Using bmp As New Drawing.Bitmap(200, 100)
+            bmp.Save(source, Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim output = RunPage("lang_img", String.Join(vbCrLf, {
+            "__MAXSIZEIMAGE """ & source & """, 100, 100, """ & SiteFolder & "/img_max.jpg"", ""JPG""", "__WRITE ""max="" .. NEWWIDTH .. ""x"" .. NEWHEIGHT",
+            "__FIXEDSIZEIMAGE """ & source & """, 30, 40, """ & SiteFolder & "/img_fixed.gif"", ""GIF""",
+            "__FORMATIMAGE """ & source & """, """ & SiteFolder & "/img_fmt.jpg"", ""JPG""",
+            "__FORMATIMAGE """ & source & """, """ & SiteFolder & "/img_bad.xyz"", ""BMP""", "__WRITE "" bad="" .. WARNINGERRORMESSAGE"}))
+        Assert.Contains("max= 100x 50", output)
+        Using img = Drawing.Image.FromFile(Path.Combine(SiteFolder, "img_max.jpg"))
+            Assert.Equal(New Drawing.Size(100, 50), img.Size)
+            Assert.Equal(Drawing.Imaging.ImageFormat.Jpeg, img.RawFormat)
+        End Using
+        Using img = Drawing.Image.FromFile(Path.Combine(SiteFolder, "img_fixed.gif"))
+            Assert.Equal(New Drawing.Size(30, 40), img.Size)
+            Assert.Equal(Drawing.Imaging.ImageFormat.Gif, img.RawFormat)
+        End Using
+        Using img = Drawing.Image.FromFile(Path.Combine(SiteFolder, "img_fmt.jpg"))
+            Assert.Equal(Drawing.Imaging.ImageFormat.Jpeg, img.RawFormat)
+        End Using
+        Assert.Contains("Target Format Invalid", output)
+        Assert.False(File.Exists(Path.Combine(SiteFolder, "img_bad.xyz")))
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseCommandsOnBothConnections()
+        Dim export = Path.Combine(SiteFolder, "exp.csv")
+        Dim output = RunPage("lang_db", String.Join(vbCrLf, {
+            "__EXECUTESQL ""01:delete from customers where id > 100""", "__EXECUTESQL ""01:insert into customers (id, name, city) values (101, 'Zed', 'Lima')""",
+            "__LET Q = ""01:select id, name from customers where id in (1, 101) order by id""", "__RETRIEVESQL Q, ""R""",
+            "__WRITE ""c="" .. R.RECORDCOUNT .. "" n2="" .. R.NAME[2] .. "" f="" .. R.FIELDCOUNT",
+            "__RETRIEVESQL_SIMPLE ""select pagename from website where pagename='lang_db'"", ""S""", "__WRITE "" s="" .. S.PAGENAME[1]",
+            "__DB_LIST ""01:select name from customers where id < 3 order by id"", ""L""", "__WRITE "" l="" .. L.NAME[2]",
+            "__EXPORTSQL Q, """ & export & """, ""true""",
+            "__DB_CONNECTION_STRING ""DSN=APPDB""", "__RETRIEVESQL_SIMPLE ""select name from customers where id=101"", ""S2""", "__WRITE "" ext="" .. S2.NAME[1]",
+            "__DB_CONNECTION_STRING_CLEAR", "__RETRIEVESQL_SIMPLE ""select pagename from website where pagename='lang_db'"", ""S3""", "__WRITE "" back="" .. S3.PAGENAME[1]",
+            "__RETRIEVESQL ""01:select nothing from nowhere"", ""X""", "__WRITE "" w="" .. WARNINGERROR .. "" "" .. WARNINGERRORMESSAGE"}))
+        Assert.Contains("c=2 n2=Zed f=2 s=lang_db l=Bob Stone ext=Zed back=lang_db w=T", output)
+        Assert.Contains("nowhere", output)
+        Assert.Equal("Zed", Scalar("APPDB", "select name from customers where id=101"))
+        Dim lines = File.ReadAllLines(export)
+        Assert.Equal("""id"",""name""", lines(0))
+        Assert.StartsWith("101" & vbTab & "Zed", lines(2))
+    End Sub
+
+    <Fact>
+    Public Sub TextAndNumberFunctions()
+        Dim output = RunPage("lang_fn_text", String.Join(vbCrLf, {
+            "__WRITE __LEN(""abcd"") .. ""|"" .. __MID(""abcdef"", 2, 3) .. ""|"" .. __REPLACE(""a-b-c"", ""-"", ""+"") .. ""|"" .. __INSTR(""hello"", ""l"") .. ""|""",
+            "__LET N = __EXPLODE(""a;b;c"", "";"", ""E"")", "__WRITE E[2] .. ""/"" .. N .. ""|"" .. __ABS(-3) .. ""|"" .. __INT(3.7) .. ""|"" .. __SQR(16) .. ""|"" .. __TIMER()*0 .. ""|"" .. __RND()*0"}))
+        Assert.Contains("4|bcd|a+b+c|3|b/3|3|3|4|0|0", output)
+    End Sub
+
+    <Fact>
+    Public Sub DateFunctions()
+        Dim output = RunPage("lang_fn_date", "__WRITE __DATEDIFF(""d"", ""2024-01-01"", ""2024-03-01"") .. ""|"" .. __FORMATDATE(__DATEADD(""d"", 1, ""2024-01-31""), ""yyyy/MM/dd"")")
+        Assert.Contains("60|2024/02/01", output)
+    End Sub
+
+    <Fact>
+    Public Sub NumbersInWords()
+        Dim output = RunPage("lang_fn_words", "__WRITE __NUMTOSTRING(1234567) .. ""|"" .. __NUMTOSTRING(234) .. ""|"" .. __DOLLARTOSTRING(0.29) .. ""|"" .. __DOLLARTOSTRING(-2.5) .. ""|"" .. __NUMTOSTRING_SP(21) .. ""|"" .. __DATETOSTRING(""2024-02-05"")")
+        Assert.Contains(" one million two hundred thirty-four thousand five hundred sixty-seven| two hundred thirty-four| zero dollars and twenty-nine cents|", output)
+        Assert.Contains(" two dollars and fifty cents|VeintiUn|February the fifth, two thousand twenty-four", output)
+    End Sub
+
+    <Fact>
+    Public Sub EncodingsAndHashes()
+        Dim output = RunPage("lang_fn_enc", String.Join(vbCrLf, {
+            "__WRITE __ENC_BASE64(""hi"") .. ""|"" .. __DEC_BASE64(""aGk="") .. ""|"" .. __SHA256(""abc"") .. ""|"" .. __URL_ENCODE(""año"") .. ""|"" .. __URL_DECODE(""a%20b"") .. ""|""",
+            "__LET K = __DENC_TYPE2(""secret"", ""01234567890123456789"", ""012345678901234567890"")", "__WRITE __DDEN_TYPE2(K, ""01234567890123456789"", ""012345678901234567890"") .. ""|"" .. __SHA512(""abc"")"}))
+        Assert.Contains("aGk=|hi|ba7816bf8f01cfea414140de5dae2223b00361a396177a9cb410ff61f20015ad|a&#241;o|a b|secret|ddaf35a193617abacc417349ae20413112e6fa4e89a97ea20a9eeee64b55d39a2192992a274fc1a836ba3c23a3feebbd454d4423643ce80e2a9ac94fa54ca49f", output)
+    End Sub
+
+    <Fact>
+    Public Sub ChecksResultSearchAndShell()
+        Dim output = RunPage("lang_fn_chk", String.Join(vbCrLf, {"marker",
+            "__WRITE __ISBADEMAILFORMAT(""x@y.com"") .. ""|"" .. __ISBADEMAILFORMAT(""bad"") .. ""|"" .. __CHECK_INVALID_HTML(""<script>"") .. ""|"" .. __CLEANVALUE(""<b>ok"") .. __CLEANVALUE(""< script >"") .. ""|"" .. __CLEANQUERY(""a--b/*c*/"") .. ""|""",
+            "__WRITE __INSTRRESULT(""marker"") .. ""|""", "__WRITE __SHELL(""echo"", ""hi there"")"}))
+        Assert.Contains("F|T|-1|<b>ok|abc|1|", output)
+        Assert.Contains("hi there", output)
+    End Sub
+
+    <Fact>
+    Public Sub UploadedFileIsSavedByteForByte()
+        Dim target = Path.Combine(SiteFolder, "uploaded.bin")
+        File.Delete(target)
+        PutPage("lang_upload", "__SAVEBINARY DOC, """ & target & """" & vbCrLf & "__WRITE ""note="" .. NOTE .. "" name="" .. DOC_FILENAME .. ""."" .. DOC_FILEEXTENSION")
+        Dim data = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
+        Dim latin = Text.Encoding.GetEncoding(28591)
+        Dim body As New List(Of Byte)
+        body.AddRange(latin.GetBytes("--XyZ" & vbCrLf & "Content-Disposition: form-data; name=""note""" & vbCrLf & vbCrLf & "hello" & vbCrLf &
+                                     "--XyZ" & vbCrLf & "Content-Disposition: form-data; name=""doc""; filename=""all.bin""" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf))
+        body.AddRange(data)
+        body.AddRange(latin.GetBytes(vbCrLf & "--XyZ--" & vbCrLf))
+        Dim output = RequestBytes("lang_upload", body.ToArray(), contentType:="multipart/form-data; boundary=XyZ")
+        Assert.Contains("note=hello name=all.bin", output)
+        Assert.Equal(data, File.ReadAllBytes(target))
+    End Sub
 End Class
