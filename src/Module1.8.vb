@@ -1343,6 +1343,7 @@ __JSON_To_Array:
                             _JsonVarName = Trim(Left(_indent_J_Actual_Line, _i_j - 1))
                             _JsonVarName = Right(_JsonVarName, Len(_JsonVarName) - 1)
                             _indent_J_Level(_indent_J_Actual) = _indent_J_Level(_indent_J_Actual - 1) & "_" & _JsonVarName
+                            _indent_J(_indent_J_Actual + 2) = 0
                         Else
                             _indent_J_Level(_indent_J_Actual) = _indent_J_Level(_indent_J_Actual - 1)
                         End If
