@@ -8,7 +8,7 @@ Partial Module Module1
         Dim _Marquee_Message As String = ""
 
         Dim SDest As String = Replace(RandomCod(), "-", "")
-        Dim DorrovelCom As String = ValorVariable("DorrovelCom")
+        Dim SetiCom As String = ValorVariable("SetiCom")
 
         Dim NewRecord As String = ValorVariable("NewRecord")
         Dim Cmp_Id As String = ValorVariable("Cmp_Id")
@@ -27,7 +27,7 @@ Partial Module Module1
         End If
         TargetPage = Replace(TargetPage, "//", "/")
 
-        prev = InStr(1, TargetPage, "&CDorrovel_CmptoSearch=", CompareMethod.Text)
+        prev = InStr(1, TargetPage, "&CSeti_CmptoSearch=", CompareMethod.Text)
         If prev <> 0 Then TargetPage = Left(TargetPage, prev - 1)
 
         ' *** v1.1.7a
@@ -66,26 +66,26 @@ Partial Module Module1
 
         IUpdate_Cmp_Id = ValorVariable("Cmp_" & DefaultFldKey)
 
-        If IUpdate_Cmp_Id <> "" And DorrovelCom = "6" Then Exit Sub
+        If IUpdate_Cmp_Id <> "" And SetiCom = "6" Then Exit Sub
 
-        If DorrovelCom = "4" Then
-            ctSend("<br><br><br><br><br><img src='/Question_Mark.png'><br><br><font style='font-size: 20px;font-family: Courier;color=#AAAAAA'>Are you sure you want to delete this record from '" & ValorVariable("PageReq") & "' ?<br><br><a href='/" & ValorVariable("PageReq") & "?&CDorrovel_CmptoSearch=" & DefaultFldKey & "&CDorrovel_TexttoSearch=" & IUpdate_Cmp_Id & "&DorrovelCom=4b'>YES</a>&nbsp;&nbsp;&nbsp;<a href='/" & ValorVariable("PageReq") & "?&CDorrovel_CmptoSearch=" & DefaultFldKey & "&CDorrovel_TexttoSearch=" & IUpdate_Cmp_Id & "&DorrovelCom=1'>Return</a><br><br></font>")
+        If SetiCom = "4" Then
+            ctSend("<br><br><br><br><br><img src='/Question_Mark.png'><br><br><font style='font-size: 20px;font-family: Courier;color=#AAAAAA'>Are you sure you want to delete this record from '" & ValorVariable("PageReq") & "' ?<br><br><a href='/" & ValorVariable("PageReq") & "?&CSeti_CmptoSearch=" & DefaultFldKey & "&CSeti_TexttoSearch=" & IUpdate_Cmp_Id & "&SetiCom=4b'>YES</a>&nbsp;&nbsp;&nbsp;<a href='/" & ValorVariable("PageReq") & "?&CSeti_CmptoSearch=" & DefaultFldKey & "&CSeti_TexttoSearch=" & IUpdate_Cmp_Id & "&SetiCom=1'>Return</a><br><br></font>")
             Exit Sub
         End If
 
 
         Dim QueryToRetrieve As String = ""
-        Dim Cmp_CDorrovel_TexttoSearch_Pattern As String = ""
-        Dim Cmp_CDorrovel_CmptoSearch_Pattern As String = ""
+        Dim Cmp_CSeti_TexttoSearch_Pattern As String = ""
+        Dim Cmp_CSeti_CmptoSearch_Pattern As String = ""
 
         Dim bclass As Integer = 0
 
-        If DorrovelCom = "4b" Then
-            DorrovelCom = "4"
-            Cmp_CDorrovel_TexttoSearch_Pattern = Replace(ValorVariable("CDorrovel_TexttoSearch"), "'", "''")
-            Cmp_CDorrovel_CmptoSearch_Pattern = ValorVariable("CDorrovel_CmptoSearch")
-            DefaultFldKey = Cmp_CDorrovel_CmptoSearch_Pattern
-            IUpdate_Cmp_Id = Cmp_CDorrovel_TexttoSearch_Pattern
+        If SetiCom = "4b" Then
+            SetiCom = "4"
+            Cmp_CSeti_TexttoSearch_Pattern = Replace(ValorVariable("CSeti_TexttoSearch"), "'", "''")
+            Cmp_CSeti_CmptoSearch_Pattern = ValorVariable("CSeti_CmptoSearch")
+            DefaultFldKey = Cmp_CSeti_CmptoSearch_Pattern
+            IUpdate_Cmp_Id = Cmp_CSeti_TexttoSearch_Pattern
         End If
 
         Do
@@ -94,15 +94,15 @@ Partial Module Module1
 
             ' v1.1.4
             If ValorVariable("ProcessOperation") = "T" Or ValorVariable("ProcessAgain") <> "" Then
-                AsignaValor("", "CDorrovel_TexttoSearch")
-                Cmp_CDorrovel_TexttoSearch_Pattern = ""
-                DorrovelCom = ""
+                AsignaValor("", "CSeti_TexttoSearch")
+                Cmp_CSeti_TexttoSearch_Pattern = ""
+                SetiCom = ""
                 IUpdate_Cmp_Id = "*"
             End If
 
-            If DorrovelCom = "1b" Then
-                DorrovelCom = "1"
-                AsignaValor("", "CDorrovel_FindQuery")
+            If SetiCom = "1b" Then
+                SetiCom = "1"
+                AsignaValor("", "CSeti_FindQuery")
             End If
 
             Dim tt As String = Trim(ValorVariable("__Screen_Search"))
@@ -110,104 +110,104 @@ Partial Module Module1
             prev = InStr(tt, ",", CompareMethod.Binary)
             If prev <> 0 Then tt = Trim(Left(tt, prev - 1))
 
-            Dim Nextloop As String = DorrovelCom
-            Select Case DorrovelCom
+            Dim Nextloop As String = SetiCom
+            Select Case SetiCom
                 Case "1"
-                    Cmp_CDorrovel_TexttoSearch_Pattern = Replace(ValorVariable("CDorrovel_TexttoSearch"), "'", "''")
-                    Cmp_CDorrovel_CmptoSearch_Pattern = ValorVariable("CDorrovel_CmptoSearch") 'Se debe obtener el primero del Screen_Search
+                    Cmp_CSeti_TexttoSearch_Pattern = Replace(ValorVariable("CSeti_TexttoSearch"), "'", "''")
+                    Cmp_CSeti_CmptoSearch_Pattern = ValorVariable("CSeti_CmptoSearch") 'Se debe obtener el primero del Screen_Search
 
-                    If Cmp_CDorrovel_CmptoSearch_Pattern = "" Then Cmp_CDorrovel_CmptoSearch_Pattern = tt 'Mod v0.8s
+                    If Cmp_CSeti_CmptoSearch_Pattern = "" Then Cmp_CSeti_CmptoSearch_Pattern = tt 'Mod v0.8s
 
-                    DefaultFldKey = Cmp_CDorrovel_CmptoSearch_Pattern
-                    IUpdate_Cmp_Id = Cmp_CDorrovel_TexttoSearch_Pattern
-                    If ValorVariable("CDorrovel_FindQuery") = "" Then
-                        If Cmp_CDorrovel_TexttoSearch_Pattern = "*" Then
+                    DefaultFldKey = Cmp_CSeti_CmptoSearch_Pattern
+                    IUpdate_Cmp_Id = Cmp_CSeti_TexttoSearch_Pattern
+                    If ValorVariable("CSeti_FindQuery") = "" Then
+                        If Cmp_CSeti_TexttoSearch_Pattern = "*" Then
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
                                 ' v2.0.7 - añadido soporte para order by al añadir export en kendo
                                 QueryToRetrieve = "Select * from " & ScreenTable & " order by " & ValorVariable("Cseti_FindQuery_Order")
                                 QueryToCount = "Select count(*) as n from " & ScreenTable
                             Else
-                                QueryToRetrieve = "Select * from " & ScreenTable & " order by " & Cmp_CDorrovel_CmptoSearch_Pattern & " desc"
+                                QueryToRetrieve = "Select * from " & ScreenTable & " order by " & Cmp_CSeti_CmptoSearch_Pattern & " desc"
                                 QueryToCount = "Select count(*) as n from " & ScreenTable
                             End If
                         Else
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
                                 ' v2.0.7 - añadido soporte para order by al añadir export en kendo
-                                QueryToRetrieve = "Select * from " & ScreenTable & " where " & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "' order by " & ValorVariable("Cseti_FindQuery_Order")
-                                QueryToCount = "Select count(*) as n from " & ScreenTable & " where " & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'"
+                                QueryToRetrieve = "Select * from " & ScreenTable & " where " & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "' order by " & ValorVariable("Cseti_FindQuery_Order")
+                                QueryToCount = "Select count(*) as n from " & ScreenTable & " where " & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "'"
                             Else
-                                QueryToRetrieve = "Select * from " & ScreenTable & " where " & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "' order by " & Cmp_CDorrovel_CmptoSearch_Pattern & " desc"
-                                QueryToCount = "Select count(*) as n from " & ScreenTable & " where " & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'"
+                                QueryToRetrieve = "Select * from " & ScreenTable & " where " & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "' order by " & Cmp_CSeti_CmptoSearch_Pattern & " desc"
+                                QueryToCount = "Select count(*) as n from " & ScreenTable & " where " & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "'"
                             End If
                         End If
                     Else
                         ' Primary FindQuery existent
-                        If Cmp_CDorrovel_TexttoSearch_Pattern = "*" Then
+                        If Cmp_CSeti_TexttoSearch_Pattern = "*" Then
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
                                 ' v2.0.7 - añadido soporte para order by al añadir export en kendo
-                                QueryToRetrieve = "Select * from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x order by " & ValorVariable("Cseti_FindQuery_Order")
-                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x"
+                                QueryToRetrieve = "Select * from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x order by " & ValorVariable("Cseti_FindQuery_Order")
+                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x"
                             Else
-                                QueryToRetrieve = "Select * from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x order by cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & " desc"
-                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x"
+                                QueryToRetrieve = "Select * from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x order by cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & " desc"
+                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x"
                             End If
                         Else
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
                                 ' v2.0.7 - añadido soporte para order by al añadir export en kendo
-                                QueryToRetrieve = "Select * from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x where cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "' order by " & ValorVariable("Cseti_FindQuery_Order")
-                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x where cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'"
+                                QueryToRetrieve = "Select * from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x where cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "' order by " & ValorVariable("Cseti_FindQuery_Order")
+                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x where cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "'"
                             Else
-                                QueryToRetrieve = "Select * from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x where cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "' order by cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & " desc"
-                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x where cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'"
+                                QueryToRetrieve = "Select * from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x where cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "' order by cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & " desc"
+                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x where cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "'"
                             End If
                         End If
                     End If
                 Case "2"
-                    Cmp_CDorrovel_TexttoSearch_Pattern = Replace(ValorVariable("CDorrovel_TexttoSearch"), "'", "''")
-                    Cmp_CDorrovel_CmptoSearch_Pattern = ValorVariable("CDorrovel_CmptoSearch") 'Se debe obtener el primero del Screen_Search
+                    Cmp_CSeti_TexttoSearch_Pattern = Replace(ValorVariable("CSeti_TexttoSearch"), "'", "''")
+                    Cmp_CSeti_CmptoSearch_Pattern = ValorVariable("CSeti_CmptoSearch") 'Se debe obtener el primero del Screen_Search
 
-                    If Cmp_CDorrovel_CmptoSearch_Pattern = "" Then Cmp_CDorrovel_CmptoSearch_Pattern = tt 'Mod v0.8s
+                    If Cmp_CSeti_CmptoSearch_Pattern = "" Then Cmp_CSeti_CmptoSearch_Pattern = tt 'Mod v0.8s
 
-                    DefaultFldKey = Cmp_CDorrovel_CmptoSearch_Pattern
-                    IUpdate_Cmp_Id = Cmp_CDorrovel_TexttoSearch_Pattern
-                    If ValorVariable("CDorrovel_FindQuery") = "" Then
-                        If Cmp_CDorrovel_TexttoSearch_Pattern = "*" Then
+                    DefaultFldKey = Cmp_CSeti_CmptoSearch_Pattern
+                    IUpdate_Cmp_Id = Cmp_CSeti_TexttoSearch_Pattern
+                    If ValorVariable("CSeti_FindQuery") = "" Then
+                        If Cmp_CSeti_TexttoSearch_Pattern = "*" Then
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
                                 ' v2.0.7 - añadido soporte para order by al añadir export en kendo
                                 QueryToRetrieve = "Select * from " & ScreenTable & " order by " & ValorVariable("Cseti_FindQuery_Order")
                                 QueryToCount = "Select count(*) as n from " & ScreenTable
                             Else
-                                QueryToRetrieve = "Select * from " & ScreenTable & " order by " & Cmp_CDorrovel_CmptoSearch_Pattern & " desc"
+                                QueryToRetrieve = "Select * from " & ScreenTable & " order by " & Cmp_CSeti_CmptoSearch_Pattern & " desc"
                                 QueryToCount = "Select count(*) as n from " & ScreenTable
                             End If
                         Else
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
                                 ' v2.0.7 - añadido soporte para order by al añadir export en kendo
-                                QueryToRetrieve = "Select * from " & ScreenTable & " where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'," & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0 order by " & ValorVariable("Cseti_FindQuery_Order")
-                                QueryToCount = "Select count(*) as n from " & ScreenTable & " where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'," & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0"
+                                QueryToRetrieve = "Select * from " & ScreenTable & " where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "'," & Cmp_CSeti_CmptoSearch_Pattern & ")<>0 order by " & ValorVariable("Cseti_FindQuery_Order")
+                                QueryToCount = "Select count(*) as n from " & ScreenTable & " where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "'," & Cmp_CSeti_CmptoSearch_Pattern & ")<>0"
                             Else
-                                QueryToRetrieve = "Select * from " & ScreenTable & " where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'," & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0 order by " & Cmp_CDorrovel_CmptoSearch_Pattern & " desc"
-                                QueryToCount = "Select count(*) as n from " & ScreenTable & " where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'," & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0"
+                                QueryToRetrieve = "Select * from " & ScreenTable & " where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "'," & Cmp_CSeti_CmptoSearch_Pattern & ")<>0 order by " & Cmp_CSeti_CmptoSearch_Pattern & " desc"
+                                QueryToCount = "Select count(*) as n from " & ScreenTable & " where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "'," & Cmp_CSeti_CmptoSearch_Pattern & ")<>0"
                             End If
                         End If
                     Else
-                        If Cmp_CDorrovel_TexttoSearch_Pattern = "*" Then
+                        If Cmp_CSeti_TexttoSearch_Pattern = "*" Then
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
                                 ' v2.0.7 - añadido soporte para order by al añadir export en kendo
-                                QueryToRetrieve = "Select * from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x order by " & ValorVariable("Cseti_FindQuery_Order")
-                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x"
+                                QueryToRetrieve = "Select * from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x order by " & ValorVariable("Cseti_FindQuery_Order")
+                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x"
                             Else
-                                QueryToRetrieve = "Select * from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x order by cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & " desc"
-                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x"
+                                QueryToRetrieve = "Select * from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x order by cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & " desc"
+                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x"
                             End If
                         Else
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
                                 ' v2.0.7 - añadido soporte para order by al añadir export en kendo
-                                QueryToRetrieve = "Select * from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "',cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0 order by " & ValorVariable("Cseti_FindQuery_Order")
-                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "',cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0"
+                                QueryToRetrieve = "Select * from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "',cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & ")<>0 order by " & ValorVariable("Cseti_FindQuery_Order")
+                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "',cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & ")<>0"
                             Else
-                                QueryToRetrieve = "Select * from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "',cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0 order by cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & " desc"
-                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CDorrovel_FindQuery") & ") cseti_x where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "',cseti_x." & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0"
+                                QueryToRetrieve = "Select * from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "',cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & ")<>0 order by cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & " desc"
+                                QueryToCount = "Select count(*) as n from (" & ValorVariable("CSeti_FindQuery") & ") cseti_x where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "',cseti_x." & Cmp_CSeti_CmptoSearch_Pattern & ")<>0"
                             End If
                         End If
                     End If
@@ -306,10 +306,10 @@ Partial Module Module1
                             TCmd.Dispose()
                             TCn.Close()
 
-                            DorrovelCom = "1b"
+                            SetiCom = "1b"
 
-                            AsignaValor(IUpdate_Cmp_Id, "CDorrovel_TexttoSearch")
-                            AsignaValor(DefaultFldKey, "CDorrovel_CmptoSearch")
+                            AsignaValor(IUpdate_Cmp_Id, "CSeti_TexttoSearch")
+                            AsignaValor(DefaultFldKey, "CSeti_CmptoSearch")
 
                             Continue Do
                         Catch ex As Exception
@@ -419,7 +419,7 @@ post_Newsinsert:
                     For Each oRow As DataRow In dTb.Rows
                         ' Display the values in each column.
                         AsignaValor(oRow.Item(dTb.Columns("ColumnSize")).ToString(), "temp." & oRow.Item(dTb.Columns("ColumnName")).ToString() & ".size")
-                        AsignaValor(oRow.Item(dTb.Columns("DataType")).ToString(), "temp." & oRow.Item(dTb.Columns("ColumnName")).ToString() & ".type")
+                        AsignaValor(oRow.Item(dTb.Columns("DataType")).Name, "temp." & oRow.Item(dTb.Columns("ColumnName")).ToString() & ".type")
                         AsignaValor(oRow.Item(dTb.Columns("NumericPrecision")).ToString(), "temp." & oRow.Item(dTb.Columns("ColumnName")).ToString() & ".numericprecision")
                         AsignaValor(oRow.Item(dTb.Columns("NumericScale")).ToString(), "temp." & oRow.Item(dTb.Columns("ColumnName")).ToString() & ".numericscale")
                         AsignaValor(oRow.Item(dTb.Columns("ProviderType")).ToString(), "temp." & oRow.Item(dTb.Columns("ColumnName")).ToString() & ".providertype")
@@ -473,7 +473,7 @@ post_Newsinsert:
                                     writetofield = ""
                                     writetofield = "''"
                                 Else
-                                    writetofield = "'" & CDate(writetofield).ToString() & "'"
+                                    writetofield = "'" & CDate(writetofield).ToString("yyyy-MM-dd HH:mm:ss") & "'"
                                 End If
                             Else
                                 writetofield = "N'" & Replace_Html_Entities(Left(writetofield, fldsize)) & "'"
@@ -540,9 +540,9 @@ NxtCmp:
 
                     If FatalError Then Exit Do
 
-                    DorrovelCom = "1b"
-                    AsignaValor(IUpdate_Cmp_Id, "CDorrovel_TexttoSearch")
-                    AsignaValor(DefaultFldKey, "CDorrovel_CmptoSearch")
+                    SetiCom = "1b"
+                    AsignaValor(IUpdate_Cmp_Id, "CSeti_TexttoSearch")
+                    AsignaValor(DefaultFldKey, "CSeti_CmptoSearch")
                     Continue Do
 
                 Case Else
@@ -599,35 +599,35 @@ process_post:
 
 
             If total = 1 Then
-                If ValorVariable("CDorrovel_FindQuery") <> "" Then
-                    If DorrovelCom = "1" Then
+                If ValorVariable("CSeti_FindQuery") <> "" Then
+                    If SetiCom = "1" Then
                         If ValorVariable("Cseti_FindQuery_Display") = "" Then
-                            If Cmp_CDorrovel_TexttoSearch_Pattern = "*" Then
+                            If Cmp_CSeti_TexttoSearch_Pattern = "*" Then
                                 QueryToRetrieve = "Select * from " & ScreenTable
                             Else
-                                QueryToRetrieve = "Select * from " & ScreenTable & " where " & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'"
+                                QueryToRetrieve = "Select * from " & ScreenTable & " where " & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "'"
                             End If
                         Else
-                            If Cmp_CDorrovel_TexttoSearch_Pattern = "*" Then
+                            If Cmp_CSeti_TexttoSearch_Pattern = "*" Then
                                 QueryToRetrieve = "Select * from " & ScreenTable & " where " & ValorVariable("Cseti_FindQuery_Display")
                             Else
-                                QueryToRetrieve = "Select * from " & ScreenTable & " where " & Cmp_CDorrovel_CmptoSearch_Pattern & "=N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "' and " & ValorVariable("Cseti_FindQuery_Display")
+                                QueryToRetrieve = "Select * from " & ScreenTable & " where " & Cmp_CSeti_CmptoSearch_Pattern & "=N'" & Cmp_CSeti_TexttoSearch_Pattern & "' and " & ValorVariable("Cseti_FindQuery_Display")
                             End If
                         End If
                     End If
 
-                    If DorrovelCom = "2" Then
+                    If SetiCom = "2" Then
                         If ValorVariable("Cseti_FindQuery_Display") = "" Then
-                            If Cmp_CDorrovel_TexttoSearch_Pattern = "*" Then
+                            If Cmp_CSeti_TexttoSearch_Pattern = "*" Then
                                 QueryToRetrieve = "Select * from " & ScreenTable
                             Else
-                                QueryToRetrieve = "Select * from " & ScreenTable & " where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'," & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0"
+                                QueryToRetrieve = "Select * from " & ScreenTable & " where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "'," & Cmp_CSeti_CmptoSearch_Pattern & ")<>0"
                             End If
                         Else
-                            If Cmp_CDorrovel_TexttoSearch_Pattern = "*" Then
+                            If Cmp_CSeti_TexttoSearch_Pattern = "*" Then
                                 QueryToRetrieve = "Select * from " & ScreenTable & " where " & ValorVariable("Cseti_FindQuery_Display")
                             Else
-                                QueryToRetrieve = "Select * from " & ScreenTable & " where locate(N'" & Cmp_CDorrovel_TexttoSearch_Pattern & "'," & Cmp_CDorrovel_CmptoSearch_Pattern & ")<>0 and " & ValorVariable("Cseti_FindQuery_Display")
+                                QueryToRetrieve = "Select * from " & ScreenTable & " where locate(N'" & Cmp_CSeti_TexttoSearch_Pattern & "'," & Cmp_CSeti_CmptoSearch_Pattern & ")<>0 and " & ValorVariable("Cseti_FindQuery_Display")
                             End If
                         End If
                     End If
@@ -655,7 +655,7 @@ process_post:
                 ' Display the values in each column.
 
                 AsignaValor(oRow.Item(tbDtl.Columns("ColumnSize")).ToString(), SDest & "." & oRow.Item(tbDtl.Columns("ColumnName")).ToString() & ".size")
-                AsignaValor(oRow.Item(tbDtl.Columns("DataType")).ToString(), SDest & "." & oRow.Item(tbDtl.Columns("ColumnName")).ToString() & ".type")
+                AsignaValor(oRow.Item(tbDtl.Columns("DataType")).Name, SDest & "." & oRow.Item(tbDtl.Columns("ColumnName")).ToString() & ".type")
                 AsignaValor(oRow.Item(tbDtl.Columns("NumericPrecision")).ToString(), SDest & "." & oRow.Item(tbDtl.Columns("ColumnName")).ToString() & ".numericprecision")
                 AsignaValor(oRow.Item(tbDtl.Columns("NumericScale")).ToString(), SDest & "." & oRow.Item(tbDtl.Columns("ColumnName")).ToString() & ".numericscale")
                 AsignaValor(oRow.Item(tbDtl.Columns("ProviderType")).ToString(), SDest & "." & oRow.Item(tbDtl.Columns("ColumnName")).ToString() & ".providertype")
@@ -682,8 +682,8 @@ process_post:
             TargetPage = Replace(TargetPage, "?&", "?")
 
 
-            ctSend(" <form name=Dorrovel_" & SDest & " autocomplete='false' id='Dorrovel_" & SDest & "' enctype='text/plain' method=POST action='" & finalquerystring & "'>")
-            ctSend("  <input type='hidden' name='DorrovelCom'>")
+            ctSend(" <form name=Seti_" & SDest & " autocomplete='false' id='Seti_" & SDest & "' enctype='text/plain' method=POST action='" & finalquerystring & "'>")
+            ctSend("  <input type='hidden' name='SetiCom'>")
             ctSend("  <input type='hidden' name='RowId' value='" & CurrentCmp_RowId & "'>")
 
 
@@ -722,7 +722,7 @@ process_post:
             ctSend("     return str.replace(new RegExp(find, 'g'), replace); ")
             ctSend(" }; ")
 
-            ctSend(" function doSubmitDorrovelScreenShow(theForm, action)" & vbCrLf)
+            ctSend(" function doSubmitSetiScreenShow(theForm, action)" & vbCrLf)
             ctSend(" {" & vbCrLf)
             ctSend("   var myForm = document.getElementById(theForm);" & vbCrLf)
             ctSend("   if ((action==5)||(action==1)||(action==2)) {" & vbCrLf)
@@ -754,7 +754,7 @@ process_post:
             ctSend("               fieldvalue=myForm.elements[j].options[myForm.elements[j].selectedIndex].text;" & vbCrLf)
             ctSend("             } catch(err) { fieldvalue='';  }" & vbCrLf)
             ctSend("           }" & vbCrLf)
-            ctSend("           if (fieldname=='DorrovelCom') { fieldvalue=action.toString(); }" & vbCrLf)
+            ctSend("           if (fieldname=='SetiCom') { fieldvalue=action.toString(); }" & vbCrLf)
             ctSend("           var x=false;")
             ctSend("           try {")
             ctSend("             x=String(parseFloat(fieldvalue))!=fieldvalue.trim();")
@@ -773,7 +773,7 @@ process_post:
             ctSend("         }" & vbCrLf)
             ctSend("         if ((action==1) || (action==2)) {" & vbCrLf)
             ctSend("         if (fieldname!=null) {" & vbCrLf)
-            ctSend("         if ((fieldname=='CDorrovel_TexttoSearch') ||  (fieldname=='DorrovelCom') ||  (fieldname=='id') ||  (fieldname=='Cmp_Id') ||  (fieldname=='Cmp_Hidden_Table_Name') ||  (fieldname=='Cmp_Hidden_Table_Key') ||  (fieldname=='Cmp_Hidden_Screen_Search') ||  (fieldname=='Cmp_Hidden_Find_Query') ) {" & vbCrLf)
+            ctSend("         if ((fieldname=='CSeti_CmptoSearch') || (fieldname=='CSeti_TexttoSearch') ||  (fieldname=='SetiCom') ||  (fieldname=='id') ||  (fieldname=='Cmp_Id') ||  (fieldname=='Cmp_Hidden_Table_Name') ||  (fieldname=='Cmp_Hidden_Table_Key') ||  (fieldname=='Cmp_Hidden_Screen_Search') ||  (fieldname=='Cmp_Hidden_Find_Query') ) {" & vbCrLf)
             ctSend("           console.log('fieldname='+fieldname);" & vbCrLf)
             ctSend("           i.setAttribute('name',fieldname);" & vbCrLf)
             ctSend("           var fieldvalue;" & vbCrLf)
@@ -785,7 +785,7 @@ process_post:
             ctSend("               fieldvalue=myForm.elements[j].options[myForm.elements[j].selectedIndex].text;" & vbCrLf)
             ctSend("             } catch(err) { fieldvalue='';  }" & vbCrLf)
             ctSend("           }" & vbCrLf)
-            ctSend("           if (fieldname=='DorrovelCom') { fieldvalue=action.toString(); }" & vbCrLf)
+            ctSend("           if (fieldname=='SetiCom') { fieldvalue=action.toString(); }" & vbCrLf)
             ctSend("           var x=false;")
             ctSend("           try {")
             ctSend("             x=String(parseFloat(fieldvalue))!=fieldvalue.trim();")
@@ -808,7 +808,7 @@ process_post:
             ctSend("     document.getElementsByTagName('body')[0].appendChild(f);" & vbCrLf)
             ctSend("     f.submit();" & vbCrLf)
             ctSend("   } else {" & vbCrLf)
-            ctSend("           myForm.DorrovelCom.value = action;")
+            ctSend("           myForm.SetiCom.value = action;")
             ctSend("           myForm.submit();")
             ctSend("   }" & vbCrLf)
             ctSend(" }" & vbCrLf)
@@ -868,7 +868,7 @@ process_post:
                 If (ValorVariable("ProcessOperation") = "T") Then
                     ctSend("<IMG border=0 NAME=ENBLI SRC=""/find.gif"" width='59' height='19'>&nbsp;")
                 Else
-                    ctSend("<A href='javascript:doSubmitDorrovelScreenShow(""Dorrovel_" & SDest & """,1)' ONMOUSEOVER=""document.images.ENBLI.src='/find2.gif'"" ONMOUSEOUT=""document.images.ENBLI.src='/find.gif'""><IMG border=0 NAME=ENBLI SRC=""/find.gif"" width='59' height='19'></A>&nbsp;")
+                    ctSend("<A href='javascript:doSubmitSetiScreenShow(""Seti_" & SDest & """,1)' ONMOUSEOVER=""document.images.ENBLI.src='/find2.gif'"" ONMOUSEOUT=""document.images.ENBLI.src='/find.gif'""><IMG border=0 NAME=ENBLI SRC=""/find.gif"" width='59' height='19'></A>&nbsp;")
                 End If
             End If
 
@@ -876,7 +876,7 @@ process_post:
                 If (ValorVariable("ProcessOperation") = "T") Then
                     ctSend("<IMG border=0 NAME=UIQVZ SRC=""/findsp.gif"" width='59' height='19'>&nbsp;")
                 Else
-                    ctSend("<A href='javascript:doSubmitDorrovelScreenShow(""Dorrovel_" & SDest & """,2)' ONMOUSEOVER=""document.images.UIQVZ.src='/findsp2.gif'"" ONMOUSEOUT=""document.images.UIQVZ.src='/findsp.gif'""><IMG border=0 NAME=UIQVZ SRC=""/findsp.gif"" width='59' height='19'></A>&nbsp;")
+                    ctSend("<A href='javascript:doSubmitSetiScreenShow(""Seti_" & SDest & """,2)' ONMOUSEOVER=""document.images.UIQVZ.src='/findsp2.gif'"" ONMOUSEOUT=""document.images.UIQVZ.src='/findsp.gif'""><IMG border=0 NAME=UIQVZ SRC=""/findsp.gif"" width='59' height='19'></A>&nbsp;")
                 End If
             End If
 
@@ -885,7 +885,7 @@ process_post:
                 If (ValorVariable("ProcessOperation") = "T") Then
                     ctSend("<IMG border=0 NAME=VAGOC SRC=""/new.gif"" width='59' height='19'>&nbsp;")
                 Else
-                    ctSend("<A href='javascript:doSubmitDorrovelScreenShow(""Dorrovel_" & SDest & """,3)' ONMOUSEOVER=""document.images.VAGOC.src='/new2.gif'"" ONMOUSEOUT=""document.images.VAGOC.src='/new.gif'""><IMG border=0 NAME=VAGOC SRC=""/new.gif"" width='59' height='19'></A>&nbsp;")
+                    ctSend("<A href='javascript:doSubmitSetiScreenShow(""Seti_" & SDest & """,3)' ONMOUSEOVER=""document.images.VAGOC.src='/new2.gif'"" ONMOUSEOUT=""document.images.VAGOC.src='/new.gif'""><IMG border=0 NAME=VAGOC SRC=""/new.gif"" width='59' height='19'></A>&nbsp;")
                 End If
             End If
 
@@ -895,7 +895,7 @@ process_post:
                     If (ValorVariable("ProcessOperation") = "T") Then
                         ctSend("<IMG border=0 NAME=PPILA SRC=""/delete.gif"" width='59' height='19'>&nbsp;")
                     Else
-                        ctSend("<A href='javascript:doSubmitDorrovelScreenShow(""Dorrovel_" & SDest & """,4)' ONMOUSEOVER=""document.images.PPILA.src='/delete2.gif'"" ONMOUSEOUT=""document.images.PPILA.src='/delete.gif'""><IMG border=0 NAME=PPILA SRC=""/delete.gif"" width='59' height='19'></A>&nbsp;")
+                        ctSend("<A href='javascript:doSubmitSetiScreenShow(""Seti_" & SDest & """,4)' ONMOUSEOVER=""document.images.PPILA.src='/delete2.gif'"" ONMOUSEOUT=""document.images.PPILA.src='/delete.gif'""><IMG border=0 NAME=PPILA SRC=""/delete.gif"" width='59' height='19'></A>&nbsp;")
                     End If
                 End If
 
@@ -904,7 +904,7 @@ process_post:
                     If (ValorVariable("ProcessOperation") = "T") Then
                         ctSend("<IMG border=0 NAME=LVZIW SRC=""/update.gif"" width='59' height='19'>&nbsp;")
                     Else
-                        ctSend("<A href='javascript:doSubmitDorrovelScreenShow(""Dorrovel_" & SDest & """,5)' ONMOUSEOVER=""document.images.LVZIW.src='/update2.gif'"" ONMOUSEOUT=""document.images.LVZIW.src='/update.gif'""><IMG border=0 NAME=LVZIW SRC=""/update.gif"" width='59' height='19'></A>&nbsp;")
+                        ctSend("<A href='javascript:doSubmitSetiScreenShow(""Seti_" & SDest & """,5)' ONMOUSEOVER=""document.images.LVZIW.src='/update2.gif'"" ONMOUSEOUT=""document.images.LVZIW.src='/update.gif'""><IMG border=0 NAME=LVZIW SRC=""/update.gif"" width='59' height='19'></A>&nbsp;")
                     End If
                 End If
 
@@ -914,7 +914,7 @@ process_post:
                     If (ValorVariable("ProcessOperation") = "T") Then
                         ctSend("<IMG border=0 NAME=PPZIW SRC=""/process.gif"" width='59' height='19'>&nbsp;")
                     Else
-                        ctSend("<A href='javascript:doSubmitDorrovelScreenShow(""Dorrovel_" & SDest & """,6)' ONMOUSEOVER=""document.images.PPZIW.src='/process2.gif'"" ONMOUSEOUT=""document.images.PPZIW.src='/process.gif'""><IMG border=0 NAME=PPZIW SRC=""/process.gif"" width='59' height='19'></A>&nbsp;")
+                        ctSend("<A href='javascript:doSubmitSetiScreenShow(""Seti_" & SDest & """,6)' ONMOUSEOVER=""document.images.PPZIW.src='/process2.gif'"" ONMOUSEOUT=""document.images.PPZIW.src='/process.gif'""><IMG border=0 NAME=PPZIW SRC=""/process.gif"" width='59' height='19'></A>&nbsp;")
                     End If
                 End If
 
@@ -923,7 +923,7 @@ process_post:
                     If (ValorVariable("ProcessOperation") = "T") Then
                         ctSend("<IMG border=0 NAME=UIQVZb SRC=""/previous.gif"" width='59' height='19'>&nbsp;")
                     Else
-                        ctSend("<A href='javascript:doSubmitDorrovelScreenShow(""Dorrovel_" & SDest & """,8)' ONMOUSEOVER=""document.images.UIQVZb.src='/previous2.gif'"" ONMOUSEOUT=""document.images.UIQVZb.src='/previous.gif'""><IMG border=0 NAME=UIQVZb SRC=""/previous.gif"" width='59' height='19'></A>&nbsp;")
+                        ctSend("<A href='javascript:doSubmitSetiScreenShow(""Seti_" & SDest & """,8)' ONMOUSEOVER=""document.images.UIQVZb.src='/previous2.gif'"" ONMOUSEOUT=""document.images.UIQVZb.src='/previous.gif'""><IMG border=0 NAME=UIQVZb SRC=""/previous.gif"" width='59' height='19'></A>&nbsp;")
                     End If
                 End If
 
@@ -932,7 +932,7 @@ process_post:
                     If (ValorVariable("ProcessOperation") = "T") Then
                         ctSend("<IMG border=0 NAME=UIQVZa SRC=""/next.gif"" width='59' height='19'>&nbsp;")
                     Else
-                        ctSend("<A href='javascript:doSubmitDorrovelScreenShow(""Dorrovel_" & SDest & """,7)' ONMOUSEOVER=""document.images.UIQVZa.src='/next2.gif'"" ONMOUSEOUT=""document.images.UIQVZa.src='/next.gif'""><IMG border=0 NAME=UIQVZa SRC=""/next.gif"" width='59' height='19'></A>&nbsp;")
+                        ctSend("<A href='javascript:doSubmitSetiScreenShow(""Seti_" & SDest & """,7)' ONMOUSEOVER=""document.images.UIQVZa.src='/next2.gif'"" ONMOUSEOUT=""document.images.UIQVZa.src='/next.gif'""><IMG border=0 NAME=UIQVZa SRC=""/next.gif"" width='59' height='19'></A>&nbsp;")
                     End If
                 End If
 
@@ -963,7 +963,7 @@ process_post:
                 ctsearchval = pattern
                 If pattern <> "" Then
                     ctSend("         <tr><td valign='top' height='1'>")
-                    ctSend("         <select size='1' name='CDorrovel_CmptoSearch' id='CDorrovel_CmptoSearch' style='font-family: Courier; font-size: 15px; vertical-align: text-top; border-style: solid; border-width: 2; border-color:#DDDDDD; background-color:#FFFFFF; height: 28px'>")
+                    ctSend("         <select size='1' name='CSeti_CmptoSearch' id='CSeti_CmptoSearch' style='font-family: Courier; font-size: 15px; vertical-align: text-top; border-style: solid; border-width: 2; border-color:#DDDDDD; background-color:#FFFFFF; height: 28px'>")
 
 Next_Cmp:
                     prev = InStr(pattern, ",", CompareMethod.Binary)
@@ -975,7 +975,7 @@ Next_Cmp:
                     ctSend("           <option>" & pattern & "</option>")
                     ctSend("         </select>")
 
-                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='CDorrovel_TexttoSearch' id='CDorrovel_TexttoSearch' value='*' size='30' style='font-family: Courier; font-size: 15px; vertical-align: text-top; border-style: solid; border-width: 0; background-color:#7B9CCE'><br><br>")
+                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='CSeti_TexttoSearch' id='CSeti_TexttoSearch' value='*' size='30' style='font-family: Courier; font-size: 15px; vertical-align: text-top; border-style: solid; border-width: 0; background-color:#7B9CCE'><br><br>")
                     ctSend("         </td>")
                     ctSend("         </tr>")
                 End If
@@ -1521,8 +1521,8 @@ Next_Cmp:
                             ctSend("  <SCRIPT language=JavaScript type=text/javascript>")
                             ctSend("    function TestCKBox_Active_" & checkbox_code & "()")
                             ctSend("    {")
-                            ctSend("     document.Dorrovel_" & SDest & "['Cmp_" & cmpfield & "'].value =")
-                            ctSend("     (document.Dorrovel_" & SDest & "['CheckBox_Active_" & checkbox_code & "'].checked) ? 'T' : 'F';")
+                            ctSend("     document.Seti_" & SDest & "['Cmp_" & cmpfield & "'].value =")
+                            ctSend("     (document.Seti_" & SDest & "['CheckBox_Active_" & checkbox_code & "'].checked) ? 'T' : 'F';")
                             ctSend("    }")
                             ctSend(" </script>")
 
@@ -1597,8 +1597,8 @@ Next_Cmp:
                             ctSend("  <SCRIPT language=JavaScript type=text/javascript>")
                             ctSend("    function TestCKBox_Active_" & checkbox_code & "()")
                             ctSend("    {")
-                            ctSend("     document.Dorrovel_" & SDest & "['Cmp_" & cmpfield & "'].value =")
-                            ctSend("     (document.Dorrovel_" & SDest & "['CheckBox_Active_" & checkbox_code & "'].checked) ? 'T' : 'F';")
+                            ctSend("     document.Seti_" & SDest & "['Cmp_" & cmpfield & "'].value =")
+                            ctSend("     (document.Seti_" & SDest & "['CheckBox_Active_" & checkbox_code & "'].checked) ? 'T' : 'F';")
                             ctSend("    }")
                             ctSend(" </script>")
 
@@ -1668,7 +1668,7 @@ add_spaces:
             ctSend("<input type='hidden' name='Cmp_Hidden_Table_Name' value='" & ScreenTable & "'>")
             ctSend("<input type='hidden' name='Cmp_Hidden_Table_Key' value='" & DefaultFldKey & "'>")
             ctSend("<input type='hidden' name='Cmp_Hidden_Screen_Search' value='" & ctsearchval & "'>")
-            ctSend("<input type='hidden' name='Cmp_Hidden_Find_Query' value='" & ValorVariable("CDorrovel_FindQuery") & "'>")
+            ctSend("<input type='hidden' name='Cmp_Hidden_Find_Query' value='" & ValorVariable("CSeti_FindQuery") & "'>")
             ctSend("  </form>")
 
             driver.Close()
@@ -1680,7 +1680,7 @@ add_spaces:
                 Dim lTcn2 As OdbcConnection
                 Dim lTcm2 As OdbcCommand
                 lTcn2 = New OdbcConnection
-                lTcn2.ConnectionString = DB_Connection_Server(DB_Connection_Selected)
+                lTcn2.ConnectionString = DB_Connection_Server(MAIN_Db_Connection_Selected)
                 lTcn2.Open()
 
                 Dim query2 As String = "delete from " & ScreenTable & " where id=" & bclass

@@ -140,9 +140,9 @@ Partial Module Module1
         Col_Counter = 0
         GenericForm_Field1_val = ""
 
-        GenericForm_Display_Com = ValorVariable("DorrovelCom")
-        GenericForm_Display_Value = ValorVariable("CDorrovel_TexttoSearch")
-        GenericForm_Field1_Value = ValorVariable("CDorrovel_CmptoSearch")
+        GenericForm_Display_Com = ValorVariable("SetiCom")
+        GenericForm_Display_Value = ValorVariable("CSeti_TexttoSearch")
+        GenericForm_Field1_Value = ValorVariable("CSeti_CmptoSearch")
 
         FORM_Action = ""
         ' FORM_Action is the page URL without the "?". It is also the row link target when no
@@ -154,14 +154,14 @@ Partial Module Module1
         Else
             ctSend("<table>")
             ctSend("<tr><td>")
-            ctSend(" <form name=Dorrovel_" & FORM_Random_Code & " enctype='text/plain'  autocomplete='false'  method=POST action='" & WebUtility.HtmlEncode(FORM_Action) & "'>")
-            ctSend("  <input type='hidden' name='DorrovelCom'>")
+            ctSend(" <form name=Seti_" & FORM_Random_Code & " enctype='text/plain'  autocomplete='false'  method=POST action='" & WebUtility.HtmlEncode(FORM_Action) & "'>")
+            ctSend("  <input type='hidden' name='SetiCom'>")
 
             ctSend(" <script language='JavaScript'>")
             ctSend(" <!--")
-            ctSend(" function doSubmitDorrovelScreen(theForm, action)")
+            ctSend(" function doSubmitSetiScreen(theForm, action)")
             ctSend(" {")
-            ctSend("  theForm.DorrovelCom.value = action;")
+            ctSend("  theForm.SetiCom.value = action;")
             ctSend("")
             ctSend("theForm.submit();")
             ctSend("}")
@@ -328,15 +328,15 @@ Get_Record:
                             If Highlight_row = True Then
                                 ' Each parameter is URL-escaped on its own, then the whole URL is
                                 ' escaped for the script string and the attribute.
-                                ctSend("<tr class='active-row' onclick=" & Chr(34) & "location.href='" & JsAttr(Target_Url & "?id=" & UrlPart(Record_id) & "&CDorrovel_CmptoSearch=" & UrlPart(Field1_Width) & "&CDorrovel_TexttoSearch=" & UrlPart(GenericForm_Field1_val) & "&DorrovelCom=1b") & "'" & Chr(34) & ">")
+                                ctSend("<tr class='active-row' onclick=" & Chr(34) & "location.href='" & JsAttr(Target_Url & "?id=" & UrlPart(Record_id) & "&CSeti_CmptoSearch=" & UrlPart(Field1_Width) & "&CSeti_TexttoSearch=" & UrlPart(GenericForm_Field1_val) & "&SetiCom=1b") & "'" & Chr(34) & ">")
                             Else
-                                ctSend("<tr onclick=" & Chr(34) & "location.href='" & JsAttr(Target_Url & "?id=" & UrlPart(Record_id) & "&CDorrovel_CmptoSearch=" & UrlPart(Field1_Width) & "&CDorrovel_TexttoSearch=" & UrlPart(GenericForm_Field1_val) & "&DorrovelCom=1b") & "'" & Chr(34) & ">")
+                                ctSend("<tr onclick=" & Chr(34) & "location.href='" & JsAttr(Target_Url & "?id=" & UrlPart(Record_id) & "&CSeti_CmptoSearch=" & UrlPart(Field1_Width) & "&CSeti_TexttoSearch=" & UrlPart(GenericForm_Field1_val) & "&SetiCom=1b") & "'" & Chr(34) & ">")
                             End If
                         Else
                             If Highlight_row = True Then
-                                ctSend("<tr class='active-row' onclick=" & Chr(34) & "location.href='" & JsAttr(FORM_Action & "?id=" & UrlPart(Record_id) & "&CDorrovel_CmptoSearch=" & UrlPart(Field1_Width) & "&CDorrovel_TexttoSearch=" & UrlPart(GenericForm_Field1_val) & "&DorrovelCom=1b") & "'" & Chr(34) & ">")
+                                ctSend("<tr class='active-row' onclick=" & Chr(34) & "location.href='" & JsAttr(FORM_Action & "?id=" & UrlPart(Record_id) & "&CSeti_CmptoSearch=" & UrlPart(Field1_Width) & "&CSeti_TexttoSearch=" & UrlPart(GenericForm_Field1_val) & "&SetiCom=1b") & "'" & Chr(34) & ">")
                             Else
-                                ctSend("<tr onclick=" & Chr(34) & "location.href='" & JsAttr(FORM_Action & "?id=" & UrlPart(Record_id) & "&CDorrovel_CmptoSearch=" & UrlPart(Field1_Width) & "&CDorrovel_TexttoSearch=" & UrlPart(GenericForm_Field1_val) & "&DorrovelCom=1b") & "'" & Chr(34) & ">")
+                                ctSend("<tr onclick=" & Chr(34) & "location.href='" & JsAttr(FORM_Action & "?id=" & UrlPart(Record_id) & "&CSeti_CmptoSearch=" & UrlPart(Field1_Width) & "&CSeti_TexttoSearch=" & UrlPart(GenericForm_Field1_val) & "&SetiCom=1b") & "'" & Chr(34) & ">")
                             End If
                         End If
                     Else

@@ -1,4 +1,6 @@
 -- Example pages for the page store. Stored code writes " as ~~[CHAR34]~~ and ends lines in CR (\r).
 insert into website (PageName, Code, Authorized_IPs, Hash) values
 ('hello', E'<html><body>\r<h1>Hello @@NAME@@!</h1>\r__LET GREETING = ~~[CHAR34]~~Welcome to the example site.~~[CHAR34]~~\r__WRITE GREETING\r</body></html>', '*', '')
+,
+('customers', E'<html><body>\r__LET _PERMISOS = ~~[CHAR34]~~CRUD~~[CHAR34]~~\r__SCREEN_INIT\r__SCREEN_TITLE ~~[CHAR34]~~Customers~~[CHAR34]~~\r__SCREEN_COMMANDS ~~[CHAR34]~~Find,FindSp,New,Delete,Update,Process~~[CHAR34]~~\r__SCREEN_TABLENAME_KEY ~~[CHAR34]~~01:customers,id~~[CHAR34]~~\r__SCREEN_SEARCH ~~[CHAR34]~~name,city,id~~[CHAR34]~~\r__SCREEN_ROW ~~[CHAR34]~~id||=:Name:>name||-:City:cities->city||-:Category:[Gold][Silver][Bronze]>category||-:Branch:select name from cities order by name>branch~~[CHAR34]~~\r__SCREEN_ROW ~~[CHAR34]~~=:Referrer:select name from customers order by name>referrer||^:Partner:select name from customers order by name>partner||D:Birth date:>birthdate||+:Notes:>notes~~[CHAR34]~~\r__SCREEN_NEWDEFAULTS ~~[CHAR34]~~category=N~~[CHAR39]~~Bronze~~[CHAR39]~~~~[CHAR34]~~\r__SCREEN_DISPLAYLISTMAXRESULTS ~~[CHAR34]~~10~~[CHAR34]~~\r__SHOWSCREEN\r</body></html>', '*', '')
 on conflict (pagename) do nothing;
