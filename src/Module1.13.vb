@@ -226,6 +226,18 @@ Partial Module Module1
 
         '------------------------------------------------------------------------------------------------------------
 
+        DB_Connection_Selected = MAIN_Db_Connection_Selected
+        Dim MyToSelectServer As String = Left(TableName, 3)
+        If (Right(MyToSelectServer, 1) = ":" Or Right(MyToSelectServer, 1) = "^") And Left(MyToSelectServer, 2) >= "00" And Left(MyToSelectServer, 2) <= "99" Then
+            DB_Connection_Selected = CInt(Val(Left(MyToSelectServer, 2)))
+            TableName = Right(TableName, Len(TableName) - 3)
+        Else
+            DB_Connection_Selected = MAIN_Db_Connection_Selected
+            If Right(MyToSelectServer, 1) = ":" Or Right(MyToSelectServer, 1) = "^" Then
+                TableName = Right(TableName, Len(TableName) - 3)
+            End If
+        End If
+        '------------------------------------------------------------------------------------------------------------
         MyCampoLabel = TableName
         MyCampoLabel = Replace(MyCampoLabel, vbCr, "")
         MyCampoLabel = Replace(MyCampoLabel, vbLf, "")
@@ -239,18 +251,6 @@ Partial Module Module1
             MyCampoLabel = Replace(MyCampoLabel, "]", "' as n order by n")
             MyCampoLabel = Replace(MyCampoLabel, "[", "select '")
             TableName = MyCampoLabel
-        End If
-        '------------------------------------------------------------------------------------------------------------
-        DB_Connection_Selected = MAIN_Db_Connection_Selected
-        Dim MyToSelectServer As String = Left(TableName, 3)
-        If (Right(MyToSelectServer, 1) = ":" Or Right(MyToSelectServer, 1) = "^") And Left(MyToSelectServer, 2) >= "00" And Left(MyToSelectServer, 2) <= "99" Then
-            DB_Connection_Selected = CInt(Val(Left(MyToSelectServer, 2)))
-            TableName = Right(TableName, Len(TableName) - 3)
-        Else
-            DB_Connection_Selected = MAIN_Db_Connection_Selected
-            If Right(MyToSelectServer, 1) = ":" Or Right(MyToSelectServer, 1) = "^" Then
-                TableName = Right(TableName, Len(TableName) - 3)
-            End If
         End If
         '------------------------------------------------------------------------------------------------------------
 

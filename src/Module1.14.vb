@@ -260,6 +260,19 @@ Partial Module Module1
         Dim in_Description As String = ""
 
 
+        DB_Connection_Selected = MAIN_Db_Connection_Selected
+
+
+        Dim _ext As String = Left(TableName, 3)
+        If ((Right(_ext, 1) = ":" Or Right(_ext, 1) = "^") And (Left(_ext, 2) >= "00" And Left(_ext, 2) <= "99")) Then
+            DB_Connection_Selected = Val(Left(_ext, 2))
+            TableName = Right(TableName, Len(TableName) - 3)
+        Else
+            DB_Connection_Selected = MAIN_Db_Connection_Selected
+            If Right(_ext, 1) = ":" Or Right(_ext, 1) = "^" Then TableName = Right(TableName, Len(TableName) - 3)
+        End If
+
+
         in_Value = TableName
         in_Value = Replace(in_Value, vbCr, "")
         in_Value = Replace(in_Value, vbLf, "")
@@ -274,19 +287,6 @@ Partial Module Module1
             in_Value = Replace(in_Value, "]", "' as n order by n")
             in_Value = Replace(in_Value, "[", "select '")
             TableName = in_Value
-        End If
-
-
-        DB_Connection_Selected = MAIN_Db_Connection_Selected
-
-
-        Dim _ext As String = Left(TableName, 3)
-        If ((Right(_ext, 1) = ":" Or Right(_ext, 1) = "^") And (Left(_ext, 2) >= "00" And Left(_ext, 2) <= "99")) Then
-            DB_Connection_Selected = Val(Left(_ext, 2))
-            TableName = Right(TableName, Len(TableName) - 3)
-        Else
-            DB_Connection_Selected = MAIN_Db_Connection_Selected
-            If Right(_ext, 1) = ":" Or Right(_ext, 1) = "^" Then TableName = Right(TableName, Len(TableName) - 3)
         End If
 
         cnDatabaseTable.ConnectionString = DB_Connection_Server(DB_Connection_Selected)

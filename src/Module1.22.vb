@@ -12,6 +12,24 @@ Partial Module Module1
         Dim Value2 As String
         Value1 = ""
         Value2 = ""
+        DB_Connection_Selected = MAIN_Db_Connection_Selected
+        ' CHECK FOR CONNECTION VARIATION
+        Dim Temp_Connection_Selector As String
+        Temp_Connection_Selector = Left(TableName, 3)
+        ' A leading "NN:" or "NN^" picks DB_Connection_Server(NN). For example, "03:orders" runs
+        ' on connection 3 against "orders". The range test compares strings, not numbers.
+        If (Right(Temp_Connection_Selector, 1) = ":" Or Right(Temp_Connection_Selector, 1) = "^") And (Left(Temp_Connection_Selector, 2) >= "00" And Left(Temp_Connection_Selector, 2) <= "99") Then
+            DB_Connection_Selected = Val(Left(Temp_Connection_Selector, 2))
+            TableName = Right(TableName, Len(TableName) - 3)
+        Else
+            DB_Connection_Selected = MAIN_Db_Connection_Selected
+            ' A ":" or "^" in third place without a valid number is still stripped, and the main
+            ' connection is used.
+            If Right(Temp_Connection_Selector, 1) = ":" Or Right(Temp_Connection_Selector, 1) = "^" Then
+                TableName = Right(TableName, Len(TableName) - 3)
+            End If
+        End If
+
         '[a][b][c] --> select 'a' as n union all select 'b' as n union all select 'c' as n order by n
         Value1 = TableName
         Value1 = Replace(Value1, Chr(13), "")
@@ -30,24 +48,6 @@ Partial Module Module1
             Value1 = Replace(Value1, "]", "' as n order by n")
             Value1 = Replace(Value1, "[", "select '")
             TableName = Value1
-        End If
-
-        DB_Connection_Selected = MAIN_Db_Connection_Selected
-        ' CHECK FOR CONNECTION VARIATION
-        Dim Temp_Connection_Selector As String
-        Temp_Connection_Selector = Left(TableName, 3)
-        ' A leading "NN:" or "NN^" picks DB_Connection_Server(NN). For example, "03:orders" runs
-        ' on connection 3 against "orders". The range test compares strings, not numbers.
-        If (Right(Temp_Connection_Selector, 1) = ":" Or Right(Temp_Connection_Selector, 1) = "^") And (Left(Temp_Connection_Selector, 2) >= "00" And Left(Temp_Connection_Selector, 2) <= "99") Then
-            DB_Connection_Selected = Val(Left(Temp_Connection_Selector, 2))
-            TableName = Right(TableName, Len(TableName) - 3)
-        Else
-            DB_Connection_Selected = MAIN_Db_Connection_Selected
-            ' A ":" or "^" in third place without a valid number is still stripped, and the main
-            ' connection is used.
-            If Right(Temp_Connection_Selector, 1) = ":" Or Right(Temp_Connection_Selector, 1) = "^" Then
-                TableName = Right(TableName, Len(TableName) - 3)
-            End If
         End If
 
         ' This runs before any Try, so an index with no entry in DB_Connection_Server, or a failed
@@ -325,7 +325,7 @@ Partial Module Module1
         ctSend("<table border='0' cellpadding='0' cellspacing='0' style='border-collapse: collapse;font-size: 14px;font-family: Arial, Helvetica, sans-serif;' bordercolor='#111111' width='750' id='Table1' height='1' bordercolorlight='#FFFFFF' bgcolor='#FFFFFF'>")
         ctSend("  <tr>")
         ctSend("    <td width='750' height='27' >")
-        ctSend("      <p><font style='font-size: 14px;font-family: Arial, Helvetica, sans-serif;color=#FFFFFF'>&nbsp;&nbsp;&nbsp;<b>" & ValorVariable("__Screen_Title") & "</b> </font>&nbsp;</p>")
+        ctSend("      <p><font style='font-size: 14px;font-family: Arial, Helvetica, sans-serif;color=#FFFFFF'>&nbsp;&nbsp;&nbsp;<b>" & ValorVariable("__Report_Title") & "</b> </font>&nbsp;</p>")
         ctSend("    </td>")
         ctSend("  </tr>")
         ctSend("  <tr>")

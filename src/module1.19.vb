@@ -106,7 +106,7 @@ Partial Module Module1
             End Try
 
             If MyRowCount = 0 Then
-                AsignaValor("(0) Rows Returned. Query O.K.", "ReportShow_Error")
+                If ValorVariable("ReportShow_Error") = "" Then AsignaValor("(0) Rows Returned. Query O.K.", "ReportShow_Error")
                 If ValorVariable("__Report_OnlyResults") = "T" Then
                     ctSend("<table border='0' cellpadding='0' cellspacing='0' style='border-collapse: collapse;font-size: 14px;font-family: Arial, Helvetica, sans-serif;' bordercolor='#111111' width='750' id='AutoNumber1' height='1' bordercolorlight='#FFFFFF' bgcolor='#FFFFFF'>")
                     ctSend("  <tr>")

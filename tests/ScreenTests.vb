@@ -5,7 +5,7 @@ Public Class ScreenTests
     Private Const Row As String = "__SCREEN_ROW ""id||=:Name:>name||-:City:cities->city||-:Category:[Gold][Silver][Bronze]>category||-:Branch:select name from cities order by name>branch""" & vbCrLf &
                                   "__SCREEN_ROW ""=:Referrer:select name from customers order by name>referrer||^:Partner:select name from customers order by name>partner||D:Birth date:>birthdate||+:Notes:>notes"""
 
-    Private Shared Function Code(Optional table As String = "customers") As String
+    Friend Shared Function Code(Optional table As String = "customers") As String
         Return String.Join(vbCrLf, {"<html><body>", "__LET _PERMISOS = ""CRUD""", "__SCREEN_INIT", "__SCREEN_TITLE ""Customers""",
             "__SCREEN_COMMANDS ""Find,FindSp,New,Delete,Update,Process""", "__SCREEN_TABLENAME_KEY ""01:" & table & ",id""",
             "__SCREEN_SEARCH ""name,city,id""", Row, "__SCREEN_NEWDEFAULTS ""category=N'Bronze'""", "__SCREEN_DISPLAYLISTMAXRESULTS ""10""",
