@@ -112,6 +112,8 @@ Public Class LanguageTests
 
     <Fact>
     Public Sub DatabaseCommandsOnBothConnections()
+        Sql("APPDB", "delete from customers")
+        Sql("APPDB", "insert into customers (id, name, city) values (1, 'Ann Lee', 'Lima'), (2, 'Bob Stone', 'Quito')")
         Dim export = Path.Combine(SiteFolder, "exp.csv")
         Dim output = RunPage("lang_db", String.Join(vbCrLf, {
             "__EXECUTESQL ""01:delete from customers where id > 100""", "__EXECUTESQL ""01:insert into customers (id, name, city) values (101, 'Zed', 'Lima')""",
@@ -164,9 +166,10 @@ Public Class LanguageTests
     Public Sub ChecksResultSearchAndShell()
         Dim output = RunPage("lang_fn_chk", String.Join(vbCrLf, {"marker",
             "__WRITE __ISBADEMAILFORMAT(""x@y.com"") .. ""|"" .. __ISBADEMAILFORMAT(""bad"") .. ""|"" .. __CHECK_INVALID_HTML(""<script>"") .. ""|"" .. __CLEANVALUE(""<b>ok"") .. __CLEANVALUE(""< script >"") .. ""|"" .. __CLEANQUERY(""a--b/*c*/"") .. ""|""",
-            "__WRITE __INSTRRESULT(""marker"") .. ""|""", "__WRITE __SHELL(""echo"", ""hi there"")"}))
+            "__WRITE __INSTRRESULT(""marker"") .. ""|""", "__WRITE __SHELL(""echo"", ""hi there"")", "__WRITE ""{"" .. __HTMLRESULT() .. ""}"""}))
         Assert.Contains("F|T|-1|<b>ok|abc|1|", output)
         Assert.Contains("hi there", output)
+        Assert.Contains("{marker" & vbCrLf, output)
     End Sub
 
     <Fact>
