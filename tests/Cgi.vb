@@ -57,18 +57,19 @@ Public Module Cgi
     End Function
 
     Public Function Sql(dsn As String, command As String, ParamArray values() As Object) As Integer
-        Using connection As New OdbcConnection("DSN=" & dsn), cmd As New OdbcCommand(command, connection)
-            For Each v In values : cmd.Parameters.AddWithValue("", v) : Next
-            connection.Open()
-            Return cmd.ExecuteNonQuery()
-        End Using
+        Return Execute(dsn, command, values, Function(cmd) cmd.ExecuteNonQuery())
     End Function
 
     Public Function Scalar(dsn As String, command As String, ParamArray values() As Object) As Object
+        Return Execute(dsn, command, values, Function(cmd) cmd.ExecuteScalar())
+    End Function
+
+    ' The command with its values as positional ODBC parameters, on its own connection.
+    Private Function Execute(Of T)(dsn As String, command As String, values() As Object, run As Func(Of OdbcCommand, T)) As T
         Using connection As New OdbcConnection("DSN=" & dsn), cmd As New OdbcCommand(command, connection)
             For Each v In values : cmd.Parameters.AddWithValue("", v) : Next
             connection.Open()
-            Return cmd.ExecuteScalar()
+            Return run(cmd)
         End Using
     End Function
 End Module
