@@ -74,7 +74,12 @@ Namespace CHILKATMAILLib2
                 If email.PlainAlternative Is Nothing AndAlso email.HtmlAlternative Is Nothing Then
                     message.Body = email.Body
                 Else
-                    message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(If(email.PlainAlternative, ""), Nothing, "text/plain"))
+                    ' With attachments, Mono's SmtpClient puts the alternative part inside the mixed one only for a set Body.
+                    If email.Attachments.Count > 0 Then
+                        message.Body = If(email.PlainAlternative, "")
+                    Else
+                        message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(If(email.PlainAlternative, ""), Nothing, "text/plain"))
+                    End If
                     message.AlternateViews.Add(AlternateView.CreateAlternateViewFromString(If(email.HtmlAlternative, ""), Nothing, "text/html"))
                 End If
                 For Each f In email.Attachments : message.Attachments.Add(New Attachment(f)) : Next

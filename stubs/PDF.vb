@@ -93,10 +93,10 @@ Namespace PDFlib_com
             _textX += _gfx.MeasureString(text, _font).Width
         End Sub
 
-        ' The next line: back to the line's start, one font size further on, then the text.
+        ' The next line: back to the line's start, one font size further down the page, then the text.
         Public Sub continue_text(text As String)
             _textX = _lineX
-            _textY += _font.Size
+            _textY += If(_topDown, _font.Size, -_font.Size)
             If text <> "" Then show(text)
         End Sub
 
@@ -176,10 +176,10 @@ Namespace PDFlib_com
             End Try
         End Function
 
-        ' The image's lower left corner at (x, y); the option "scale n" sizes it.
+        ' The image's lower left corner at (x, y); the option "scale n" (or "scale=n") sizes it.
         Public Sub fit_image(image As Integer, x As Double, yPos As Double, optlist As String)
             Dim img As XImage = _images(image)
-            Dim factor As String = System.Text.RegularExpressions.Regex.Match(If(optlist, ""), "\bscale\s*\{?\s*([0-9.]+)").Groups(1).Value
+            Dim factor As String = System.Text.RegularExpressions.Regex.Match(If(optlist, ""), "\bscale\s*=?\s*\{?\s*([0-9.]+)").Groups(1).Value
             Dim s As Double = If(factor <> "", Val(factor), 1)
             Dim w As Double = img.PointWidth * s, h As Double = img.PointHeight * s
             _gfx.DrawImage(img, x, Y(yPos) - h, w, h)

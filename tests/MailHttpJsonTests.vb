@@ -69,13 +69,14 @@ Public Class MailHttpJsonTests
 
     <Fact>
     Public Sub SendEmailDeliversRecipientsBodiesAndAttachment()
-        Dim attachment = Path.Combine(SiteFolder, "mail_att.txt")
+        Dim attachment = Path.Combine(SiteFolder, "mail_att.txt"), second = Path.Combine(SiteFolder, "mail_att2.bin")
         File.WriteAllText(attachment, "attached text")
+        File.WriteAllBytes(second, {0, 1, 2, 255})
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Try
             Dim session = SmtpOnce(listener)
-            Dim output = RunPage("mail_send", MailPage(CType(listener.LocalEndpoint, IPEndPoint).Port, attachment))
+            Dim output = RunPage("mail_send", MailPage(CType(listener.LocalEndpoint, IPEndPoint).Port, attachment & ", " & second))
             Assert.Contains("w=F", output)
             Assert.True(session.Wait(10000))
             Dim message = session.Result
@@ -83,9 +84,12 @@ Public Class MailHttpJsonTests
             Assert.Contains("> RCPT TO:<bob@example.test>", message)
             Assert.Contains("> RCPT TO:<cy@example.test>", message)
             Assert.Contains("Subject: Monthly news", message)
-            Assert.Contains("plain part", message)
-            Assert.Contains("<b>html part</b>", message)
-            Assert.Contains("mail_att.txt", message)
+            ' Read as a mail reader reads it: the bodies from their parts, then the attachments.
+            Dim data = message.Substring(message.IndexOf(vbLf, message.LastIndexOf("> RCPT TO:")) + 1)
+            Dim mail = MimeKit.MimeMessage.Load(New MemoryStream(Text.Encoding.ASCII.GetBytes(data)))
+            Assert.Equal("plain part", mail.TextBody.Trim())
+            Assert.Equal("<b>html part</b>", mail.HtmlBody.Trim())
+            Assert.Equal({"mail_att.txt", "mail_att2.bin"}, mail.Attachments.Select(Function(a) a.ContentDisposition.FileName))
         Finally
             listener.Stop()
         End Try

@@ -9,27 +9,30 @@ Public Class PdfTests
         End Using
     End Function
 
-    Private Shared Function PageCode(image As String, target As String) As String
+    Private Shared Function PageCode(image As String, target As String, Optional pageOptions As String = "topdown") As String
         Return String.Join(vbCrLf, {
-            "__PDF_CREATE """ & target & """, ""Engine"", ""Tester"", ""Report"", 595, 842, ""topdown""",
-            "__PDF_FONT ""Calibri"", 14", "__PDF_POS 50, 60", "__PDF_TEXT ""Quarterly Report""", "__PDF_FONTDEFAULT",
+            "__PDF_CREATE """ & target & """, ""Engine"", ""Tester"", ""Report"", 595, 842, """ & pageOptions & """",
+            "__PDF_FONT ""Calibri"", 14", "__PDF_POS 50, 60", "__PDF_TEXT ""Quarterly Report""", "__PDF_TEXT ""Under the title""", "__PDF_FONTDEFAULT",
             "__PDF_POS 50, 100", "__PDF_TEXT ""First line""", "__PDF_POS 300, 120", "__PDF_TEXT ""Second line""",
             "__PDF_POS 50, 150", "__PDF_TEXT_FLOW ""This long paragraph has to wrap over more than one line because it is much wider than the space that the page leaves for it.""",
             "__PDF_COLOR 1, 0, 0, 0", "__PDF_SETLINEWIDTH 3", "__PDF_MOVETO 50, 300", "__PDF_LINETO 500, 300", "__PDF_STROKE",
-            "__PDF_CIRCLE 300, 400, 50", "__PDF_STROKE", "__PDF_IMAGE """ & image & """, 50, 500, ""scale 2""",
+            "__PDF_CIRCLE 300, 400, 50", "__PDF_STROKE", "__PDF_IMAGE """ & image & """, 50, 500, ""scale=2""",
             "__PDF_PAGEBREAK 50, 80", "__PDF_TEXT ""Page two text""", "__PDF_CLOSE", "__WRITE ""closed"""})
     End Function
 
-    <Fact>
-    Public Sub PageWritesTwoPagePdfWithTextAndDrawing()
-        Dim target = Path.Combine(SiteFolder, "report.pdf")
+    <Theory>
+    <InlineData("topdown")>
+    <InlineData("rotate=0")>
+    Public Sub PageWritesTwoPagePdfWithTextAndDrawing(pageOptions As String)
+        Dim target = Path.Combine(SiteFolder, "report" & pageOptions & ".pdf")
         Dim image = Path.Combine(SiteFolder, "pdf_logo.png")
         Using bmp As New Drawing.Bitmap(40, 20), g = Drawing.Graphics.FromImage(bmp)
             g.Clear(Drawing.Color.Blue)
+            bmp.SetResolution(72, 72)
             bmp.Save(image, Drawing.Imaging.ImageFormat.Png)
         End Using
         File.Delete(target)
-        Assert.Contains("closed", RunPage("pdf_report", PageCode(image, target)))
+        Assert.Contains("closed", RunPage("pdf_report", PageCode(image, target, pageOptions)))
         Assert.Matches("Pages:\s+2\n", Tool("pdfinfo", """" & target & """"))
         Dim text = Tool("pdftotext", """" & target & """ -")
         Assert.Contains("Quarterly Report", text)
@@ -38,6 +41,12 @@ Public Class PdfTests
         Assert.Contains("more than one line", text)
         Assert.Contains("Page two text", text.Substring(text.IndexOf(ChrW(12))))
         Assert.Contains("Carlito", Tool("pdffonts", """" & target & """"))
+        ' The next text line lies below the first whichever way y grows on the page.
+        Dim words = Tool("pdftotext", "-bbox -f 1 -l 1 """ & target & """ -")
+        Dim top = Function(word As String) Val(System.Text.RegularExpressions.Regex.Match(words, "yMin=""([0-9.]+)""[^>]*>" & word & "<").Groups(1).Value)
+        Assert.True(top("Under") > top("Quarterly"), "second line below the first")
+        ' scale=2: the 40x20 image at 72 ppi drawn at twice its size, so at 36 ppi.
+        Assert.Matches("\s40\s+20\s.*\s36\s+36\s", Tool("pdfimages", "-list """ & target & """"))
         Dim png = Path.Combine(SiteFolder, "report_page")
         Tool("pdftoppm", "-r 36 -png -f 1 -l 1 -singlefile """ & target & """ """ & png & """")
         Dim red = 0, blue = 0
