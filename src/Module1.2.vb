@@ -157,8 +157,8 @@ Partial Module Module1
                                 Exit Do
                             End If
                         Loop
-                        'Elimino la última coma.
-                        If Right(Rec_Structure, 1) = "," Then Rec_Structure = Left(Rec_Structure, Len(Rec_Structure) - 1)
+                        'Elimino el último tabulador.
+                        If Right(Rec_Structure, 1) = Chr(9) Then Rec_Structure = Left(Rec_Structure, Len(Rec_Structure) - 1)
                         ' The pass that detects the end of rows still appends this line break, so
                         ' the file ends with an empty line.
                         Rec_Structure = Rec_Structure & vbCrLf

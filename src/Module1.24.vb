@@ -882,6 +882,8 @@ LOOP_STATEMENTS:
                                     Else
                                         ResultadoOperacion = Format(StripPlaceholderMarkers(Ope1), StripPlaceholderMarkers(Ope2))
                                     End If
+                                ElseIf IsNumeric(StripPlaceholderMarkers(Ope1)) Then
+                                    ResultadoOperacion = ComputaOperacion(Chr(255) & Format(Val(StripPlaceholderMarkers(Ope1)), StripPlaceholderMarkers(Ope2)) & Chr(255) & Operador)
                                 Else
                                     ResultadoOperacion = ComputaOperacion(Chr(255) & Format(StripPlaceholderMarkers(Ope1), StripPlaceholderMarkers(Ope2)) & Chr(255) & Operador)
                                 End If
@@ -1052,17 +1054,17 @@ Procesar_Operandos:
                                         TxIzquierda = Left(TxIzquierda, Len(TxIzquierda) - Len(TxParentesis))
                                         TxParentesis = TxParentesis & ")"
                                         TxDerecha = Right(tx, Len(tx) - Len(TxIzquierda) - Len(TxParentesis))
-                                        If TxParentesis = "()" Then
+                                        If TxParentesis = "()" And Not TxIzquierda Like "*[A-Za-z0-9_$#]" Then
                                             TxParentesis = ""
                                             tx = TxIzquierda & TxParentesis & TxDerecha
                                             Continue Do
                                         End If
                                         If Not TxIzquierda = "" Then
-                                            If Asc(Right(TxIzquierda, 1).ToUpper) >= 65 And Asc(Right(TxIzquierda, 1).ToUpper) <= 90 _
-                                                Or Asc(Right(TxIzquierda, 1).ToUpper) = 95 Or Asc(Right(TxIzquierda, 1).ToUpper) = 36 Or Asc(Right(TxIzquierda, 1).ToUpper) = 35 Then 'A-Z, _, $, #
+                                            If Asc(Right(TxIzquierda, 1).ToUpper) >= 65 And Asc(Right(TxIzquierda, 1).ToUpper) <= 90 Or Asc(Right(TxIzquierda, 1)) >= 48 And Asc(Right(TxIzquierda, 1)) <= 57 _
+                                                Or Asc(Right(TxIzquierda, 1).ToUpper) = 95 Or Asc(Right(TxIzquierda, 1).ToUpper) = 36 Or Asc(Right(TxIzquierda, 1).ToUpper) = 35 Then 'A-Z, 0-9, _, $, #
 
                                                 Do
-                                                    If Asc(Right(TxIzquierda, 1).ToUpper) >= 65 And Asc(Right(TxIzquierda, 1).ToUpper) <= 90 _
+                                                    If Asc(Right(TxIzquierda, 1).ToUpper) >= 65 And Asc(Right(TxIzquierda, 1).ToUpper) <= 90 Or Asc(Right(TxIzquierda, 1)) >= 48 And Asc(Right(TxIzquierda, 1)) <= 57 _
                                                         Or Asc(Right(TxIzquierda, 1).ToUpper) = 95 Or Asc(Right(TxIzquierda, 1).ToUpper) = 36 Or Asc(Right(TxIzquierda, 1).ToUpper) = 35 Then
                                                         TxParentesis = Right(TxIzquierda, 1) & TxParentesis
                                                         TxIzquierda = Left(TxIzquierda, Len(TxIzquierda) - 1)

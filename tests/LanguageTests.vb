@@ -130,7 +130,7 @@ Public Class LanguageTests
         Assert.Equal("Zed", Scalar("APPDB", "select name from customers where id=101"))
         Dim lines = File.ReadAllLines(export)
         Assert.Equal("""id"",""name""", lines(0))
-        Assert.StartsWith("101" & vbTab & "Zed", lines(2))
+        Assert.Equal("101" & vbTab & "Zed", lines(2))
     End Sub
 
     <Fact>
@@ -160,6 +160,19 @@ Public Class LanguageTests
             "__WRITE __ENC_BASE64(""hi"") .. ""|"" .. __DEC_BASE64(""aGk="") .. ""|"" .. __SHA256(""abc"") .. ""|"" .. __URL_ENCODE(""año"") .. ""|"" .. __URL_DECODE(""a%20b"") .. ""|""",
             "__LET K = __DENC_TYPE2(""secret"", ""01234567890123456789"", ""012345678901234567890"")", "__WRITE __DDEN_TYPE2(K, ""01234567890123456789"", ""012345678901234567890"") .. ""|"" .. __SHA512(""abc"")"}))
         Assert.Contains("aGk=|hi|ba7816bf8f01cfea414140de5dae2223b00361a396177a9cb410ff61f20015ad|a&#241;o|a b|secret|ddaf35a193617abacc417349ae20413112e6fa4e89a97ea20a9eeee64b55d39a2192992a274fc1a836ba3c23a3feebbd454d4423643ce80e2a9ac94fa54ca49f", output)
+    End Sub
+
+    <Fact>
+    Public Sub FunctionCallsAfterAnOperator()
+        Dim output = RunPage("lang_fn_after", String.Join(vbCrLf, {
+            "__LET PX = ""p:""", "__LET V = 1234.5", "__LET T0 = __TIMER()", "__LET E = T0 - __TIMER()", "__LET R = 1 + __RND()",
+            "__WRITE PX .. __SHA256(""abc"") .. ""|""", "__WRITE PX .. __ENC_BASE64(""hi"") .. ""|""", "__WRITE PX .. __DATE() .. ""|""",
+            "__WRITE __FORMAT(V, ""#,##0.00"") .. ""!|""", "__WRITE ""e="" .. E .. ""|r="" .. R .. ""|"""}))
+        Assert.Contains("p:ba7816bf8f01cfea414140de5dae2223b00361a396177a9cb410ff61f20015ad|p:aGk=|p:" & Format(Date.Today, "short date") & "|1,234.50!|", output)
+        Dim e = Val(Text.RegularExpressions.Regex.Match(output, "e=([^|]*)\|").Groups(1).Value), r = Val(Text.RegularExpressions.Regex.Match(output, "r=([^|]*)\|").Groups(1).Value)
+        Assert.InRange(e, -1, 0)
+        Assert.InRange(r, 1, 2)
+        Assert.NotEqual(1, r)
     End Sub
 
     <Fact>
