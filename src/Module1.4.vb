@@ -125,12 +125,13 @@ Partial Friend Module Module1
                 End If
             Loop Until iVariableSize = 0
 
-            ' A multipart body (a form with files) goes to its own parser; any other body goes
-            ' through the plain parser, which splits a body containing CRLF by lines.
+            ' A multipart body (a form with files) goes to its own parser; any other body is the
+            ' page's UTF-8 text and goes through the plain parser, which splits a body containing
+            ' CRLF by lines.
             If InStr(CGI_ContentType, "multipart/form-data", CompareMethod.Text) <> 0 Then
                 StorePairs_MultiFormData(sMsg)
             Else
-                StorePairs(sMsg)
+                StorePairs(Encoding.UTF8.GetString(Encoding.GetEncoding(1252).GetBytes(sMsg)))
             End If
 
         End If

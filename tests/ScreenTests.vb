@@ -86,12 +86,29 @@ Public Class ScreenTests
     <Fact>
     Public Sub UpdateSavesChangesAndKeepsUntouchedDate()
         Dim shown = Field(Post("SetiCom=1", "CSeti_CmptoSearch=id", "CSeti_TexttoSearch=2"), "birthdate")
-        Dim html = Post("SetiCom=5", "Cmp_id=2", "Cmp_name=Bob Stoner", "Cmp_city=Quito", "Cmp_category=Gold", "Cmp_branch=Lima", "Cmp_referrer=",
+        Dim html = Post("SetiCom=5", "Cmp_id=2", "Cmp_name=José Ñúñez", "Cmp_city=Quito", "Cmp_category=Gold", "Cmp_branch=Lima", "Cmp_referrer=",
                         "Cmp_partner=", "Cmp_birthdate=" & shown, "Cmp_notes=changed")
         Assert.Contains(">Record Updated Successfully !", html)
-        Assert.Equal("Bob Stoner", Scalar("APPDB", "select name from customers where id=2"))
+        Assert.Equal("José Ñúñez", Scalar("APPDB", "select name from customers where id=2"))
         Assert.Equal("Gold", Scalar("APPDB", "select category from customers where id=2"))
         Assert.Equal(New Date(1985, 11, 23), CDate(Scalar("APPDB", "select birthdate from customers where id=2")))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyDateSavesAndOpensEmpty()
+        Sql("APPDB", "update customers set birthdate=null where id=2")
+        For Each name In {"Bob Empty", "Bob Again"}
+            Dim shown = Field(Post("SetiCom=1", "CSeti_CmptoSearch=id", "CSeti_TexttoSearch=2"), "birthdate")
+            Assert.Equal("", shown)
+            Assert.Contains(">Record Updated Successfully !", Post("SetiCom=5", "Cmp_id=2", "Cmp_name=" & name, "Cmp_city=Quito", "Cmp_category=Gold", "Cmp_branch=Lima",
+                                                                   "Cmp_referrer=", "Cmp_partner=", "Cmp_birthdate=" & shown, "Cmp_notes="))
+            Assert.Equal(name, Scalar("APPDB", "select name from customers where id=2"))
+        Next
+        Dim temp = Text.RegularExpressions.Regex.Match(Post("SetiCom=3"), "name='Cmp_Id' value='(-\d+)'").Groups(1).Value
+        Post("SetiCom=5", "NewRecord=T", "Cmp_Id=" & temp, "Cmp_id=" & temp, "Cmp_name=Dateless", "Cmp_city=Lima", "Cmp_category=Gold",
+             "Cmp_branch=Lima", "Cmp_referrer=", "Cmp_partner=", "Cmp_birthdate=", "Cmp_notes=")
+        Dim id = Scalar("APPDB", "select id from customers where name='Dateless' and id > 0")
+        Assert.Equal("", Field(Post("SetiCom=1", "CSeti_CmptoSearch=id", "CSeti_TexttoSearch=" & id), "birthdate"))
     End Sub
 
     <Fact>
