@@ -1060,12 +1060,10 @@ Procesar_Operandos:
                                             Continue Do
                                         End If
                                         If Not TxIzquierda = "" Then
-                                            If Asc(Right(TxIzquierda, 1).ToUpper) >= 65 And Asc(Right(TxIzquierda, 1).ToUpper) <= 90 Or Asc(Right(TxIzquierda, 1)) >= 48 And Asc(Right(TxIzquierda, 1)) <= 57 _
-                                                Or Asc(Right(TxIzquierda, 1).ToUpper) = 95 Or Asc(Right(TxIzquierda, 1).ToUpper) = 36 Or Asc(Right(TxIzquierda, 1).ToUpper) = 35 Then 'A-Z, 0-9, _, $, #
+                                            If TxIzquierda Like "*[A-Za-z0-9_$#]" Then 'A-Z, 0-9, _, $, #
 
                                                 Do
-                                                    If Asc(Right(TxIzquierda, 1).ToUpper) >= 65 And Asc(Right(TxIzquierda, 1).ToUpper) <= 90 Or Asc(Right(TxIzquierda, 1)) >= 48 And Asc(Right(TxIzquierda, 1)) <= 57 _
-                                                        Or Asc(Right(TxIzquierda, 1).ToUpper) = 95 Or Asc(Right(TxIzquierda, 1).ToUpper) = 36 Or Asc(Right(TxIzquierda, 1).ToUpper) = 35 Then
+                                                    If TxIzquierda Like "*[A-Za-z0-9_$#]" Then
                                                         TxParentesis = Right(TxIzquierda, 1) & TxParentesis
                                                         TxIzquierda = Left(TxIzquierda, Len(TxIzquierda) - 1)
                                                     Else
