@@ -1162,59 +1162,10 @@ Cadena:
                         GoTo Operador_Encontrado
                     End If
 
-                    n = InStr(tx, "+")
-                    If n Then
-                        Operador_N = 1
-                        Operador = "+"
-                        GoTo Operador_Encontrado
-                    End If
-
-                    n = InStr(tx, "..")
-                    If n Then
-                        Operador_N = 1.1
-                        Operador = ".." 'CONCATENAR
-                        GoTo Operador_Encontrado
-                    End If
-
-                    n = InStr(tx, "-")
-                    If n Then
-                        Operador_N = 2
-                        Operador = "-"
-                        GoTo Operador_Encontrado
-                    End If
-
-                    n = InStr(tx, "/")
-                    If n Then
-                        Operador_N = 3
-                        Operador = "/"
-                        GoTo Operador_Encontrado
-                    End If
-
-                    n = InStr(tx, "*")
-                    If n Then
-                        Operador_N = 4
-                        Operador = "*"
-                        GoTo Operador_Encontrado
-                    End If
-
-                    n = InStr(tx, "^")
-                    If n Then
-                        Operador_N = 5
-                        Operador = "^"
-                        GoTo Operador_Encontrado
-                    End If
-
                     If n = 0 Then n = InStr(tx, "~=") '¿!=?
                     If n Then
                         Operador_N = 15
                         Operador = "~="
-                        GoTo Operador_Encontrado
-                    End If
-
-                    n = InStr(tx, "~")
-                    If n Then
-                        Operador_N = 6
-                        Operador = "~"
                         GoTo Operador_Encontrado
                     End If
 
@@ -1250,6 +1201,55 @@ Cadena:
                     If n Then
                         Operador_N = 11
                         Operador = "<"
+                        GoTo Operador_Encontrado
+                    End If
+
+                    n = InStr(tx, "+")
+                    If n Then
+                        Operador_N = 1
+                        Operador = "+"
+                        GoTo Operador_Encontrado
+                    End If
+
+                    n = InStr(tx, "..")
+                    If n Then
+                        Operador_N = 1.1
+                        Operador = ".." 'CONCATENAR
+                        GoTo Operador_Encontrado
+                    End If
+
+                    n = InStrRev(tx, "-")
+                    If n Then
+                        Operador_N = 2
+                        Operador = "-"
+                        GoTo Operador_Encontrado
+                    End If
+
+                    n = InStrRev(tx, "/")
+                    If n Then
+                        Operador_N = 3
+                        Operador = "/"
+                        GoTo Operador_Encontrado
+                    End If
+
+                    n = InStr(tx, "*")
+                    If n Then
+                        Operador_N = 4
+                        Operador = "*"
+                        GoTo Operador_Encontrado
+                    End If
+
+                    n = InStr(tx, "^")
+                    If n Then
+                        Operador_N = 5
+                        Operador = "^"
+                        GoTo Operador_Encontrado
+                    End If
+
+                    n = InStr(tx, "~")
+                    If n Then
+                        Operador_N = 6
+                        Operador = "~"
                         GoTo Operador_Encontrado
                     End If
 

@@ -75,26 +75,30 @@ Partial Module Module1
         Loop Until InStr(Dato, " >") = 0
 
         Do
-            Dato = Replace(Dato, "/ scr", "/scr")
-        Loop Until InStr(Dato, "/ scr") = 0
+            Dato = Replace(Dato, "/ scr", "/scr", 1, -1, CompareMethod.Text)
+        Loop Until InStr(1, Dato, "/ scr", CompareMethod.Text) = 0
 
-        X = InStr(1, Dato, "<scr")
+        X = InStr(1, Dato, "<scr", CompareMethod.Text)
         If X <> 0 Then V = ""
 
-        X = InStr(1, Dato, "/scr")
+        X = InStr(1, Dato, "/scr", CompareMethod.Text)
         If X <> 0 Then V = ""
 
         CleanValue = V
     End Function
 
     Public Function CleanQuery(ByVal Query As String) As String
+        Dim Before As String
 
-        Query = Replace(Query, "--", "")
-        Query = Replace(Query, "0x", "", 1, -1, CompareMethod.Text)
-        Query = Replace(Query, "/*", "")
+        Do
+            Before = Query
+            Query = Replace(Query, "--", "")
+            Query = Replace(Query, "0x", "", 1, -1, CompareMethod.Text)
+            Query = Replace(Query, "/*", "")
 
-        Query = Replace(Query, "*/", "")
-        Query = Replace(Query, "CHAR(", "", 1, -1, CompareMethod.Text)
+            Query = Replace(Query, "*/", "")
+            Query = Replace(Query, "CHAR(", "", 1, -1, CompareMethod.Text)
+        Loop Until Query = Before
 
         CleanQuery = Query
     End Function

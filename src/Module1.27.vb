@@ -276,7 +276,7 @@ t:
                     strsStr = strsStr & Mid(tx, i, 1)
                 End If
 
-                If i = Len(tx) Then Exit While
+                If i >= Len(tx) Then Exit While
             End While
 
 
@@ -293,28 +293,18 @@ t:
         End If
 
 
-        ' A comma that reaches a ")" before any "(" belongs to a nested call. The search resumes
-        ' from that ")". With "f(a,b),c", the comma at 4 is skipped, the one at 7 is used, and the
+        ' A comma with more "(" than ")" before it belongs to a nested call. The search resumes
+        ' after it. With "f(a,b),c", the comma at 4 is skipped, the one at 7 is used, and the
         ' result is p1 "f(a,b)" and p2 "c".
         lc = 1
         Do
             j = -1
             co = InStr(lc, tx, ",", vbTextCompare)
 
-            For i = co + 1 To Len(tx)
-                Select Case Mid(tx, i, 1)
-                    Case ")"
-                        j = 0
-                        lc = i
-                        Exit For
-
-                    Case "("
-                        Exit For
-                End Select
-
-
-                If j = 0 Or i >= Len(tx) Then Exit For
-            Next
+            If co <> 0 And CountCharacter(Left(tx, co), "("c) > CountCharacter(Left(tx, co), ")"c) Then
+                j = 0
+                lc = co + 1
+            End If
 
         Loop While j = 0
 
@@ -399,7 +389,7 @@ t:
                     strsStr = strsStr & Mid(tx, i, 1)
                 End If
 
-                If i = Len(tx) Then Exit While
+                If i >= Len(tx) Then Exit While
             End While
 
 
@@ -496,7 +486,7 @@ t:
                     strsStr = strsStr & Mid(tx, i, 1)
                 End If
 
-                If i = Len(tx) Then Exit While
+                If i >= Len(tx) Then Exit While
             End While
 
 
@@ -597,7 +587,7 @@ t:
                     strsStr = strsStr & Mid(tx, i, 1)
                 End If
 
-                If i = Len(tx) Then Exit While
+                If i >= Len(tx) Then Exit While
             End While
 
 

@@ -87,12 +87,14 @@ Partial Friend Module Module1
             Do
                 If iVariableSize <= iBufferSize Then ' if we are close to the end of the file
                     ' In VB this array has iVariableSize+1 elements, but only iVariableSize bytes
-                    ' are requested. The loop ends after this read whatever count it returns.
+                    ' are requested. A short read leaves the rest for the next pass.
                     Dim bBuffer(iVariableSize) As Byte      ' resize buffer to read the remainig data
                     iRead = fsStdin.Read( _
                     bBuffer, _
                     0, _
                     iVariableSize)
+
+                    If iRead <= 0 Then Exit Do ' end of input before the announced length
 
                     ' Bytes are turned into text one character each, with the ANSI code page 1252 of
                     ' the Windows host, so that Asc() gives the bytes back (__SAVEBINARY).
@@ -101,7 +103,7 @@ Partial Friend Module Module1
 
                     charData = Nothing
 
-                    iVariableSize = 0 ' set remaingin data to zero now to finish the loop
+                    iVariableSize = iVariableSize - iRead
                     bBuffer = Nothing
                 Else
                     ' length bigger the buffer
@@ -398,16 +400,16 @@ Partial Friend Module Module1
         ' An empty or Nothing input is returned unchanged.
         If sEncoded = "" Then
         Else
+            Dim j As Integer
             Do
-                Dim j As Long
-                j = InStr(sEncoded, "%")
+                j = InStr(j + 1, sEncoded, "%")
                 If j = 0 Then Exit Do
                 Dim sChar As String
                 sChar = Mid$(sEncoded, j + 1, 2)
-                ' Replaces every copy of this escape at once. Chr maps each %XX to one character,
-                ' so a multi-byte sequence becomes several characters.
-                sEncoded = Replace(sEncoded, "%" & sChar, Chr("&H" & sChar))
-            Loop While InStr(sEncoded, "%") <> 0
+                ' Decodes escapes left to right, so a "%" that one produces is not read again. Chr
+                ' maps each %XX to one character, so a multi-byte sequence becomes several characters.
+                sEncoded = Left(sEncoded, j - 1) & Chr("&H" & sChar) & Mid(sEncoded, j + 3)
+            Loop
         End If
 
         UrlDecode = sEncoded
@@ -485,7 +487,7 @@ Partial Friend Module Module1
 
 
         ' Any runtime error from here on skips only the failing statement and parsing goes on. A
-        ' bad %XX escape or bad Base64 text therefore leaves that field at its earlier value
+        ' bad %XX escape therefore leaves that field empty, and bad Base64 text leaves it as sent,
         ' instead of stopping.
         On Error GoTo L0
         ' On the first call tPair has no bounds, so UBound fails, the error is skipped and lbnd
@@ -530,6 +532,7 @@ Partial Friend Module Module1
         l = 1
 
         For i = lbnd + 1 To UBound(tPair)
+            namex2 = ""
 
             EqualDelimLoc = InStr(sData, "=")
             ItemDelimLoc = InStr(sData, ItemDelimeter)

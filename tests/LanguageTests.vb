@@ -14,12 +14,20 @@ Public Class LanguageTests
     End Sub
 
     <Fact>
+    Public Sub PostedFieldWithABadEscapeKeepsNoOtherValue()
+        Dim output = RunPage("lang_post", "__WRITE ""["" .. A .. ""|"" .. B .. ""]""", body:="a=1" & vbCrLf & "b=x%zz" & vbCrLf)
+        Assert.Contains("[1|]", output)
+    End Sub
+
+    <Fact>
     Public Sub VariablesAndExpressions()
         Dim output = RunPage("lang_vars", "__LET A = 5" & vbCrLf & "__LET B = A * 2 + 1" & vbCrLf & "__ S = ""ab"" .. ""cd""" & vbCrLf &
                              "__LET ARR[2] = ""second""" & vbCrLf & "__LET I = 2" & vbCrLf & "__WRITE B .. ""|"" .. S .. ""|"" .. ARR[I] .. ""|""" & vbCrLf &
                              "__IF (A > 3) && (B == 11) __THEN" & vbCrLf & "__WRITE ""both""" & vbCrLf & "__END_IF" & vbCrLf &
-                             "__IF (A < 3) || (B != 11) __THEN" & vbCrLf & "__WRITE ""or""" & vbCrLf & "__ELSE" & vbCrLf & "__WRITE ""else""" & vbCrLf & "__END_IF")
+                             "__IF (A < 3) || (B != 11) __THEN" & vbCrLf & "__WRITE ""or""" & vbCrLf & "__ELSE" & vbCrLf & "__WRITE ""else""" & vbCrLf & "__END_IF" & vbCrLf &
+                             "__LET C = A * 2 > 11" & vbCrLf & "__WRITE C .. ""|"" .. (10 - 3 - 2) .. ""|"" .. (12 / 3 / 2) .. ""|"" .. __INSTR(__REPLACE(""xay"", ""a"", __LCASE(""B"")), ""b"") .. ""|""")
         Assert.Contains("11|abcd|second|", output)
+        Assert.Contains("False|5|2|2|", output)
         Assert.Contains("both", output)
         Assert.Contains("else", output)
     End Sub
@@ -157,9 +165,9 @@ Public Class LanguageTests
     <Fact>
     Public Sub EncodingsAndHashes()
         Dim output = RunPage("lang_fn_enc", String.Join(vbCrLf, {
-            "__WRITE __ENC_BASE64(""hi"") .. ""|"" .. __DEC_BASE64(""aGk="") .. ""|"" .. __SHA256(""abc"") .. ""|"" .. __URL_ENCODE(""año"") .. ""|"" .. __URL_DECODE(""a%20b"") .. ""|""",
+            "__WRITE __ENC_BASE64(""hi"") .. ""|"" .. __DEC_BASE64(""aGk="") .. ""|"" .. __SHA256(""abc"") .. ""|"" .. __URL_ENCODE(""año"") .. ""|"" .. __URL_DECODE(""a%20b"") .. __URL_DECODE(""%2541"") .. ""|""",
             "__LET K = __DENC_TYPE2(""secret"", ""01234567890123456789"", ""012345678901234567890"")", "__WRITE __DDEN_TYPE2(K, ""01234567890123456789"", ""012345678901234567890"") .. ""|"" .. __SHA512(""abc"")"}))
-        Assert.Contains("aGk=|hi|ba7816bf8f01cfea414140de5dae2223b00361a396177a9cb410ff61f20015ad|a&#241;o|a b|secret|ddaf35a193617abacc417349ae20413112e6fa4e89a97ea20a9eeee64b55d39a2192992a274fc1a836ba3c23a3feebbd454d4423643ce80e2a9ac94fa54ca49f", output)
+        Assert.Contains("aGk=|hi|ba7816bf8f01cfea414140de5dae2223b00361a396177a9cb410ff61f20015ad|a&#241;o|a b%41|secret|ddaf35a193617abacc417349ae20413112e6fa4e89a97ea20a9eeee64b55d39a2192992a274fc1a836ba3c23a3feebbd454d4423643ce80e2a9ac94fa54ca49f", output)
     End Sub
 
     <Fact>
@@ -178,9 +186,9 @@ Public Class LanguageTests
     <Fact>
     Public Sub ChecksResultSearchAndShell()
         Dim output = RunPage("lang_fn_chk", String.Join(vbCrLf, {"marker",
-            "__WRITE __ISBADEMAILFORMAT(""x@y.com"") .. ""|"" .. __ISBADEMAILFORMAT(""bad"") .. ""|"" .. __CHECK_INVALID_HTML(""<script>"") .. ""|"" .. __CLEANVALUE(""<b>ok"") .. __CLEANVALUE(""< script >"") .. ""|"" .. __CLEANQUERY(""a--b/*c*/"") .. ""|""",
+            "__WRITE __ISBADEMAILFORMAT(""x@y.com"") .. ""|"" .. __ISBADEMAILFORMAT(""bad"") .. ""|"" .. __CHECK_INVALID_HTML(""<script>"") .. ""|"" .. __CLEANVALUE(""<b>ok"") .. __CLEANVALUE(""< script >"") .. __CLEANVALUE(""<SCRIPT>x"") .. ""|"" .. __CLEANQUERY(""a--b/*c*/"") .. __CLEANQUERY(""-/**/-d"") .. ""|""",
             "__WRITE __INSTRRESULT(""marker"") .. ""|""", "__WRITE __SHELL(""echo"", ""hi there"")", "__WRITE ""{"" .. __HTMLRESULT() .. ""}"""}))
-        Assert.Contains("F|T|-1|<b>ok|abc|1|", output)
+        Assert.Contains("F|T|-1|<b>ok|abcd|1|", output)
         Assert.Contains("hi there", output)
         Assert.Contains("{marker" & vbCrLf, output)
     End Sub
