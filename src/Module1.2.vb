@@ -92,9 +92,9 @@ Partial Module Module1
 
             Try
                 Dim rdr1 As Odbc.OdbcDataReader = SqlCommanddb.ExecuteReader()
-                ' The first Read happens before the loop. Its result is not checked, because an
-                ' empty result is detected at column 0 inside the loop.
-                rdr1.Read()
+                ' The first Read happens before the loop. An empty result is detected at column 0
+                ' inside the loop; RowRead tells a value that fails on a real row from the end.
+                Dim RowRead As Boolean = rdr1.Read()
                 dummyvalue = ""
                 ColumnName = ""
                 ERROr_exit = 0
@@ -141,6 +141,7 @@ Partial Module Module1
                                 ' A throw at column 0 means Read has moved past the last row, so
                                 ' GetValue fails there. This is the only normal way the row loop
                                 ' ends.
+                                If RowRead And Fields_Count < rdr1.FieldCount Then Throw
                                 If Fields_Count = 0 Then ERROr_exit = -1
                                 EndLoop = -1
                             Finally
@@ -164,15 +165,17 @@ Partial Module Module1
                         Rec_Structure = Rec_Structure & vbCrLf
                         Record_Count = Record_Count + 1
                     Catch xError2 As Exception
-                        ' Any unexpected failure while handling a row stops the whole row loop.
+                        ' Any unexpected failure while handling a row stops the whole row loop and is
+                        ' reported as the query's error.
                         ERROr_exit = -1
+                        Throw
                     Finally
                         If ERROr_exit = 0 Then
                             TotalRecords = TotalRecords + 1
                         End If
                     End Try
 
-                    rdr1.Read()
+                    RowRead = rdr1.Read()
                 Loop Until ERROr_exit <> 0
                 rdr1.Close()
                 SqlCommanddb.Dispose()
@@ -189,8 +192,8 @@ Partial Module Module1
 
             SqlConnectiondb.Close()
             ' After any successful reader, the end-of-rows pass leaves at least a line break here.
-            ' The text stays empty when the open or the query failed, and then no file is written.
-            If Rec_Structure <> "" Then
+            ' No file is written when the open, the query or a row failed.
+            If Rec_Structure <> "" And Not WarningError Then
                 SavetoDisk(FullPathFileName, Rec_Structure)
 
             End If
@@ -286,7 +289,7 @@ Partial Module Module1
 
             Try
                 Dim rdr1 As SqlClient.SqlDataReader = SqlCommanddb.ExecuteReader()
-                rdr1.Read()
+                Dim RowRead As Boolean = rdr1.Read()
                 dummyvalue = ""
                 ColumnName = ""
                 ERROr_exit = 0
@@ -303,6 +306,7 @@ Partial Module Module1
                                 dummyvalue = rdr1.GetValue(IntColumn).ToString()
 
                             Catch xError As Exception
+                                If RowRead And IntColumn < rdr1.FieldCount Then Throw
                                 If IntColumn = 0 Then ERROr_exit = -1
                                 EndLoop = -1
                             Finally
@@ -321,13 +325,14 @@ Partial Module Module1
                         Loop
                     Catch xError2 As Exception
                         ERROr_exit = -1
+                        Throw
                     Finally
                         If ERROr_exit = 0 Then
                             TotalRecords = TotalRecords + 1
                         End If
                     End Try
 
-                    rdr1.Read()
+                    RowRead = rdr1.Read()
                 Loop Until ERROr_exit <> 0
 
                 'Obtenemos la estructura de los datos
@@ -451,7 +456,7 @@ Partial Module Module1
 
             Try
                 Dim rdr1 As Odbc.OdbcDataReader = SqlCommanddb.ExecuteReader()
-                rdr1.Read()
+                Dim RowRead As Boolean = rdr1.Read()
                 dummyvalue = ""
                 ColumnName = ""
                 ERROr_exit = 0
@@ -469,6 +474,7 @@ Partial Module Module1
                                 dummyvalue = rdr1.GetValue(IntColumn).ToString()
 
                             Catch xError As Exception
+                                If RowRead And IntColumn < rdr1.FieldCount Then Throw
                                 If IntColumn = 0 Then ERROr_exit = -1
                                 EndLoop = -1
                             Finally
@@ -484,13 +490,14 @@ Partial Module Module1
                         Loop
                     Catch xError2 As Exception
                         ERROr_exit = -1
+                        Throw
                     Finally
                         If ERROr_exit = 0 Then
                             TotalRecords = TotalRecords + 1
                         End If
                     End Try
 
-                    rdr1.Read()
+                    RowRead = rdr1.Read()
                 Loop Until ERROr_exit <> 0
 
                 'Obtenemos la estructura de los datos

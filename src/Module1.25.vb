@@ -12,8 +12,8 @@ Partial Module Module1
         If nn > 54 Then
             nn = 54
         End If
-        If nn < 1 Then
-            nn = 1
+        If nn < 2 Then
+            nn = 2
         End If
 
         Cn = ""
@@ -451,7 +451,7 @@ Partial Module Module1
                     aa = Email.AddFileAttachment(Fic)
                     If Email.LastMethodSuccess <> 1 Then
                         Debug.Print(Email.LastErrorText)
-                        Exit Sub
+                        Throw New Exception(Email.LastErrorText)
                     End If
                 Loop Until strAttachments = ""
             End If
@@ -481,6 +481,8 @@ Partial Module Module1
                             s2 = Trim(Left(s2, xAtt - 1))
                             success = Email.AddTo(ss, s2)
                         End If
+                    Else
+                        success = Email.AddTo("", s2)
                     End If
 
                 Loop Until Personas = ""
@@ -508,6 +510,8 @@ Partial Module Module1
                             s2 = Trim(Left(s2, xAtt - 1))
                             success = Email.AddCC(ss, s2)
                         End If
+                    Else
+                        success = Email.AddCC("", s2)
                     End If
                 Loop Until Personas = ""
             End If
@@ -534,6 +538,8 @@ Partial Module Module1
                             s2 = Trim(Left(s2, xAtt - 1))
                             success = Email.AddBcc(ss, s2)
                         End If
+                    Else
+                        success = Email.AddBcc("", s2)
                     End If
                 Loop Until Personas = ""
             End If
@@ -541,7 +547,7 @@ Partial Module Module1
             success = MailMan.SendEmail(Email)
             If Not success = 1 Then
                 Debug.Print(MailMan.LastErrorText)
-                Exit Sub
+                Throw New Exception(MailMan.LastErrorText)
             End If
 
             success = MailMan.CloseSmtpConnection()

@@ -56,6 +56,8 @@ Partial Module Module1
         ' Is < 20 receives 16 to 19 only.
         Select Case Int(Convert.ToDouble(value))
 
+            Case Is < 0
+                snum = "Menos " + GetMyNumberToWords(CStr(-CDbl(value)))
             Case 0
                 snum = "Cero"
             Case 1
@@ -110,7 +112,7 @@ Partial Module Module1
                 snum = "Noventa"
             Case Is < 100
                 ' Tens and units are joined with " y ", so 45 gives "Cuarenta y Cinco".
-                snum = GetMyNumberToWords(CStr(Int(CLng(value) \ 10) * 10)) + " y " + GetMyNumberToWords(CStr(CDbl(value) Mod 10))
+                snum = GetMyNumberToWords(CStr(Int(Int(CDbl(value)) \ 10) * 10)) + " y " + GetMyNumberToWords(CStr(CDbl(value) Mod 10))
             Case 100
                 snum = "Cien"
             Case Is < 200
@@ -118,7 +120,7 @@ Partial Module Module1
             Case 200, 300, 400, 600, 800
                 ' The hundreds word is joined to the digit word with no space, so 200 gives
                 ' "DosCientos".
-                snum = GetMyNumberToWords(CStr(Int(CLng(value) \ 100))) + "Cientos"
+                snum = GetMyNumberToWords(CStr(Int(Int(CDbl(value)) \ 100))) + "Cientos"
             Case 500
                 snum = "Quinientos"
             Case 700
@@ -126,7 +128,7 @@ Partial Module Module1
             Case 900
                 snum = "Novecientos"
             Case Is < 1000
-                snum = GetMyNumberToWords(CStr(Int(CLng(value) \ 100) * 100)) + " " + GetMyNumberToWords(CStr(CDbl(value) Mod 100))
+                snum = GetMyNumberToWords(CStr(Int(Int(CDbl(value)) \ 100) * 100)) + " " + GetMyNumberToWords(CStr(CDbl(value) Mod 100))
             Case 1000
                 snum = "Mil"
             Case Is < 2000
@@ -134,7 +136,7 @@ Partial Module Module1
                 ' gives "Mil Quinientos".
                 snum = "Mil " + GetMyNumberToWords(CStr(CDbl(value) Mod 1000))
             Case Is < 1000000
-                snum = GetMyNumberToWords(CStr(Int(CLng(value) \ 1000))) + " Mil"
+                snum = GetMyNumberToWords(CStr(Int(Int(CDbl(value)) \ 1000))) + " Mil"
                 ' The remainder is added only when it is nonzero, because 0 would otherwise append
                 ' "Cero". 5000 gives "Cinco Mil", and 5045 gives "Cinco Mil Cuarenta y Cinco".
                 If (CDbl(value) Mod 1000) <> 0 Then snum = snum + " " + GetMyNumberToWords(CStr(CDbl(value) Mod 1000))

@@ -394,7 +394,7 @@ Partial Module Module1
                     If WarningError Then
                         ctSend("XX_CREATEFILE_CONCATENATE:" & WarningErrorMessage & "=[" & HDConfig & DirConfig & "\" & FileName & "]")
                     Else
-                        ctSend("OK_CREATEFILE_CONCATENATE=[" & HDConfig & DirConfig & "\" & FileName & "] Len(FileCode)=" & Tmp_Code.Length)
+                        ctSend("OK_CREATEFILE_CONCATENATE=[" & HDConfig & DirConfig & "\" & FileName & "] Len(FileCode)=" & FileSize(FileName_Aux))
                     End If
                 Case Else
                     If Right(Program, 2) = "/-" Then

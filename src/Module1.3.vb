@@ -81,7 +81,7 @@ Partial Module Module1
                 Dim XCommand As SqlCommand = New SqlCommand(QuerytoRetrieve, XConnection)
                 Try
                     Myreaderxsql = XCommand.ExecuteReader()
-                    Myreaderxsql.Read()
+                    Dim RowRead As Boolean = Myreaderxsql.Read()
                     Dim Valuefield As String = ""
                     Dim Namefield As String = ""
                     Dim Idx1 As Integer = 0
@@ -98,6 +98,7 @@ Partial Module Module1
                                     Namefield = Myreaderxsql.GetName(IdxField).ToString()
                                     Valuefield = Myreaderxsql.GetValue(IdxField).ToString() 'alcuni campi si trovano in alcune provincie come di tipo numerico, invece chiede che abbiano un nome di colonna altrimente salta la chiamata GetString
                                 Catch
+                                    If RowRead And IdxField < Myreaderxsql.FieldCount Then Throw
                                     If IdxField = 0 Then
                                         Idx1 = -1
                                     End If
@@ -113,12 +114,13 @@ Partial Module Module1
                             Loop Until VidxErr = -1
                         Catch
                             Idx1 = -1
+                            Throw
                         Finally
                             If Not (Idx1 <> 0) Then
                                 IdxList += 1
                             End If
                         End Try
-                        Myreaderxsql.Read()                               'passo al record successivo
+                        RowRead = Myreaderxsql.Read()                               'passo al record successivo
                     Loop Until Idx1 <> 0
                     Dim tbl As DataTable = Myreaderxsql.GetSchemaTable() 'tabella proveniente db, non legata ad Expert_data
                     IdxField = 0
@@ -208,7 +210,7 @@ Partial Module Module1
             Dim XCommand As OdbcCommand = New OdbcCommand(QuerytoRetrieve, XConnection)
             Try
                 Myreaderxodbc = XCommand.ExecuteReader()
-                Myreaderxodbc.Read()
+                Dim RowRead As Boolean = Myreaderxodbc.Read()
                 Dim Valuefield As String = ""
                 Dim Namefield As String = ""
                 Dim Idx1 As Integer = 0
@@ -225,6 +227,7 @@ Partial Module Module1
                                 Namefield = Myreaderxodbc.GetName(IdxField).ToString()
                                 Valuefield = Myreaderxodbc.GetValue(IdxField).ToString() 'alcuni campi si trovano in alcune provincie come di tipo numerico, invece chiede che abbiano un nome di colonna altrimente salta la chiamata GetString
                             Catch
+                                If RowRead And IdxField < Myreaderxodbc.FieldCount Then Throw
                                 If IdxField = 0 Then
                                     Idx1 = -1
                                 End If
@@ -240,12 +243,13 @@ Partial Module Module1
                         Loop Until VidxErr = -1
                     Catch
                         Idx1 = -1
+                        Throw
                     Finally
                         If Not (Idx1 <> 0) Then
                             IdxList += 1
                         End If
                     End Try
-                    Myreaderxodbc.Read()                               'passo al record successivo
+                    RowRead = Myreaderxodbc.Read()                               'passo al record successivo
                 Loop Until Idx1 <> 0
                 Dim tbl As DataTable = Myreaderxodbc.GetSchemaTable() 'tabella proveniente db, non legata ad Expert_data
                 IdxField = 0
@@ -343,7 +347,7 @@ Partial Module Module1
                 Dim XCommand As SqlCommand = New SqlCommand(QuerytoRetrieve, XConnection)
                 Try
                     Myreaderxsql = XCommand.ExecuteReader()
-                    Myreaderxsql.Read()
+                    Dim RowRead As Boolean = Myreaderxsql.Read()
                     Dim Valuefield As String = ""
                     Dim Namefield As String = ""
                     Dim Idx1 As Integer = 0
@@ -360,6 +364,7 @@ Partial Module Module1
                                     Namefield = Myreaderxsql.GetName(IdxField).ToString()
                                     Valuefield = Myreaderxsql.GetValue(IdxField).ToString() 'alcuni campi si trovano in alcune provincie come di tipo numerico, invece chiede che abbiano un nome di colonna altrimente salta la chiamata GetString
                                 Catch
+                                    If RowRead And IdxField < Myreaderxsql.FieldCount Then Throw
                                     If IdxField = 0 Then
                                         Idx1 = -1
                                     End If
@@ -375,12 +380,13 @@ Partial Module Module1
                             Loop Until VidxErr = -1
                         Catch
                             Idx1 = -1
+                            Throw
                         Finally
                             If Not (Idx1 <> 0) Then
                                 IdxList += 1
                             End If
                         End Try
-                        Myreaderxsql.Read()                               'passo al record successivo
+                        RowRead = Myreaderxsql.Read()                               'passo al record successivo
                     Loop Until Idx1 <> 0
                     Dim tbl As DataTable = Myreaderxsql.GetSchemaTable() 'tabella proveniente db, non legata ad Expert_data
                     IdxField = 0
@@ -471,7 +477,7 @@ Partial Module Module1
             Dim XCommand As OdbcCommand = New OdbcCommand(QuerytoRetrieve, XConnection)
             Try
                 Myreaderxodbc = XCommand.ExecuteReader()
-                Myreaderxodbc.Read()
+                Dim RowRead As Boolean = Myreaderxodbc.Read()
                 Dim Valuefield As String = ""
                 Dim Namefield As String = ""
                 Dim Idx1 As Integer = 0
@@ -488,6 +494,7 @@ Partial Module Module1
                                 Namefield = Myreaderxodbc.GetName(IdxField).ToString()
                                 Valuefield = Myreaderxodbc.GetValue(IdxField).ToString() 'alcuni campi si trovano in alcune provincie come di tipo numerico, invece chiede che abbiano un nome di colonna altrimente salta la chiamata GetString
                             Catch
+                                If RowRead And IdxField < Myreaderxodbc.FieldCount Then Throw
                                 If IdxField = 0 Then
                                     Idx1 = -1
                                 End If
@@ -503,12 +510,13 @@ Partial Module Module1
                         Loop Until VidxErr = -1
                     Catch
                         Idx1 = -1
+                        Throw
                     Finally
                         If Not (Idx1 <> 0) Then
                             IdxList += 1
                         End If
                     End Try
-                    Myreaderxodbc.Read()                               'passo al record successivo
+                    RowRead = Myreaderxodbc.Read()                               'passo al record successivo
                 Loop Until Idx1 <> 0
                 Dim tbl As DataTable = Myreaderxodbc.GetSchemaTable() 'tabella proveniente db, non legata ad Expert_data
                 IdxField = 0

@@ -281,10 +281,10 @@ Partial Module Module1
     Public Function Dencrypt_from_URL_manual(txt As String) As String
 
         Dim Result As String = ""
-        Do
+        Do While txt <> ""
             Result = Result & Chr(Convert.ToInt32(Left(txt, 2), 16))
-            txt = Right(txt, Len(txt) - 2)
-        Loop While txt <> ""
+            txt = Mid(txt, 3)
+        Loop
         Return Result
     End Function
 

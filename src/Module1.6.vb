@@ -463,7 +463,7 @@ End Function
 
         Try
 
-            Dim Archivo As FileStream = New FileStream(Filename, FileMode.Open) ' FileStream to READ disk files
+            Dim Archivo As FileStream = New FileStream(Filename, FileMode.Open, FileAccess.Read) ' FileStream to READ disk files
             Dim Datos(Archivo.Length - 1) As Byte ' Array of Bytes
 
             Archivo.Read(Datos, 0, Datos.Length) ' Assign Content of file to Array
@@ -497,7 +497,7 @@ End Function
             Exit Sub
         End If
 
-        Dim Fs_Source As System.IO.FileStream = New System.IO.FileStream(SourceFile, IO.FileMode.Open)
+        Dim Fs_Source As System.IO.FileStream = New System.IO.FileStream(SourceFile, IO.FileMode.Open, IO.FileAccess.Read)
 
         If System.IO.File.Exists(TargetFile) Then
             System.IO.File.Delete(TargetFile)
@@ -544,7 +544,7 @@ End Function
             Using target As New FileStream(targetFile, FileMode.Create)
                 Using writer As New BinaryWriter(target)
                     For Each sourceFile As String In sourceFileList
-                        Using source As New FileStream(sourceFile, FileMode.Open)
+                        Using source As New FileStream(sourceFile, FileMode.Open, FileAccess.Read)
                             Using reader As New BinaryReader(source)
                                 ' Read the source file and write its contents to the target file
                                 writer.Write(reader.ReadBytes(CInt(source.Length)))

@@ -586,7 +586,7 @@ storeout:
         Dim _Luc_Command As String
         Dim _InDebug As Integer = 0
         Dim _Part1 As String, _Part2 As String, _Part3 As String
-        Dim _Part4 As String, _Part5 As String, _Part6 As Integer, _Part7 As String, _Part8 As String, _Part9 As String
+        Dim _Part4 As String, _Part5 As String, _Part6 As String, _Part7 As String, _Part8 As String, _Part9 As String
         Dim _Part10 As String, _Part11 As String, _Part12 As String, _Part13 As String, _Part14 As String, _Part15 As String
         Dim PDF_Creator As String, PDF_Author As String, PDF_Title As String
         Dim _If_Success As Integer

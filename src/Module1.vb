@@ -129,16 +129,16 @@ Partial Module Module1
 
         Dim SpecialChars As String = "%+-*[^$" & vbCrLf & "#&',/:;<=>_`{¦|}⌂ªº⌐¬½¼¡«»░▒▓│┤╡╢╖╕╣║╗╝╜╛┐└┴┬├─┼╞╟╚╔╩τ╠═╬╧╨╤╥╙╘╒╓╫╪┘┌█▄▌▐▀αßΓπΣσµτΦΘΩδ∞φε∩≡±≥≤⌠⌡÷≈°··√²■"
 
-        txt = Replace(txt, "(", " .. ·xxxxxxxxxxx1xxxxxxxxxxx· .. ")
-        txt = Replace(txt, ")", " .. ·xxxxxxxxxxx2xxxxxxxxxxx· .. ")
+        txt = Replace(txt, "(", " .. ~xxxxxxxxxxx1xxxxxxxxxxx~ .. ")
+        txt = Replace(txt, ")", " .. ~xxxxxxxxxxx2xxxxxxxxxxx~ .. ")
 
         Dim nChar As Integer
         For nChar = 1 To Len(SpecialChars)
             txt = Replace(txt, Mid(SpecialChars, nChar, 1), """ .. string.char(" & Asc(Mid(SpecialChars, nChar, 1)) & ") .. """)
         Next
 
-        txt = Replace(txt, "·xxxxxxxxxxx1xxxxxxxxxxx·", """ .. string.char(" & 40 & ") .. """)
-        txt = Replace(txt, "·xxxxxxxxxxx2xxxxxxxxxxx·", """ .. string.char(" & 41 & ") .. """)
+        txt = Replace(txt, "~xxxxxxxxxxx1xxxxxxxxxxx~", """ .. string.char(" & 40 & ") .. """)
+        txt = Replace(txt, "~xxxxxxxxxxx2xxxxxxxxxxx~", """ .. string.char(" & 41 & ") .. """)
 
         Return txt
 
@@ -261,7 +261,7 @@ Partial Module Module1
         Call AsignaValor("F", "WarningError")
         Call AsignaValor("", "WarningErrorMessage")
 
-        QuerytoExecute = Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(QuerytoExecute, "~~SQuote~~", "`"), "~~DQuote~~", Chr(34)), "~~Amp~~", "&"), "~~Slash~~", "/"), "~~Colon~~", ":"), "~~HashTag~~", "#"), "~~PERC~~", "%"), "~~Open~~", "("), "~~Close~~", ")"), "~~Question~~", "?")
+        QuerytoExecute = Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(QuerytoExecute, "~~SQuote~~", "`"), "~~DQuote~~", Chr(34)), "~~Amp~~", "&"), "~~Slash~~", "/"), "~~Colon~~", ":"), "~~HashTag~~", "#"), "~~PERC~~", "%"), "~~Open~~", "("), "~~Close~~", ")"), "~~Question~~", "?"), "~~o~~", "ó"), "~~a~~", "á"), "~~e~~", "é"), "~~i~~", "í"), "~~u~~", "ú"), "~~n~~", "ñ")
         DB_Connection_Selected = 0
 
         Dim Aux_0_2 As String = Left(QuerytoExecute, 3)
@@ -415,7 +415,7 @@ Partial Module Module1
                     Dim myAux_dataReader As SqlDataReader
 
                     myAux_dataReader = myAux_Command.ExecuteReader()
-                    myAux_dataReader.Read()
+                    Dim RowRead As Boolean = myAux_dataReader.Read()
 
                     Dim FieldName As String = ""
                     Dim FieldValue As String = ""
@@ -462,6 +462,7 @@ Partial Module Module1
                                     FieldValue = myAux_dataReader.GetValue(AuxVar).ToString()
                                 Catch Ex As Exception
 
+                                    If RowRead And AuxVar < myAux_dataReader.FieldCount Then Throw
                                     If AuxVar = 0 Then
                                         Ended = -1
                                     End If
@@ -494,6 +495,7 @@ Partial Module Module1
                         Catch Ex As Exception
 
                             Ended = -1
+                            Throw
 
                         Finally
                             If Ended = 0 Then
@@ -502,7 +504,7 @@ Partial Module Module1
                             End If
                         End Try
 
-                        myAux_dataReader.Read()
+                        RowRead = myAux_dataReader.Read()
 
                     Loop While Ended = 0
 
@@ -523,7 +525,7 @@ Partial Module Module1
 
                 myAux_Connection.Close()
 
-                If Not Rec_Structure = "" Then
+                If Not Rec_Structure = "" And Not WarningError Then
 
                     Call SavetoDisk(FullPathFileName, Rec_Structure)
 

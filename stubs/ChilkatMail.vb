@@ -86,7 +86,13 @@ Namespace CHILKATMAILLib2
                 Using client As New SmtpClient(SmtpHost, SmtpPort)
                     client.EnableSsl = SmtpSsl <> 0
                     If SmtpUsername <> "" Then client.Credentials = New System.Net.NetworkCredential(SmtpUsername, SmtpPassword)
-                    client.Send(message)
+                    Try
+                        client.Send(message)
+                    Catch ex As Exception
+                        ' A failed send answers 0 and leaves its reason in LastErrorText.
+                        LastErrorText = ex.Message
+                        Return 0
+                    End Try
                 End Using
             End Using
             Return 1

@@ -87,7 +87,7 @@ Public Class LanguageTests
         Assert.Contains("[hello file", output)
         Assert.Contains("e=True s=10 after=False", output)
         Assert.Contains(" w=T m=", output)
-        Assert.Contains("ReadFromDisk", output)
+        Assert.Contains("ReadFromDisk .. "" .. string.char(40) .. """, output)
         Assert.False(Directory.Exists(dir))
     End Sub
 
@@ -124,7 +124,7 @@ Public Class LanguageTests
         Sql("APPDB", "insert into customers (id, name, city) values (1, 'Ann Lee', 'Lima'), (2, 'Bob Stone', 'Quito')")
         Dim export = Path.Combine(SiteFolder, "exp.csv")
         Dim output = RunPage("lang_db", String.Join(vbCrLf, {
-            "__EXECUTESQL ""01:delete from customers where id > 100""", "__EXECUTESQL ""01:insert into customers (id, name, city) values (101, 'Zed', 'Lima')""",
+            "__EXECUTESQL ""01:delete from customers where id > 100""", "__EXECUTESQL ""01:insert into customers (id, name, city) values (101, 'Zed', 'Bogot~~a~~')""",
             "__LET Q = ""01:select id, name from customers where id in (1, 101) order by id""", "__RETRIEVESQL Q, ""R""",
             "__WRITE ""c="" .. R.RECORDCOUNT .. "" n2="" .. R.NAME[2] .. "" f="" .. R.FIELDCOUNT",
             "__RETRIEVESQL_SIMPLE ""select pagename from website where pagename='lang_db'"", ""S""", "__WRITE "" s="" .. S.PAGENAME[1]",
@@ -132,10 +132,14 @@ Public Class LanguageTests
             "__EXPORTSQL Q, """ & export & """, ""true""",
             "__DB_CONNECTION_STRING ""DSN=APPDB""", "__RETRIEVESQL_SIMPLE ""select name from customers where id=101"", ""S2""", "__WRITE "" ext="" .. S2.NAME[1]",
             "__DB_CONNECTION_STRING_CLEAR", "__RETRIEVESQL_SIMPLE ""select pagename from website where pagename='lang_db'"", ""S3""", "__WRITE "" back="" .. S3.PAGENAME[1]",
-            "__RETRIEVESQL ""01:select nothing from nowhere"", ""X""", "__WRITE "" w="" .. WARNINGERROR .. "" "" .. WARNINGERRORMESSAGE"}))
+            "__RETRIEVESQL ""01:select nothing from nowhere"", ""X""", "__WRITE "" w="" .. WARNINGERROR .. "" "" .. WARNINGERRORMESSAGE",
+            "__LET QB = ""01:select id, cast(1e40 as decimal(65,0)) as big from customers""", "__RETRIEVESQL QB, ""B""", "__WRITE "" wb="" .. WARNINGERROR",
+            "__EXPORTSQL QB, """ & export & "2"", ""true""", "__WRITE "" we="" .. WARNINGERROR"}))
         Assert.Contains("c=2 n2=Zed f=2 s=lang_db l=Bob Stone ext=Zed back=lang_db w=T", output)
         Assert.Contains("nowhere", output)
+        Assert.Contains(" wb=T we=T", output)
         Assert.Equal("Zed", Scalar("APPDB", "select name from customers where id=101"))
+        Assert.Equal("Bogotá", Scalar("APPDB", "select city from customers where id=101"))
         Dim lines = File.ReadAllLines(export)
         Assert.Equal("""id"",""name""", lines(0))
         Assert.Equal("101" & vbTab & "Zed", lines(2))
@@ -145,8 +149,8 @@ Public Class LanguageTests
     Public Sub TextAndNumberFunctions()
         Dim output = RunPage("lang_fn_text", String.Join(vbCrLf, {
             "__WRITE __LEN(""abcd"") .. ""|"" .. __MID(""abcdef"", 2, 3) .. ""|"" .. __REPLACE(""a-b-c"", ""-"", ""+"") .. ""|"" .. __INSTR(""hello"", ""l"") .. ""|""",
-            "__LET N = __EXPLODE(""a;b;c"", "";"", ""E"")", "__WRITE E[2] .. ""/"" .. N .. ""|"" .. __ABS(-3) .. ""|"" .. __INT(3.7) .. ""|"" .. __SQR(16) .. ""|"" .. __TIMER()*0 .. ""|"" .. __RND()*0"}))
-        Assert.Contains("4|bcd|a+b+c|3|b/3|3|3|4|0|0", output)
+            "__LET N = __EXPLODE(""a;b;c"", "";"", ""E"")", "__WRITE E[2] .. ""/"" .. N .. ""|"" .. __ABS(-3) .. ""|"" .. __INT(3.7) .. ""|"" .. __SQR(16) .. ""|"" .. __TIMER()*0 .. ""|"" .. __RND()*0 .. ""|"" .. __CONVERT_TO_ANY_BASE(5, 1)"}))
+        Assert.Contains("4|bcd|a+b+c|3|b/3|3|3|4|0|0|101", output)
     End Sub
 
     <Fact>
@@ -157,9 +161,9 @@ Public Class LanguageTests
 
     <Fact>
     Public Sub NumbersInWords()
-        Dim output = RunPage("lang_fn_words", "__WRITE __NUMTOSTRING(1234567) .. ""|"" .. __NUMTOSTRING(234) .. ""|"" .. __DOLLARTOSTRING(0.29) .. ""|"" .. __DOLLARTOSTRING(-2.5) .. ""|"" .. __NUMTOSTRING_SP(21) .. ""|"" .. __DATETOSTRING(""2024-02-05"")")
+        Dim output = RunPage("lang_fn_words", "__WRITE __NUMTOSTRING(1234567) .. ""|"" .. __NUMTOSTRING(234) .. ""|"" .. __DOLLARTOSTRING(0.29) .. ""|"" .. __DOLLARTOSTRING(-2.5) .. ""|"" .. __NUMTOSTRING_SP(21) .. ""|"" .. __NUMTOSTRING_SP(-21) .. ""|"" .. __NUMTOSTRING_SP(99.6) .. ""|"" .. __DATETOSTRING(""2024-02-05"")")
         Assert.Contains(" one million two hundred thirty-four thousand five hundred sixty-seven| two hundred thirty-four| zero dollars and twenty-nine cents|", output)
-        Assert.Contains(" two dollars and fifty cents|VeintiUn|February the fifth, two thousand twenty-four", output)
+        Assert.Contains(" two dollars and fifty cents|VeintiUn|Menos VeintiUn|Noventa y Nueve|February the fifth, two thousand twenty-four", output)
     End Sub
 
     <Fact>

@@ -62,8 +62,8 @@ Public Class MailHttpJsonTests
 
     Private Shared Function MailPage(port As Integer, attachment As String) As String
         Return String.Join(vbCrLf, {
-            "__LET TO = ""Ann Lee <ann@example.test>, Bob <bob@example.test>""", "__LET ATT = """ & attachment & """",
-            "__SENDEMAIL ""sender@example.test"", TO, ""Cy <cy@example.test>"", """", ""Monthly news"", 1, ""only text"", ""plain part"", ""<b>html part</b>"", ATT, ""127.0.0.1"", " & port & ", 0, """", """"",
+            "__LET TO = ""Ann Lee <ann@example.test>, bob@example.test""", "__LET ATT = """ & attachment & """", "__LET HTML = 1",
+            "__SENDEMAIL ""sender@example.test"", TO, ""Cy <cy@example.test>"", """", ""Monthly news"", HTML, ""only text"", ""plain part"", ""<b>html part</b>"", ATT, ""127.0.0.1"", " & port & ", 0, """", """"",
             "__WRITE ""w="" .. WARNINGERROR .. "" "" .. WARNINGERRORMESSAGE"})
     End Function
 
@@ -104,6 +104,9 @@ Public Class MailHttpJsonTests
         Dim output = RunPage("mail_fail", MailPage(port, ""))
         Assert.Contains("w=T", output)
         Assert.Contains("SendEmail", output)
+        output = RunPage("mail_noatt", MailPage(port, Path.Combine(SiteFolder, "no_such_att.txt")))
+        Assert.Contains("w=T", output)
+        Assert.Contains("File not found", output)
     End Sub
 
     <Fact>
