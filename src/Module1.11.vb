@@ -71,10 +71,10 @@ Partial Module Module1
 
             If SetiCom = "4" Then
                 ctSend("<br><br><br><br><br><img src='/Question_Mark.png'><br><br><font style='font-size: 20px;" &
-                "font-family: Courier;color=#AAAAAA'>Are you sure you want to delete this record from '" & ValorVariable("PageReq") & "' ?" &
-                "<br><br><a href='/" & ValorVariable("PageReq") &
-                "?&CSeti_CmptoSearch=" & FieldName & "&CSeti_TexttoSearch=" & CmtoSearch & "&SetiCom=4b'>YES</a>" &
-                "&nbsp;&nbsp;&nbsp;<a href='/" & ValorVariable("PageReq") & "?&CSeti_CmptoSearch=" & FieldName & "&CSeti_TexttoSearch=" & CmtoSearch &
+                "font-family: Courier;color=#AAAAAA'>Are you sure you want to delete this record from '" & System.Net.WebUtility.HtmlEncode(ValorVariable("PageReq")) & "' ?" &
+                "<br><br><a href='/" & System.Net.WebUtility.HtmlEncode(ValorVariable("PageReq")) &
+                "?&CSeti_CmptoSearch=" & FieldName & "&CSeti_TexttoSearch=" & System.Net.WebUtility.HtmlEncode(UrlPart(CmtoSearch)) & "&SetiCom=4b'>YES</a>" &
+                "&nbsp;&nbsp;&nbsp;<a href='/" & System.Net.WebUtility.HtmlEncode(ValorVariable("PageReq")) & "?&CSeti_CmptoSearch=" & FieldName & "&CSeti_TexttoSearch=" & System.Net.WebUtility.HtmlEncode(UrlPart(CmtoSearch)) &
                 "&SetiCom=1'>Return</a><br><br></font>")
                 Exit Sub
             End If

@@ -13,6 +13,11 @@ Partial Module Module1
         Dim NewRecord As String = ValorVariable("NewRecord")
         Dim Cmp_Id As String = ValorVariable("Cmp_Id")
 
+        ' The search column and the sort order go into the SQL text as names, so they keep only name
+        ' characters; a find query is taken from the page code, not from the request.
+        If ValorVariable("Cseti_FindQuery_Order") Like "*[!A-Za-z0-9_ ,.]*" Then AsignaValor("", "Cseti_FindQuery_Order")
+        If FromRequest("CSeti_FindQuery") Then AsignaValor("", "CSeti_FindQuery")
+
         Dim ValidaCount As Integer = 0
 
         AsignaValor("T", "__Screen_Form")
@@ -69,7 +74,7 @@ Partial Module Module1
         If IUpdate_Cmp_Id <> "" And SetiCom = "6" Then Exit Sub
 
         If SetiCom = "4" Then
-            ctSend("<br><br><br><br><br><img src='/Question_Mark.png'><br><br><font style='font-size: 20px;font-family: Courier;color=#AAAAAA'>Are you sure you want to delete this record from '" & ValorVariable("PageReq") & "' ?<br><br><a href='/" & ValorVariable("PageReq") & "?&CSeti_CmptoSearch=" & DefaultFldKey & "&CSeti_TexttoSearch=" & IUpdate_Cmp_Id & "&SetiCom=4b'>YES</a>&nbsp;&nbsp;&nbsp;<a href='/" & ValorVariable("PageReq") & "?&CSeti_CmptoSearch=" & DefaultFldKey & "&CSeti_TexttoSearch=" & IUpdate_Cmp_Id & "&SetiCom=1'>Return</a><br><br></font>")
+            ctSend("<br><br><br><br><br><img src='/Question_Mark.png'><br><br><font style='font-size: 20px;font-family: Courier;color=#AAAAAA'>Are you sure you want to delete this record from '" & System.Net.WebUtility.HtmlEncode(ValorVariable("PageReq")) & "' ?<br><br><a href='/" & System.Net.WebUtility.HtmlEncode(ValorVariable("PageReq")) & "?&CSeti_CmptoSearch=" & DefaultFldKey & "&CSeti_TexttoSearch=" & System.Net.WebUtility.HtmlEncode(UrlPart(IUpdate_Cmp_Id)) & "&SetiCom=4b'>YES</a>&nbsp;&nbsp;&nbsp;<a href='/" & System.Net.WebUtility.HtmlEncode(ValorVariable("PageReq")) & "?&CSeti_CmptoSearch=" & DefaultFldKey & "&CSeti_TexttoSearch=" & System.Net.WebUtility.HtmlEncode(UrlPart(IUpdate_Cmp_Id)) & "&SetiCom=1'>Return</a><br><br></font>")
             Exit Sub
         End If
 
@@ -117,6 +122,7 @@ Partial Module Module1
                     Cmp_CSeti_CmptoSearch_Pattern = ValorVariable("CSeti_CmptoSearch") 'Se debe obtener el primero del Screen_Search
 
                     If Cmp_CSeti_CmptoSearch_Pattern = "" Then Cmp_CSeti_CmptoSearch_Pattern = tt 'Mod v0.8s
+                    If Cmp_CSeti_CmptoSearch_Pattern Like "*[!A-Za-z0-9_]*" Then Cmp_CSeti_CmptoSearch_Pattern = tt
 
                     DefaultFldKey = Cmp_CSeti_CmptoSearch_Pattern
                     IUpdate_Cmp_Id = Cmp_CSeti_TexttoSearch_Pattern
@@ -167,6 +173,7 @@ Partial Module Module1
                     Cmp_CSeti_CmptoSearch_Pattern = ValorVariable("CSeti_CmptoSearch") 'Se debe obtener el primero del Screen_Search
 
                     If Cmp_CSeti_CmptoSearch_Pattern = "" Then Cmp_CSeti_CmptoSearch_Pattern = tt 'Mod v0.8s
+                    If Cmp_CSeti_CmptoSearch_Pattern Like "*[!A-Za-z0-9_]*" Then Cmp_CSeti_CmptoSearch_Pattern = tt
 
                     DefaultFldKey = Cmp_CSeti_CmptoSearch_Pattern
                     IUpdate_Cmp_Id = Cmp_CSeti_TexttoSearch_Pattern
@@ -329,12 +336,13 @@ Partial Module Module1
                     dTCn.Open()
 
                     DefaultFldKey = "id"
-                    Dim dQueryToRetrieve As String = "Delete from " & ScreenTable & " where " & DefaultFldKey & "='" & IUpdate_Cmp_Id & "'"
+                    Dim dQueryToRetrieve As String = "Delete from " & ScreenTable & " where " & DefaultFldKey & "=?"
 
                     If Display_Fatal_Errors Then ctSend("QueryToDelete=" & dQueryToRetrieve & "<br>")
                     Try
 
                         dTcm = New OdbcCommand(dQueryToRetrieve, dTCn)
+                        dTcm.Parameters.AddWithValue("", Replace(IUpdate_Cmp_Id, "''", "'"))
                         dTcm.ExecuteNonQuery()
                         dTcm.Dispose()
                     Catch ex As Exception
@@ -410,8 +418,9 @@ post_Newsinsert:
 
                     DefaultFldKey = "id"
 
-                    QueryToRetrieve = "Select * from " & ScreenTable & " where " & DefaultFldKey & "='" & IUpdate_Cmp_Id & "'"
+                    QueryToRetrieve = "Select * from " & ScreenTable & " where " & DefaultFldKey & "=?"
                     Dim crcm As OdbcCommand = New OdbcCommand(QueryToRetrieve, crTCn)
+                    crcm.Parameters.AddWithValue("", IUpdate_Cmp_Id)
                     Dim driwho As OdbcDataReader = crcm.ExecuteReader()
                     Dim dTb As DataTable
                     dTb = driwho.GetSchemaTable()
@@ -442,6 +451,7 @@ post_Newsinsert:
 
                     Dim writetofield As String = ""
                     Dim writetofield_reversed As String = ""
+                    Dim UpdateValues As New List(Of Object)
 
                     Do
                         prev = InStr(tthis, "·", CompareMethod.Binary)
@@ -464,6 +474,7 @@ post_Newsinsert:
 
                         If InStr(1, "BIGINT INT SMALLINT TINYINT BIT DECIMAL NUMERIC MONEY SMALLMONEY FLOAT REAL BYTE CURRENCY DECIMAL DOUBLE INT16 INT32 INT64 SBYTE SINGLE UINT16 UINT32 UINT64 VARNUMERIC", ValorVariable("temp." & cmpfield & ".type"), CompareMethod.Text) Then
                             fldsize = Val(ValorVariable("temp." & cmpfield & ".numericprecision"))
+                            If Trim(writetofield) = "" Or writetofield = "Select ..." Or writetofield = "Seleccionar ..." Or writetofield = "Seleccione ..." Then writetofield = "0"
                             If driwho.HasRows = True Then writetofield_reversed = driwho.Item(cmpfield)
                         Else
 
@@ -471,12 +482,11 @@ post_Newsinsert:
                                 fldsize = 30
                                 If IsDate(writetofield) = False Then
                                     writetofield = ""
-                                    writetofield = "''"
                                 Else
-                                    writetofield = "'" & CDate(writetofield).ToString("yyyy-MM-dd HH:mm:ss") & "'"
+                                    writetofield = CDate(writetofield).ToString("yyyy-MM-dd HH:mm:ss")
                                 End If
                             Else
-                                writetofield = "N'" & Replace_Html_Entities(Left(writetofield, fldsize)) & "'"
+                                writetofield = Replace_Html_Entities(Left(writetofield, fldsize))
                             End If
                             If driwho.HasRows = True Then writetofield_reversed = "N'" & driwho.Item(cmpfield) & "'"
                         End If
@@ -484,22 +494,25 @@ post_Newsinsert:
                         DefaultFldKey = "id"
                         If cmpfield.ToLower = DefaultFldKey Then GoTo NxtCmp
 
-                        query = query & cmpfield & "=" & writetofield & ","
+                        query = query & cmpfield & "=?,"
+                        UpdateValues.Add(Replace(Replace(writetofield, Chr(13) & Chr(10), "··[ENTER]··"), Chr(13), "··[ENTER]··"))
                         If driwho.HasRows = True Then query_reversed = query_reversed & cmpfield & "=" & writetofield_reversed & ","
 NxtCmp:
                     Loop While tthis <> ""
                     query = Left(query, Len(query) - 1)
 
                     DefaultFldKey = "id"
-                    query = query & " where " & DefaultFldKey & "='" & IUpdate_Cmp_Id & "'"
+                    query = query & " where " & DefaultFldKey & "=?"
+                    UpdateValues.Add(IUpdate_Cmp_Id)
 
                     If driwho.HasRows = True Then
                         query_reversed = Left(query_reversed, Len(query_reversed) - 1)
-                        query_reversed = query_reversed & " where " & DefaultFldKey & "='" & IUpdate_Cmp_Id & "'"
+                        query_reversed = query_reversed & " where " & DefaultFldKey & "='" & Replace(IUpdate_Cmp_Id, "'", "''") & "'"
                         AsignaValor(query_reversed, "QueryToRestore") ' originally reversed used modif to avoid confusion
                     Else
                         AsignaValor("F", "QueryToRestore")
                     End If
+                    crTCn.Close()
 
                     ' v2.0.7 - agregado el optional db_connection support y eliminado codigo comentado.
 
@@ -521,6 +534,7 @@ NxtCmp:
                         query = Replace(query, "=   ,", "=0,")
 
                         Dim crcmdtmp2 As OdbcCommand = New OdbcCommand(query, crCTpqr)
+                        For Each UpdateValue In UpdateValues : crcmdtmp2.Parameters.AddWithValue("", UpdateValue) : Next
                         crcmdtmp2.CommandTimeout = 0
                         crcmdtmp2.ExecuteNonQuery()
                         crcmdtmp2.Dispose()
@@ -1150,13 +1164,13 @@ Next_Cmp:
                                 End If
 
                                 If search_relation Then
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 Else
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 End If
 
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "_"
                             Dim qLimit3 As Integer = 0
                             If current_field_size >= 68 Then
@@ -1175,19 +1189,19 @@ Next_Cmp:
                                 End If
 
                                 If search_relation Then
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & qLimit3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & qLimit3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 Else
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & qLimit3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & qLimit3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 End If
                             Else
                                 If search_relation Then
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & qLimit3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & qLimit3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 Else
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & qLimit3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & qLimit3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 End If
 
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "@" 'numeric data
                             Dim qLimit4 As Integer = 0
                             If current_field_size >= 68 Then
@@ -1218,14 +1232,14 @@ Next_Cmp:
                                 End If
                             End If
 
-                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & qLimit4 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & qLimit4 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                             If search_relation Then
                                 ctSend("<script>var num=$('#Cmp_" & cmpfield & "').kendoNumericTextBox({ " & Replace("format='########',decimals=0", "=", ":") & "  }).data('kendoNumericTextBox');num.wrapper.width('" & search_relation & "px');</script>")
                             Else
                                 ctSend("<script>$('#Cmp_" & cmpfield & "').kendoNumericTextBox({ " & Replace("format='########',decimals=0", "=", ":") & "  });</script>")
                             End If
 
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "-" 'select a value from a table in the database
 
                             If ipatterntype <> "" Then
@@ -1281,12 +1295,12 @@ Next_Cmp:
 
 
                                 If search_relation Then
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 Else
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 End If
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "^" 'select a value from a table in the database using autocomplete
 
                             If ipatterntype <> "" Then
@@ -1343,12 +1357,12 @@ Next_Cmp:
 
 
                                 If search_relation Then
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='width: " & search_relation & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 Else
-                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                    ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & real_size3 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                 End If
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "$" 'currency
                             Dim qLimit5 As Integer = 0
                             If current_field_size >= 68 Then
@@ -1367,13 +1381,13 @@ Next_Cmp:
                                 ctSend("<script src='/jquery.min.js'></script>")
                                 ctSend("<script src='/kendo.all.min.js'></script>")
                             End If
-                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & qLimit5 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & qLimit5 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                             If search_relation Then
                                 ctSend("<script>var num=$('#Cmp_" & cmpfield & "').kendoNumericTextBox({ format: 'c',decimals: 2 }).data('kendoNumericTextBox');num.wrapper.width('" & search_relation & "px');</script>")
                             Else
                                 ctSend("<script>$('#Cmp_" & cmpfield & "').kendoNumericTextBox({ format: 'c',decimals: 2 });</script>")
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "%" 'percentage
                             Dim qLimit6 As Integer = 0
                             If current_field_size >= 68 Then
@@ -1392,13 +1406,13 @@ Next_Cmp:
                                 ctSend("<script src='/jquery.min.js'></script>")
                                 ctSend("<script src='/kendo.all.min.js'></script>")
                             End If
-                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & qLimit6 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & qLimit6 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                             If search_relation Then
                                 ctSend("<script>var num=$('#Cmp_" & cmpfield & "').kendoNumericTextBox({ format: 'p2',min: 0, max: 1, step: 0.01,decimals: 4 }).data('kendoNumericTextBox');num.wrapper.width('" & search_relation & "px');</script>")
                             Else
                                 ctSend("<script>$('#Cmp_" & cmpfield & "').kendoNumericTextBox({ format: 'p2',min: 0, max: 1, step: 0.01,decimals: 4 });</script>")
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "#" 'numeric data with custom format
                             Dim qLimit7 As Integer = 0
                             If current_field_size >= 68 Then
@@ -1423,20 +1437,20 @@ Next_Cmp:
                                 search_relation = Val(Left(ipatterntype, search_relationpos - 1))
                                 ipatterntype = Right(ipatterntype, Len(ipatterntype) - search_relationpos)
                             End If
-                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' size='" & qLimit7 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' size='" & qLimit7 & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                             If search_relation Then
                                 ctSend("<script>var num=$('#Cmp_" & cmpfield & "').kendoNumericTextBox({ " & Replace(ipatterntype, "=", ":") & "  }).data('kendoNumericTextBox');num.wrapper.width('" & search_relation & "px');</script>")
                             Else
                                 ctSend("<script>$('#Cmp_" & cmpfield & "').kendoNumericTextBox({ " & Replace(ipatterntype, "=", ":") & "  });</script>")
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "C" 'color
                             If search_relation Then
-                                ctSend("<input autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' type='color' style='width: " & search_relation & "px'>")
+                                ctSend("<input autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' type='color' style='width: " & search_relation & "px'>")
                             Else
-                                ctSend("<input autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' type='color'>")
+                                ctSend("<input autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' type='color'>")
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "D" 'date
                             If KendoElement = 0 Then
                                 KendoElement = True
@@ -1449,13 +1463,13 @@ Next_Cmp:
                                 ctSend("<script src='/jquery.min.js'></script>")
                                 ctSend("<script src='/kendo.all.min.js'></script>")
                             End If
-                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' style='width:110px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
+                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' style='width:110px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
                             If search_relation Then
                                 ctSend("<script>var num=$('#Cmp_" & cmpfield & "').kendoDatePicker({ format: '" & ipatterntype & "' }).data('kendoDatePicker');num.wrapper.width('" & search_relation & "px');</script>")
                             Else
                                 ctSend("<script>$('#Cmp_" & cmpfield & "').kendoDatePicker({ format: '" & ipatterntype & "' });</script>")
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "T" 'time
                             If KendoElement = 0 Then
                                 KendoElement = True
@@ -1468,13 +1482,13 @@ Next_Cmp:
                                 ctSend("<script src='/jquery.min.js'></script>")
                                 ctSend("<script src='/kendo.all.min.js'></script>")
                             End If
-                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' style='width:100px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
+                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' style='width:100px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
                             If search_relation Then
                                 ctSend("<script>var num=$('#Cmp_" & cmpfield & "').kendoTimePicker().data('kendoTimePicker');num.wrapper.width('" & search_relation & "px');</script>")
                             Else
                                 ctSend("<script>$('#Cmp_" & cmpfield & "').kendoTimePicker();</script>")
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "N" 'date and time
                             If KendoElement = 0 Then
                                 KendoElement = True
@@ -1487,13 +1501,13 @@ Next_Cmp:
                                 ctSend("<script src='/jquery.min.js'></script>")
                                 ctSend("<script src='/kendo.all.min.js'></script>")
                             End If
-                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' style='width:190px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
+                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' style='width:190px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
                             If search_relation Then
                                 ctSend("<script>var num=$('#Cmp_" & cmpfield & "').kendoDateTimePicker().data('kendoDateTimePicker');num.wrapper.width('" & search_relation & "px');</script>")
                             Else
                                 ctSend("<script>$('#Cmp_" & cmpfield & "').kendoDateTimePicker();</script>")
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "M" 'month and year
                             If KendoElement = 0 Then
                                 KendoElement = True
@@ -1506,13 +1520,13 @@ Next_Cmp:
                                 ctSend("<script src='/jquery.min.js'></script>")
                                 ctSend("<script src='/kendo.all.min.js'></script>")
                             End If
-                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "' maxlength='" & current_field_size & "' style='width:150px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
+                            ctSend("<input type='text' autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "' maxlength='" & current_field_size & "' style='width:150px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
                             If search_relation Then
                                 ctSend("<script>var num=$('#Cmp_" & cmpfield & "').kendoDatePicker({ start: 'year', depth: 'year', format: 'MMMM yyyy' }).data('kendoDatePicker');num.wrapper.width('" & search_relation & "px');</script>")
                             Else
                                 ctSend("<script>$('#Cmp_" & cmpfield & "').kendoDatePicker({ start: 'year', depth: 'year', format: 'MMMM yyyy' });</script>")
                             End If
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "." 'used for normal checkbox fields
                             ' Active checkbox and hidden field will manage the value of the component
 
@@ -1531,22 +1545,22 @@ Next_Cmp:
                             Else
                                 ctSend("<input autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" type='checkbox' name='CheckBox_Active_" & checkbox_code & "' onclick='TestCKBox_Active_" & checkbox_code & "()'>")
                             End If
-                            ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "'>")
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "*" 'display only
                             If cmpfield.ToLower <> "id" Or ValorVariable("__Screen_Id_Visible") = "T" Then
-                                ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;'><font color=#333333>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                                ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;'><font color=#333333>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
 
-                                ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "'>")
-                                If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                                ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
+                                If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                             Else
-                                ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "'>")
-                                If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                                ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
+                                If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                             End If
                         Case "A" 'used for normal url fields
-                            ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'><a href='" & choice_option_searching & "'>" & choice_option_searching & "</a></font>&nbsp;</span>")
-                            ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "'>")
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'><a href='" & HtmlValue(choice_option_searching) & "'>" & HtmlValue(choice_option_searching) & "</a></font>&nbsp;</span>")
+                            ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         Case "~"
                             GoTo Add_comment
                         Case "+" 'used for normal multiline text input fields
@@ -1555,9 +1569,9 @@ Next_Cmp:
 
 
                             If ipatterntype <> "" Then
-                                ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' " & ipatterntype & ">" & choice_option_searching & "</textarea>")
+                                ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' " & ipatterntype & ">" & HtmlValue(choice_option_searching) & "</textarea>")
                             Else
-                                ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' rows='" & ValorVariable("__Screen_TextAreaRows") & "' id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' cols='" & ValorVariable("__Screen_TextAreaCols") & "'>" & choice_option_searching & "</textarea>")
+                                ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' rows='" & ValorVariable("__Screen_TextAreaRows") & "' id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' cols='" & ValorVariable("__Screen_TextAreaCols") & "'>" & HtmlValue(choice_option_searching) & "</textarea>")
                             End If
 
 
@@ -1581,9 +1595,9 @@ Next_Cmp:
                             End If
 
                             If ipatterntype <> "" Then
-                                ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' " & ipatterntype & ">" & choice_option_searching & "</textarea>")
+                                ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' " & ipatterntype & ">" & HtmlValue(choice_option_searching) & "</textarea>")
                             Else
-                                ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' rows='" & ValorVariable("__Screen_TextAreaRows") & "' id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' cols='" & ValorVariable("__Screen_TextAreaCols") & "'>" & choice_option_searching & "</textarea>")
+                                ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' rows='" & ValorVariable("__Screen_TextAreaRows") & "' id='Cmp_" & cmpfield & "' name='Cmp_" & cmpfield & "' cols='" & ValorVariable("__Screen_TextAreaCols") & "'>" & HtmlValue(choice_option_searching) & "</textarea>")
                             End If
 
                             ctSend("<script>$('#Cmp_" & cmpfield & "').kendoEditor();</script>")
@@ -1607,9 +1621,9 @@ Next_Cmp:
                             Else
                                 ctSend("<input autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" type='checkbox' name='CheckBox_Active_" & checkbox_code & "' onclick='TestCKBox_Active_" & checkbox_code & "()'>")
                             End If
-                            ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
 
-                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                            If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                             ctSend("  <font style='font-size: 13px;font-family: Courier;'><font color=#333333>&nbsp;Choose A File:&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;</font><input autocomplete='off' readonly onfocus=""this.removeAttribute('readonly');"" type='file' name='imagefield_" & cmpfield & "'></font>")
                     End Select
 
@@ -1621,25 +1635,25 @@ Next_Cmp:
                     If ipattern = "+" Then
                         ' *** override 20 chars para strings largos ***
                         current_field_size = 175
-                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
-                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
-                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
-                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
-                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
-                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
-                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span><br>")
+                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                        ctSend("<br><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif'>" & Replace(Space(5), " ", "&nbsp;") & "</font><span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span><br>")
 
-                        ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                        ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                     Else
 
                         If current_field_size >= 68 Then current_field_size = 68
 
                         If cmpfield.ToLower <> "id" Or ValorVariable("__Screen_Id_Visible") = "T" Then
-                            ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;'><font color=#333333>" & Replace(Left(choice_option_searching & Space(current_field_size), current_field_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                            ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;'><font color=#333333>" & Replace(HtmlValue(Left(choice_option_searching & Space(current_field_size), current_field_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
                         End If
 
-                        ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & choice_option_searching & "'>")
-                        If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & choice_option_searching & "'>")
+                        ctSend("<input type='hidden' name='Cmp_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
+                        If oldcmps Then ctSend("<input type='hidden' name='CmpOld_" & cmpfield & "' value='" & HtmlValue(choice_option_searching) & "'>")
                         AsignaValor(choice_option_searching, "cmp_id") ' *** Se registra el valor encontrado de cmp_id para usarlo luego en los select de tablas ***
                     End If
                 End If
@@ -1668,11 +1682,12 @@ add_spaces:
             ctSend("<input type='hidden' name='Cmp_Hidden_Table_Name' value='" & ScreenTable & "'>")
             ctSend("<input type='hidden' name='Cmp_Hidden_Table_Key' value='" & DefaultFldKey & "'>")
             ctSend("<input type='hidden' name='Cmp_Hidden_Screen_Search' value='" & ctsearchval & "'>")
-            ctSend("<input type='hidden' name='Cmp_Hidden_Find_Query' value='" & ValorVariable("CSeti_FindQuery") & "'>")
+            ctSend("<input type='hidden' name='Cmp_Hidden_Find_Query' value='" & System.Net.WebUtility.HtmlEncode(ValorVariable("CSeti_FindQuery")) & "'>")
             ctSend("  </form>")
 
             driver.Close()
             cmDtl.Dispose()
+            cnptr.Close()
 
             ' Clean insert record after displaying if not changed yet (for example, going from new record to other page without saving)
             If bclass <> 0 Then
@@ -1710,5 +1725,23 @@ add_spaces:
         DB_Connection_Selected = 0
 
     End Sub
+
+
+    ''' <summary>
+    ''' A stored value as HTML text, shown as the browser showed it before: the entities that a save
+    ''' stores (&amp;euro;) are read back, and markup shows as text.
+    ''' </summary>
+    Private Function HtmlValue(ByVal value As String) As String
+        Return System.Net.WebUtility.HtmlEncode(System.Net.WebUtility.HtmlDecode(value))
+    End Function
+
+    ' True when the request itself carried this variable and the page code left its value as sent.
+    Private Function FromRequest(ByVal name As String) As Boolean
+        If tPair Is Nothing Then Return False
+        For Each pair As FormPair In tPair
+            If UCase(pair.Name) = UCase(name) And pair.Value = ValorVariable(name) Then Return True
+        Next
+        Return False
+    End Function
 
 End Module

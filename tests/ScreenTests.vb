@@ -87,10 +87,11 @@ Public Class ScreenTests
     Public Sub UpdateSavesChangesAndKeepsUntouchedDate()
         Dim shown = Field(Post("SetiCom=1", "CSeti_CmptoSearch=id", "CSeti_TexttoSearch=2"), "birthdate")
         Dim html = Post("SetiCom=5", "Cmp_id=2", "Cmp_name=José Ñúñez", "Cmp_city=Quito", "Cmp_category=Gold", "Cmp_branch=Lima", "Cmp_referrer=",
-                        "Cmp_partner=", "Cmp_birthdate=" & shown, "Cmp_notes=changed")
+                        "Cmp_partner=", "Cmp_birthdate=" & shown, "Cmp_notes=changed C:\new\")
         Assert.Contains(">Record Updated Successfully !", html)
         Assert.Equal("José Ñúñez", Scalar("APPDB", "select name from customers where id=2"))
         Assert.Equal("Gold", Scalar("APPDB", "select category from customers where id=2"))
+        Assert.Equal("changed C:\new\", Scalar("APPDB", "select notes from customers where id=2"))
         Assert.Equal(New Date(1985, 11, 23), CDate(Scalar("APPDB", "select birthdate from customers where id=2")))
     End Sub
 
@@ -109,6 +110,15 @@ Public Class ScreenTests
              "Cmp_branch=Lima", "Cmp_referrer=", "Cmp_partner=", "Cmp_birthdate=", "Cmp_notes=")
         Dim id = Scalar("APPDB", "select id from customers where name='Dateless' and id > 0")
         Assert.Equal("", Field(Post("SetiCom=1", "CSeti_CmptoSearch=id", "CSeti_TexttoSearch=" & id), "birthdate"))
+    End Sub
+
+    <Fact>
+    Public Sub StoredValuesAndTheFindQueryShowAsText()
+        Sql("APPDB", "update customers set name='Ann <b>O''Lee</b>' where id=1")
+        PutPage(Page, Code().Replace("__SHOWSCREEN", "__LET CSeti_FindQuery = ""select * from customers where category='Gold'""" & vbCrLf & "__SHOWSCREEN"))
+        Dim html = Post("SetiCom=1", "CSeti_CmptoSearch=id", "CSeti_TexttoSearch=1")
+        Assert.Contains("name='Cmp_name' value='Ann &lt;b&gt;O&#39;Lee&lt;/b&gt;'", html)
+        Assert.Contains("name='Cmp_Hidden_Find_Query' value='select * from customers where category=&#39;Gold&#39;'", html)
     End Sub
 
     <Fact>
