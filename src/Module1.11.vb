@@ -361,6 +361,7 @@ LNK_Screen_Update:
                         End If
                         Dim sqlU_VAL As String = ""
                         Dim sqlBK_VAL As String = ""
+                        Dim UpdateValues As New List(Of Object)
 
                         Do
                             TableNamePosition = InStr(DataRow, "·")
@@ -381,20 +382,20 @@ LNK_Screen_Update:
                                 If InStr(sqlU_VAL, "...|...") <> 0 Then sqlU_VAL = Right(sqlU_VAL, Len(sqlU_VAL) - InStr(sqlU_VAL, "...|...") - 6)
                                 If InStr(1, "BIGINT INT SMALLINT TINYINT BIT DECIMAL NUMERIC MONEY SMALLMONEY FLOAT REAL BYTE CURRENCY DECIMAL DOUBLE INT16 INT32 INT64 SBYTE SINGLE UINT16 UINT32 UINT64 VARNUMERIC", ValorVariable("temp." & zv_field_name & ".type"), CompareMethod.Text) <> 0 Then
                                     zv_size = CInt(Val(ValorVariable("temp." & zv_field_name & ".numericprecision")))
+                                    If Trim(sqlU_VAL) = "" Or sqlU_VAL = "Select ..." Or sqlU_VAL = "Seleccionar ..." Or sqlU_VAL = "Seleccione ..." Then sqlU_VAL = "0"
                                     If rs.HasRows Then
-                                        sqlBK_VAL = rs(zv_field_name)
+                                        sqlBK_VAL = If(IsDBNull(rs(zv_field_name)), "NULL", rs(zv_field_name))
                                     End If
                                 Else
                                     If InStr(1, "DATETIME SMALLDATETIME DATE DATETIME2 DATETIMEOFFSET", ValorVariable("temp." & zv_field_name & ".type"), CompareMethod.Text) <> 0 Then
                                         zv_size = 30
                                         If Not (IsDate(sqlU_VAL)) Then
                                             sqlU_VAL = ""
-                                            sqlU_VAL = "''"
                                         Else
-                                            sqlU_VAL = "'" & CDate(sqlU_VAL).ToString & "'"
+                                            sqlU_VAL = CDate(sqlU_VAL).ToString("yyyy-MM-dd HH:mm:ss")
                                         End If
                                     Else
-                                        sqlU_VAL = "N'" & Replace_Html_Entities(Left(sqlU_VAL, zv_size)) & "'"
+                                        sqlU_VAL = Replace_Html_Entities(Left(sqlU_VAL, zv_size))
                                     End If
                                     If rs.HasRows Then
                                         sqlBK_VAL = "N'" & rs(zv_field_name) & "'"
@@ -403,7 +404,8 @@ LNK_Screen_Update:
 
                                 FieldName = "id"
                                 If zv_field_name.ToLower <> FieldName Then
-                                    sqlU_ROW = sqlU_ROW & zv_field_name & "=" & sqlU_VAL & ","
+                                    sqlU_ROW = sqlU_ROW & zv_field_name & "=@p" & UpdateValues.Count & ","
+                                    UpdateValues.Add(Replace(Replace(sqlU_VAL, vbCrLf, "··[ENTER]··"), vbCr, "··[ENTER]··"))
                                     If rs.HasRows Then
                                         sqlU_ROWBK = sqlU_ROWBK & zv_field_name & "=" & sqlBK_VAL & ","
                                     End If
@@ -413,7 +415,7 @@ LNK_Screen_Update:
 
                         sqlU_ROW = Left(sqlU_ROW, Len(sqlU_ROW) - 1)
                         FieldName = "id"
-                        sqlU_ROW = sqlU_ROW & " where " & FieldName & "='" & Replace(CmtoSearch, "'", "''") & "'"
+                        sqlU_ROW = sqlU_ROW & " where " & FieldName & "=@id"
                         If rs.HasRows Then
                             sqlU_ROWBK = Left(sqlU_ROWBK, Len(sqlU_ROWBK) - 1)
                             sqlU_ROWBK = sqlU_ROWBK & " where " & FieldName & "='" & Replace(CmtoSearch, "'", "''") & "'"
@@ -421,6 +423,7 @@ LNK_Screen_Update:
                         Else
                             AsignaValor("F", "QueryToRestore")
                         End If
+                        command.Close()
 
                         command = New SqlConnection
                         command.ConnectionString = DB_Connection_Server(DB_Connection_Selected)
@@ -437,6 +440,8 @@ LNK_Screen_Update:
                             sqlU_ROW = Replace(sqlU_ROW, "=  ,", "=0,")
                             sqlU_ROW = Replace(sqlU_ROW, "=   ,", "=0,")
                             commandCnt = New SqlCommand(sqlU_ROW, command)
+                            For n As Integer = 0 To UpdateValues.Count - 1 : commandCnt.Parameters.AddWithValue("@p" & n, UpdateValues(n)) : Next
+                            commandCnt.Parameters.AddWithValue("@id", If(CmtoSearch, ""))
                             commandCnt.CommandTimeout = 0
                             commandCnt.ExecuteNonQuery()
                             commandCnt.Dispose()
@@ -997,12 +1002,12 @@ LNK_Screen_Retrieve:
                                                 Display_Size_Num = zv_size
                                             End If
                                             If findQuery_IdVal <> 0 Then
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             Else
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             End If
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "_"
                                         Dim Display_Size_Num As Integer = 0
                                         If zv_size >= 68 Then
@@ -1019,19 +1024,19 @@ LNK_Screen_Retrieve:
                                                 ctSend("<input type='hidden' name='Valida_SP_Tabla_" & Trim(Str(I)) & "' value='" & dEnc_Type2(Replace(Replace(zv_Commands, "__cmp_id__", ValorVariable("cmp_id"), , , CompareMethod.Text), "'", "`"), "01234567890123456789", "01234567890123456789ABC") & "'>")
                                             End If
                                             If findQuery_IdVal <> 0 Then
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             Else
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             End If
 
                                         Else
                                             If findQuery_IdVal <> 0 Then
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             Else
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             End If
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "@"
                                         Dim Display_Size_Num As Integer = 0
                                         If zv_size >= 68 Then
@@ -1058,14 +1063,14 @@ LNK_Screen_Retrieve:
                                                 ctSend("<input type='hidden' name='Valida_SP_Tabla_" & Trim(Str(I)) & "' value='" & dEnc_Type2(Replace(Replace(zv_Commands, "__cmp_id__", ValorVariable("cmp_id"), , , CompareMethod.Text), "'", "`"), "01234567890123456789", "01234567890123456789ABC") & "'>")
                                             End If
                                         End If
-                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
 
                                         If findQuery_IdVal <> 0 Then
                                             ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoNumericTextBox({ " & Replace("format='########',decimals=0", "=", ":") & "  }).data('kendoNumericTextBox');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                         Else
                                             ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoNumericTextBox({ " & Replace("format='########',decimals=0", "=", ":") & "  });</script>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "-"
                                         If zv_Commands <> "" Then
                                             ctSend("<span style='vertical-align: middle'>")
@@ -1114,12 +1119,12 @@ LNK_Screen_Retrieve:
                                                 Display_Size_Num = zv_size
                                             End If
                                             If findQuery_IdVal <> 0 Then
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             Else
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             End If
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "^" 'Kendo Auto Complete
                                         If zv_Commands <> "" Then
                                             ctSend("<span style='vertical-align: middle'>")
@@ -1157,7 +1162,7 @@ LNK_Screen_Retrieve:
                                             ctSend("];")
 
                                             If findQuery_IdVal <> 0 Then
-                                                ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoDropDownList({ dataSource: data_" & zv_field_name & ", filter: 'startswith', placeholder: '" & zv_Title & "', separator: ', ' }).data('kendoDropDownList');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
+                                                ctSend("var num=$('#Cmp_" & zv_field_name & "').kendoDropDownList({ dataSource: data_" & zv_field_name & ", filter: 'startswith', placeholder: '" & zv_Title & "', separator: ', ' }).data('kendoDropDownList');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                             Else
                                                 ctSend("$('#Cmp_" & zv_field_name & "').kendoAutoComplete({ dataSource: data_" & zv_field_name & ", filter: 'startswith', placeholder: '" & zv_Title & "', separator: ', ' });</script>")
                                             End If
@@ -1170,12 +1175,12 @@ LNK_Screen_Retrieve:
                                                 Display_Size_Num = zv_size
                                             End If
                                             If findQuery_IdVal <> 0 Then
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='width: " & findQuery_IdVal & "px;height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             Else
-                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                                ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                             End If
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "$"
                                         Dim Display_Size_Num As Integer = 0
                                         If zv_size >= 68 Then
@@ -1193,14 +1198,14 @@ LNK_Screen_Retrieve:
                                             ctSend("<script src='/jquery.min.js'></script>")
                                             ctSend("<script src='/kendo.all.min.js'></script>")
                                         End If
-                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
 
                                         If findQuery_IdVal <> 0 Then
                                             ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoNumericTextBox({ format: 'c',decimals: 2 }).data('kendoNumericTextBox');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                         Else
                                             ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoNumericTextBox({ format: 'c',decimals: 2 });</script>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "%"
                                         Dim Display_Size_Num As Integer = 0
                                         If zv_size >= 68 Then
@@ -1218,13 +1223,13 @@ LNK_Screen_Retrieve:
                                             ctSend("<script src='/jquery.min.js'></script>")
                                             ctSend("<script src='/kendo.all.min.js'></script>")
                                         End If
-                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                         If findQuery_IdVal <> 0 Then
                                             ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoNumericTextBox({ format: 'p2',min: 0, max: 1, step: 0.01,decimals: 4 }).data('kendoNumericTextBox');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                         Else
                                             ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoNumericTextBox({ format: 'p2',min: 0, max: 1, step: 0.01,decimals: 4 });</script>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "#"
                                         Dim Display_Size_Num As Integer = 0
                                         If zv_size >= 68 Then
@@ -1251,20 +1256,20 @@ LNK_Screen_Retrieve:
                                             zv_Commands = Right(zv_Commands, Len(zv_Commands) - findQuery_IdVal_Pos)
                                         End If
 
-                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
+                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' size='" & Display_Size_Num & "' style='height: 24px;font-family: Courier; font-size: 12px; border-style: solid; border-width: 1;border-color:#888888'>")
                                         If findQuery_IdVal <> 0 Then
                                             ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoNumericTextBox({ " & Replace(zv_Commands, "=", ":") & "  }).data('kendoNumericTextBox');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                         Else
                                             ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoNumericTextBox({ " & Replace(zv_Commands, "=", ":") & "  });</script>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "C"
                                         If findQuery_IdVal <> 0 Then
-                                            ctSend("<input autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' type='color' style='width: " & findQuery_IdVal & "px'>")
+                                            ctSend("<input autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' type='color' style='width: " & findQuery_IdVal & "px'>")
                                         Else
-                                            ctSend("<input autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' type='color'>")
+                                            ctSend("<input autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' type='color'>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "D"
                                         If KendoElement = 0 Then
                                             KendoElement = -1
@@ -1276,13 +1281,13 @@ LNK_Screen_Retrieve:
                                             ctSend("<script src='/jquery.min.js'></script>")
                                             ctSend("<script src='/kendo.all.min.js'></script>")
                                         End If
-                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' style='width:110px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
+                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' style='width:110px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
                                         If findQuery_IdVal <> 0 Then
                                             ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoDatePicker({ format: '" & zv_Commands & "' }).data('kendoDatePicker');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                         Else
                                             ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoDatePicker({ format: '" & zv_Commands & "' });</script>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "T"
                                         If KendoElement = 0 Then
                                             KendoElement = -1
@@ -1294,13 +1299,13 @@ LNK_Screen_Retrieve:
                                             ctSend("<script src='/jquery.min.js'></script>")
                                             ctSend("<script src='/kendo.all.min.js'></script>")
                                         End If
-                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' style='width:100px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
+                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' style='width:100px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
                                         If findQuery_IdVal <> 0 Then
                                             ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoTimePicker().data('kendoTimePicker');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                         Else
                                             ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoTimePicker();</script>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "N"
                                         If KendoElement = 0 Then
                                             KendoElement = -1
@@ -1312,13 +1317,13 @@ LNK_Screen_Retrieve:
                                             ctSend("<script src='/jquery.min.js'></script>")
                                             ctSend("<script src='/kendo.all.min.js'></script>")
                                         End If
-                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' style='width:190px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
+                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' style='width:190px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
                                         If findQuery_IdVal <> 0 Then
                                             ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoDateTimePicker().data('kendoDateTimePicker');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                         Else
                                             ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoDateTimePicker();</script>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "M"
                                         If KendoElement = 0 Then
                                             KendoElement = -1
@@ -1330,13 +1335,13 @@ LNK_Screen_Retrieve:
                                             ctSend("<script src='/jquery.min.js'></script>")
                                             ctSend("<script src='/kendo.all.min.js'></script>")
                                         End If
-                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "' maxlength='" & zv_size & "' style='width:150px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
+                                        ctSend("<input type='text' autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "' maxlength='" & zv_size & "' style='width:150px; font-family: Courier; font-size: 12px; border-style: solid; border-width: 1'>")
                                         If findQuery_IdVal <> 0 Then
                                             ctSend("<script>var num=$('#Cmp_" & zv_field_name & "').kendoDatePicker({ start: 'year', depth: 'year', format: 'MMMM yyyy' }).data('kendoDatePicker');num.wrapper.width('" & findQuery_IdVal & "px');</script>")
                                         Else
                                             ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoDatePicker({ start: 'year', depth: 'year', format: 'MMMM yyyy' });</script>")
                                         End If
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "."
                                         StrSelectSp_value = Replace(RandomCod(), "-", "")
                                         ctSend("  <SCRIPT language=JavaScript type=text/javascript>")
@@ -1351,37 +1356,37 @@ LNK_Screen_Retrieve:
                                         Else
                                             ctSend("<input autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " type='checkbox' name='CheckBox_Active_" & StrSelectSp_value & "' onclick='TestCKBox_Active_" & StrSelectSp_value & "()'>")
                                         End If
-                                        ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "'>")
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "*"
                                         If zv_field_name.ToLower <> "id" Or ValorVariable("__Screen_Id_Visible") = "T" Then
-                                            ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;'><font color=#333333>" & Replace(Left(StrCmpValue & Space(zv_size), zv_size), " ", "&nbsp;") & "</font>&nbsp;</span>")
-                                            ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "'>")
-                                            If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                            ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;'><font color=#333333>" & Replace(HtmlValue(Left(StrCmpValue & Space(zv_size), zv_size)), " ", "&nbsp;") & "</font>&nbsp;</span>")
+                                            ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
+                                            If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                         Else
-                                            ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "'>")
-                                            If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                            ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
+                                            If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                         End If
                                     Case "H"
                                         If zv_field_name.ToLower <> "id" Or ValorVariable("__Screen_Id_Visible") = "T" Then
-                                            ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "'>")
-                                            If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                            ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
+                                            If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                         Else
-                                            ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "'>")
-                                            If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                            ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
+                                            If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                         End If
                                     Case "A"
-                                        ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'><a href='" & StrCmpValue & "'>" & StrCmpValue & "</a></font>&nbsp;</span>")
-                                        ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "'>")
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        ctSend("<span style='background-color: #999999'><font style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;color=#333333'><a href='" & HtmlValue(StrCmpValue) & "'>" & HtmlValue(StrCmpValue) & "</a></font>&nbsp;</span>")
+                                        ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                     Case "~"
                                         ctSend("<span style='font-size: 13px;font-family: Arial, Helvetica, sans-serif;'><font color=#333333>" & Right(zv_field_name, Len(zv_field_name) - 2) & "</font>&nbsp;</span>")
                                     Case "+"
                                         StrCmpValue = Replace(StrCmpValue, "··[ENTER]··", vbLf)
                                         If zv_Commands <> "" Then
-                                            ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' " & zv_Commands & ">" & StrCmpValue & "</textarea>")
+                                            ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' " & zv_Commands & ">" & HtmlValue(StrCmpValue) & "</textarea>")
                                         Else
-                                            ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' rows='" & ValorVariable("__Screen_TextAreaRows") & "' id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' cols='" & ValorVariable("__Screen_TextAreaCols") & "'>" & StrCmpValue & "</textarea>")
+                                            ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' rows='" & ValorVariable("__Screen_TextAreaRows") & "' id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' cols='" & ValorVariable("__Screen_TextAreaCols") & "'>" & HtmlValue(StrCmpValue) & "</textarea>")
                                         End If
                                         Body_Html_Commands = Body_Html_Commands & " try{ document.getElementById('Cmp_" & zv_field_name & "').value=document.getElementById('Cmp_" & zv_field_name & "').value.replaceAll(String.fromCharCode(13),'');  }catch(e){  } " & vbCrLf
                                         Body_Html_Commands = Body_Html_Commands & " try{ document.getElementById('Cmp_" & zv_field_name & "').value=document.getElementById('Cmp_" & zv_field_name & "').value.replaceAll(String.fromCharCode(10),'~[E]~');  }catch(e){  } " & vbCrLf
@@ -1399,9 +1404,9 @@ LNK_Screen_Retrieve:
                                             ctSend("<script src='/kendo.all.min.js'></script>")
                                         End If
                                         If zv_Commands <> "" Then
-                                            ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' " & zv_Commands & ">" & StrCmpValue & "</textarea>")
+                                            ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' " & zv_Commands & ">" & HtmlValue(StrCmpValue) & "</textarea>")
                                         Else
-                                            ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' rows='" & ValorVariable("__Screen_TextAreaRows") & "' id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' cols='" & ValorVariable("__Screen_TextAreaCols") & "'>" & StrCmpValue & "</textarea>")
+                                            ctSend("<br>&nbsp;&nbsp;&nbsp;<textarea spellcheck=false style='font-size: 12px;color: #ffFFFF;background-color:#000000' rows='" & ValorVariable("__Screen_TextAreaRows") & "' id='Cmp_" & zv_field_name & "' name='Cmp_" & zv_field_name & "' cols='" & ValorVariable("__Screen_TextAreaCols") & "'>" & HtmlValue(StrCmpValue) & "</textarea>")
                                         End If
                                         ctSend("<script>$('#Cmp_" & zv_field_name & "').kendoEditor();</script>")
 
@@ -1422,8 +1427,8 @@ LNK_Screen_Retrieve:
                                         Else
                                             ctSend("<input autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " type='checkbox' name='CheckBox_Active_" & StrSelectSp_value & "' onclick='TestCKBox_Active_" & StrSelectSp_value & "()'>")
                                         End If
-                                        ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & StrCmpValue & "'>")
-                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & StrCmpValue & "'>")
+                                        ctSend("<input type='hidden' name='Cmp_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
+                                        If zv_CmpOldYN <> 0 Then ctSend("<input type='hidden' name='CmpOld_" & zv_field_name & "' value='" & HtmlValue(StrCmpValue) & "'>")
                                         ctSend("  <font style='font-size: 13px;font-family: Courier;'><font color=#333333>&nbsp;Choose A File:&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;</font><input autocomplete='off' readonly onfocus=" & Chr(34) & "this.removeAttribute('readonly');" & Chr(34) & " type='file' name='imagefield_" & zv_field_name & "'></font>")
                                 End Select
 
@@ -1447,11 +1452,12 @@ LNK_Screen_Retrieve:
                     ctSend("<input type='hidden' name='Cmp_Hidden_Table_Name' value='" & TableName & "'>")
                     ctSend("<input type='hidden' name='Cmp_Hidden_Table_Key' value='" & FieldName & "'>")
                     ctSend("<input type='hidden' name='Cmp_Hidden_Screen_Search' value='" & Hidden_Screen_Search & "'>")
-                    ctSend("<input type='hidden' name='Cmp_Hidden_Find_Query' value='" & ValorVariable("CSeti_FindQuery") & "'>")
+                    ctSend("<input type='hidden' name='Cmp_Hidden_Find_Query' value='" & System.Net.WebUtility.HtmlEncode(ValorVariable("CSeti_FindQuery")) & "'>")
                     ctSend("  </form>")
 
                     rs.Close()
                     stmt.Dispose()
+                    command.Close()
 
                     If cseti_temp_rowscount <> 0 Then
                         command = New SqlConnection

@@ -475,7 +475,7 @@ post_Newsinsert:
                         If InStr(1, "BIGINT INT SMALLINT TINYINT BIT DECIMAL NUMERIC MONEY SMALLMONEY FLOAT REAL BYTE CURRENCY DECIMAL DOUBLE INT16 INT32 INT64 SBYTE SINGLE UINT16 UINT32 UINT64 VARNUMERIC", ValorVariable("temp." & cmpfield & ".type"), CompareMethod.Text) Then
                             fldsize = Val(ValorVariable("temp." & cmpfield & ".numericprecision"))
                             If Trim(writetofield) = "" Or writetofield = "Select ..." Or writetofield = "Seleccionar ..." Or writetofield = "Seleccione ..." Then writetofield = "0"
-                            If driwho.HasRows = True Then writetofield_reversed = driwho.Item(cmpfield)
+                            If driwho.HasRows = True Then writetofield_reversed = If(IsDBNull(driwho.Item(cmpfield)), "NULL", driwho.Item(cmpfield))
                         Else
 
                             If InStr(1, "DATETIME SMALLDATETIME DATE DATETIME2 DateTimeOffset", ValorVariable("temp." & cmpfield & ".type"), CompareMethod.Text) Then

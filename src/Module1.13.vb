@@ -22,6 +22,7 @@ Partial Module Module1
                 MyCampoLabel = Replace(MyCampoLabel, " [", "[")
                 MyCampoLabel = Replace(MyCampoLabel, "] ", "]")
             Loop Until InStr(MyCampoLabel, " [") = 0 And InStr(MyCampoLabel, "] ") = 0
+            MyCampoLabel = Replace(MyCampoLabel, "'", "''")
             MyCampoLabel = Replace(MyCampoLabel, "][", "' as n union all select '")
             MyCampoLabel = Replace(MyCampoLabel, "]", "' as n order by n")
             MyCampoLabel = Replace(MyCampoLabel, "[", "select '")
@@ -134,9 +135,9 @@ Partial Module Module1
                         MyCampoLabel = Replace(MyCampoLabel, "&#183;&#183;[ENTER]&#183;&#183;", vbCrLf)
 
                         If CurrentValue = myId Then
-                            ctSend("<option value=" & Chr(34) & myId & Chr(34) & " selected>" & MyCampoLabel & "</option>")
+                            ctSend("<option value=" & Chr(34) & HtmlValue(myId) & Chr(34) & " selected>" & HtmlValue(MyCampoLabel) & "</option>")
                         Else
-                            ctSend("<option value=" & Chr(34) & myId & Chr(34) & ">" & MyCampoLabel & "</option>")
+                            ctSend("<option value=" & Chr(34) & HtmlValue(myId) & Chr(34) & ">" & HtmlValue(MyCampoLabel) & "</option>")
                         End If
                     Catch ex As Exception
                         i = -1
@@ -175,6 +176,7 @@ Partial Module Module1
                             myId = Replace(myId, " [", "[")
                             myId = Replace(myId, "] ", "]")
                         Loop Until InStr(myId, " [") = 0 And InStr(myId, "] ") = 0
+                        myId = Replace(myId, "'", "''")
                         myId = Replace(myId, "][", "' as n union all select '")
                         myId = Replace(myId, "]", "' as n order by n")
                         myId = Replace(myId, "[", "select '")
@@ -194,15 +196,15 @@ Partial Module Module1
 
                         If InStr(myId, "...|...") Then
                             If CurrentValue = Right(myId, Len(myId) - InStr(myId, "...|...") - 6) Then
-                                ctSend("<option selected>" & myId & "</option>")
+                                ctSend("<option selected>" & HtmlValue(myId) & "</option>")
                             Else
-                                ctSend("<option>" & myId & "</option>")
+                                ctSend("<option>" & HtmlValue(myId) & "</option>")
                             End If
                         Else
                             If CurrentValue = myId Then
-                                ctSend("<option selected>" & myId & "</option>")
+                                ctSend("<option selected>" & HtmlValue(myId) & "</option>")
                             Else
-                                ctSend("<option>" & myId & "</option>")
+                                ctSend("<option>" & HtmlValue(myId) & "</option>")
                             End If
                         End If
                     Catch ex As Exception
@@ -247,6 +249,7 @@ Partial Module Module1
                 MyCampoLabel = Replace(MyCampoLabel, " [", "[")
                 MyCampoLabel = Replace(MyCampoLabel, "] ", "]")
             Loop Until InStr(MyCampoLabel, " [") = 0 And InStr(MyCampoLabel, "] ") = 0
+            MyCampoLabel = Replace(MyCampoLabel, "'", "''")
             MyCampoLabel = Replace(MyCampoLabel, "][", "' as n union all select '")
             MyCampoLabel = Replace(MyCampoLabel, "]", "' as n order by n")
             MyCampoLabel = Replace(MyCampoLabel, "[", "select '")
@@ -335,9 +338,9 @@ Partial Module Module1
                     MyCampoLabel = Replace(MyCampoLabel, "&#183;&#183;[ENTER]&#183;&#183;", vbCrLf)
 
                     If CurrentValue = myId Then
-                        ctSend("<option value=" & Chr(34) & myId & Chr(34) & " selected>" & MyCampoLabel & "</option>")
+                        ctSend("<option value=" & Chr(34) & HtmlValue(myId) & Chr(34) & " selected>" & HtmlValue(MyCampoLabel) & "</option>")
                     Else
-                        ctSend("<option value=" & Chr(34) & myId & Chr(34) & ">" & MyCampoLabel & "</option>")
+                        ctSend("<option value=" & Chr(34) & HtmlValue(myId) & Chr(34) & ">" & HtmlValue(MyCampoLabel) & "</option>")
                     End If
                 Catch ex As Exception
                     i = -1
@@ -376,6 +379,7 @@ Partial Module Module1
                         myId = Replace(myId, " [", "[")
                         myId = Replace(myId, "] ", "]")
                     Loop Until InStr(myId, " [") = 0 And InStr(myId, "] ") = 0
+                    myId = Replace(myId, "'", "''")
                     myId = Replace(myId, "][", "' as n union all select '")
                     myId = Replace(myId, "]", "' as n order by n")
                     myId = Replace(myId, "[", "select '")
@@ -395,15 +399,15 @@ Partial Module Module1
 
                     If InStr(myId, "...|...") Then
                         If CurrentValue = Right(myId, Len(myId) - InStr(myId, "...|...") - 6) Then
-                            ctSend("<option selected>" & myId & "</option>")
+                            ctSend("<option selected>" & HtmlValue(myId) & "</option>")
                         Else
-                            ctSend("<option>" & myId & "</option>")
+                            ctSend("<option>" & HtmlValue(myId) & "</option>")
                         End If
                     Else
                         If CurrentValue = myId Then
-                            ctSend("<option selected>" & myId & "</option>")
+                            ctSend("<option selected>" & HtmlValue(myId) & "</option>")
                         Else
-                            ctSend("<option>" & myId & "</option>")
+                            ctSend("<option>" & HtmlValue(myId) & "</option>")
                         End If
                     End If
                 Catch ex As Exception

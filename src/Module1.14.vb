@@ -26,6 +26,7 @@ Partial Module Module1
                 in_Value = Replace(in_Value, "] ", "]")
             Loop Until Not (InStr(in_Value, " [") <> 0 Or InStr(in_Value, "] ") <> 0)
 
+            in_Value = Replace(in_Value, "'", "''")
             in_Value = Replace(in_Value, "][", "' as n union all select '")
             in_Value = Replace(in_Value, "]", "' as n order by n")
             in_Value = Replace(in_Value, "[", "select '")
@@ -197,6 +198,7 @@ Partial Module Module1
                         in_Value = Replace(in_Value, "] ", "]")
                     Loop Until Not (InStr(in_Value, " [") <> 0 Or InStr(in_Value, "] ") <> 0)
 
+                    in_Value = Replace(in_Value, "'", "''")
                     in_Value = Replace(in_Value, "][", "' as n union all select '")
                     in_Value = Replace(in_Value, "]", "' as n order by n")
                     in_Value = Replace(in_Value, "[", "select '")
@@ -283,6 +285,7 @@ Partial Module Module1
                 in_Value = Replace(in_Value, "] ", "]")
             Loop Until Not (InStr(in_Value, " [") <> 0 Or InStr(in_Value, "] ") <> 0)
 
+            in_Value = Replace(in_Value, "'", "''")
             in_Value = Replace(in_Value, "][", "' as n union all select '")
             in_Value = Replace(in_Value, "]", "' as n order by n")
             in_Value = Replace(in_Value, "[", "select '")
@@ -425,6 +428,7 @@ Partial Module Module1
                         in_Value = Replace(in_Value, "] ", "]")
                     Loop Until Not (InStr(in_Value, " [") <> 0 Or InStr(in_Value, "] ") <> 0)
 
+                    in_Value = Replace(in_Value, "'", "''")
                     in_Value = Replace(in_Value, "][", "' as n union all select '")
                     in_Value = Replace(in_Value, "]", "' as n order by n")
                     in_Value = Replace(in_Value, "[", "select '")

@@ -436,6 +436,7 @@ NextColumn4:
                 x = Replace(x, " [", "[")
                 x = Replace(x, "] ", "]")
             Loop Until InStr(x, " [", vbBinaryCompare) = 0 And InStr(x, "] ", vbBinaryCompare) = 0
+            x = Replace(x, "'", "''")
             x = Replace(x, "][", "' as n union all select '")
             x = Replace(x, "]", "' as n order by n")
             x = Replace(x, "[", "select '")
@@ -623,6 +624,7 @@ NextColumn4:
                         x = Replace(x, " [", "[")
                         x = Replace(x, "] ", "]")
                     Loop Until InStr(x, " [", vbBinaryCompare) = 0 And InStr(x, "] ", vbBinaryCompare) = 0
+                    x = Replace(x, "'", "''")
                     x = Replace(x, "][", "' as n union all select '")
                     x = Replace(x, "]", "' as n order by n")
                     x = Replace(x, "[", "select '")

@@ -44,6 +44,7 @@ Partial Module Module1
             Loop Until InStr(Value1, " [") = 0 And InStr(Value1, "] ") = 0
             ' Order matters. Inner "][" pairs become unions first, so the only "]" left is the
             ' last one and the only "[" left is the first.
+            Value1 = Replace(Value1, "'", "''")
             Value1 = Replace(Value1, "][", "' as n union all select '")
             Value1 = Replace(Value1, "]", "' as n order by n")
             Value1 = Replace(Value1, "[", "select '")
@@ -220,6 +221,7 @@ Partial Module Module1
                         Value1 = Replace(Value1, " [", "[")
                         Value1 = Replace(Value1, "] ", "]")
                     Loop Until InStr(Value1, " [") = 0 And InStr(Value1, "] ") = 0
+                    Value1 = Replace(Value1, "'", "''")
                     Value1 = Replace(Value1, "][", "' as n union all select '")
                     Value1 = Replace(Value1, "]", "' as n order by n")
                     Value1 = Replace(Value1, "[", "select '")

@@ -2,7 +2,7 @@
 ' 01), driven as the browser drives it (GET links, text/plain POSTs).
 Public Class ScreenTests
     Private Const Page As String = "customers_t"
-    Private Const Row As String = "__SCREEN_ROW ""id||=:Name:>name||-:City:cities->city||-:Category:[Gold][Silver][Bronze]>category||-:Branch:select name from cities order by name>branch""" & vbCrLf &
+    Private Const Row As String = "__SCREEN_ROW ""id||=:Name:>name||-:City:cities->city||-:Category:[Gold][Silver][Bronze][Owner's pick]>category||-:Branch:select name from cities order by name>branch""" & vbCrLf &
                                   "__SCREEN_ROW ""=:Referrer:select name from customers order by name>referrer||^:Partner:select name from customers order by name>partner||D:Birth date:>birthdate||+:Notes:>notes"""
 
     Friend Shared Function Code(Optional table As String = "customers") As String
@@ -135,7 +135,7 @@ Public Class ScreenTests
     Public Sub LookupsListTheirChoicesWithCurrentValueSelected()
         Dim html = Post("SetiCom=1", "CSeti_CmptoSearch=id", "CSeti_TexttoSearch=1")
         Assert.Matches("id='Cmp_city'[\s\S]*<option selected>Lima</option>[\s\S]*kendoDropDownList", html)
-        Assert.Matches("id='Cmp_category'[\s\S]*<option>Bronze</option>[\s\S]*<option selected>Gold</option>", html)
+        Assert.Matches("id='Cmp_category'[\s\S]*<option>Bronze</option>[\s\S]*<option selected>Gold</option>[\s\S]*<option>Owner&#39;s pick</option>", html)
         Assert.Matches("id='Cmp_branch'[\s\S]*<option selected>Quito</option>", html)
         Assert.Matches("id='Cmp_referrer'[\s\S]*<option>Carla Ruiz</option>[\s\S]*kendoComboBox", html)
         Assert.Contains("""Ann Lee"",""Bob Stone"",""Carla Ruiz""", html)
