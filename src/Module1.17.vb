@@ -2,7 +2,7 @@ Partial Module Module1
 
     Sub ShowFormWithError(ScreenId As String, CurrentUrl As String, FatalErrorMessage As String)
 
-        ctSend(" <form name=Seti_" & ScreenId & " enctype='text/plain'  autocomplete='false'  method=POST action='" & System.Net.WebUtility.HtmlEncode(CurrentUrl) & "'>")
+        ctSend(" <form name=Seti_" & ScreenId & " id='Seti_" & ScreenId & "' enctype='text/plain'  autocomplete='false'  method=POST action='" & System.Net.WebUtility.HtmlEncode(CurrentUrl) & "'>")
         ' Carries the action code that doSubmitSetiScreen sets before each submit.
         ctSend("  <input type='hidden' name='SetiCom'>")
         ctSend(" <script language='JavaScript'>")

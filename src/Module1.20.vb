@@ -317,7 +317,6 @@ Get_Record:
                 ' column order.
                 myCol = Table_DataReader.Item(CurRow).ToString()
                 Current_Column_Name = schemaRow.Item(dtSchemaTable.Columns("ColumnName")).ToString()
-                If CurRow = Fields_to_Display Then GoTo Next_Row
                 If CurRow = 0 Then
                     GenericForm_Field1_val = myCol
                     ' Only whether the hyperlink column is non-empty matters; its value is not put
@@ -347,6 +346,7 @@ Get_Record:
                         End If
                     End If
                 End If
+                If CurRow = Fields_to_Display Then GoTo Next_Row
 
                 screen_colSpan = Val(schemaRow.Item(dtSchemaTable.Columns("ColumnSize")).ToString())
                 dataTypeName = schemaRow.Item(dtSchemaTable.Columns("DataTypeName")).ToString()

@@ -5,7 +5,7 @@ Public Class ReportTests
     Private Shared Function Code(Optional fromTable As String = "customers", Optional extra As String = "", Optional lookup As String = "select name from cities order by name") As String
         Return String.Join(vbCrLf, {"<html><body>", "__PRINTSTART", "__REPORT_INIT", extra, "__REPORT_TITLE ""Customer report""", "__REPORT_COMMANDS ""Report""",
             "__LET Q = ""01:select id, name, city, category, id as Xbuilder_Hyperlink from " & fromTable & " where locate(`"" .. CMP_CITY .. ""`, city)<>0 order by name""",
-            "__REPORT_QUERY Q", "__REPORT_ROW ""=:City:>city||-:Category:[Gold][Silver][Bronze]>category||=:Branch:" & lookup & ">branch||+:Notes:>notes||.:Active:>active||D:Since:>since""",
+            "__REPORT_QUERY Q", "__REPORT_ROW ""=:City:>city||-:Category:[Gold][Silver][Bronze][Owner's pick]>category||=:Branch:" & lookup & ">branch||+:Notes:>notes||.:Active:>active||D:Since:>since""",
             "__REPORT_DISPLAYLISTMAXRESULTS ""10""", "__LET __Report_TargetURL = ""customers_t""", "__SHOWREPORT", "__PRINTEND", "__SHOWPRINTBUTTON",
             "__WRITE ""err="" .. REPORTSHOW_ERROR", "</body></html>"})
     End Function
@@ -26,7 +26,7 @@ Public Class ReportTests
         Assert.Contains("<b>Customer report</b>", html)
         Assert.Contains("doSubmitSetiReportShow(Seti_", html)
         Assert.Contains("<input type='text' autocomplete='off' name='Cmp_city'", html)
-        Assert.Matches("id='Cmp_category'[\s\S]*<option>Bronze</option>[\s\S]*<option>Gold</option>", html)
+        Assert.Matches("id='Cmp_category'[\s\S]*<option>Bronze</option>[\s\S]*<option>Gold</option>[\s\S]*<option>Owner&#39;s pick</option>", html)
         Assert.Matches("id='Cmp_branch'[\s\S]*<option>Bogota</option>", html)
         Assert.Contains("<textarea rows='10' name='Cmp_notes'", html)
         Assert.Contains("type='checkbox' name='CheckBox_Active_", html)
