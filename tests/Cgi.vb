@@ -21,7 +21,7 @@ Public Module Cgi
         Return RequestBytes(query, If(body Is Nothing, Nothing, Text.Encoding.UTF8.GetBytes(body)), remoteAddr, contentType)
     End Function
 
-    Public Function RequestBytes(query As String, body As Byte(), Optional remoteAddr As String = "127.0.0.1", Optional contentType As String = "text/plain", Optional pathTranslated As String = Nothing) As String
+    Public Function RequestBytes(query As String, body As Byte(), Optional remoteAddr As String = "127.0.0.1", Optional contentType As String = "text/plain", Optional pathTranslated As String = Nothing, Optional firstPart As Integer = 0) As String
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ConsoleApplication2.exe") & """")
         info.UseShellExecute = False
         info.RedirectStandardInput = True
@@ -35,7 +35,13 @@ Public Module Cgi
         info.EnvironmentVariables("CONTENT_LENGTH") = If(body Is Nothing, "0", body.Length.ToString())
         info.EnvironmentVariables("CONTENT_TYPE") = If(body Is Nothing, "", contentType)
         Using p As Process = Process.Start(info)
-            If body IsNot Nothing Then p.StandardInput.BaseStream.Write(body, 0, body.Length)
+            ' With firstPart, the body arrives in two writes half a second apart, as a slow client sends it.
+            If firstPart > 0 Then
+                p.StandardInput.BaseStream.Write(body, 0, firstPart)
+                p.StandardInput.BaseStream.Flush()
+                Threading.Thread.Sleep(500)
+            End If
+            If body IsNot Nothing Then p.StandardInput.BaseStream.Write(body, firstPart, body.Length - firstPart)
             p.StandardInput.Close()
             Dim output As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
