@@ -68,6 +68,7 @@ Public Class LanguageTests
     Public Sub RuntimeErrorsForMissingLabelAndUnknownCommand()
         Assert.Contains("__Goto -without- valid target", RunPage("lang_goto", "__GOTO NOWHERE"))
         Assert.Contains("Unknown Command", RunPage("lang_unknown", "__NO_SUCH_COMMAND 1"))
+        Assert.DoesNotContain("App Timeout", RunPage("lang_unpaired", "__TIMEOUT 2000" & vbCrLf & "__LET Y = __INSTR(""abc"", "")"))
     End Sub
 
     <Fact>

@@ -155,5 +155,6 @@ Public Class ScreenTests
         Dim html = Request(Page)
         Assert.Contains("Query to Retrieve:Select * from no_such_table", html)
         Assert.Contains("no_such_table&#39; doesn&#39;t exist", html)
+        Assert.Matches("<form name=Seti_(\w+) id='Seti_\1'", html)
     End Sub
 End Class
