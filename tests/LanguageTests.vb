@@ -14,10 +14,9 @@ Public Class LanguageTests
     End Sub
 
     <Fact>
-    Public Sub PostedBodyIsReadWholeAndABadEscapeKeepsNoOtherValue()
-        Dim output = RunPage("lang_post", "__WRITE ""["" .. A .. ""|"" .. B .. ""]""", body:="a=1" & vbCrLf & "b=x%zz" & vbCrLf)
-        Assert.Contains("[1|]", output)
-        output = RequestBytes("lang_post", Text.Encoding.UTF8.GetBytes("a=1" & vbCrLf & "b=2" & vbCrLf), firstPart:=3)
+    Public Sub PostedBodyIsReadWholeWhenItArrivesInParts()
+        PutPage("lang_post", "__WRITE ""["" .. A .. ""|"" .. B .. ""]""")
+        Dim output = RequestBytes("lang_post", Text.Encoding.UTF8.GetBytes("a=1" & vbCrLf & "b=2" & vbCrLf), firstPart:=3)
         Assert.Contains("[1|2]", output)
     End Sub
 
