@@ -429,16 +429,7 @@ LNK_Screen_Update:
                         command.ConnectionString = DB_Connection_Server(DB_Connection_Selected)
                         command.Open()
 
-                        sqlU_ROW = Replace(sqlU_ROW, vbCrLf, "··[ENTER]··")
-                        sqlU_ROW = Replace(sqlU_ROW, vbCr, "··[ENTER]··")
                         Try
-                            sqlU_ROW = Replace(sqlU_ROW, "=Select ...", "=0")
-                            sqlU_ROW = Replace(sqlU_ROW, "=Seleccionar ...", "=0")
-                            sqlU_ROW = Replace(sqlU_ROW, "=Seleccione ...", "=0")
-                            sqlU_ROW = Replace(sqlU_ROW, "=,", "=0,")
-                            sqlU_ROW = Replace(sqlU_ROW, "= ,", "=0,")
-                            sqlU_ROW = Replace(sqlU_ROW, "=  ,", "=0,")
-                            sqlU_ROW = Replace(sqlU_ROW, "=   ,", "=0,")
                             commandCnt = New SqlCommand(sqlU_ROW, command)
                             For n As Integer = 0 To UpdateValues.Count - 1 : commandCnt.Parameters.AddWithValue("@p" & n, UpdateValues(n)) : Next
                             commandCnt.Parameters.AddWithValue("@id", If(CmtoSearch, ""))

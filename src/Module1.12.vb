@@ -521,17 +521,8 @@ NxtCmp:
                     crCTpqr.ConnectionString = DB_Connection_Server(DB_Connection_Selected)
                     crCTpqr.Open()
 
-                    query = Replace(query, Chr(13) & Chr(10), "··[ENTER]··")
-                    query = Replace(query, Chr(13), "··[ENTER]··")
                     If Display_Fatal_Errors Then ctSend("QueryToUpdate=" & query & "<br>")
                     Try
-                        query = Replace(query, "=Select ...", "=0")
-                        query = Replace(query, "=Seleccionar ...", "=0")
-                        query = Replace(query, "=Seleccione ...", "=0")
-                        query = Replace(query, "=,", "=0,")
-                        query = Replace(query, "= ,", "=0,")
-                        query = Replace(query, "=  ,", "=0,")
-                        query = Replace(query, "=   ,", "=0,")
 
                         Dim crcmdtmp2 As OdbcCommand = New OdbcCommand(query, crCTpqr)
                         For Each UpdateValue In UpdateValues : crcmdtmp2.Parameters.AddWithValue("", UpdateValue) : Next
