@@ -1,19 +1,10 @@
 Imports System.Runtime.InteropServices
 Imports System.Data.OleDb
 Imports System.Net
-Imports ChilkatDotNet48
 
 
 
 Partial Module Module1
-
-#Region "Partial Tag: Globales"
-
-#End Region
-
-#Region "Partial Tag: Screen_Def"
-
-#Region "Partial Tag: _Adjust_Screen"
 
     Public Sub Adjust_Screen_Report()
         ' With errors resumed, a step that throws is skipped and the remaining rewrites still run.
@@ -529,9 +520,5 @@ Partial Module Module1
         __ReplaceResult("<font color=#333333> <br></font>&nbsp;", "")
 
     End Sub
-
-#End Region
-
-#End Region
 
 End Module

@@ -1,13 +1,8 @@
 Imports Chilkat
 Imports System.Runtime.CompilerServices
 Imports System.Runtime.InteropServices
-Imports XEquivalent
 
 Partial Module Module1
-#Region "VARIABLES GLOBALES, ARRAY"
-
-#End Region
-
 #Region "FUNCIONES ODBC DETAILED"
     ''' <summary>
     ''' Exports a query result over ODBC to a text file. It writes an optional comma-separated

@@ -1,22 +1,11 @@
-#Region "Imports statements"
-
 Imports System.Net.Sockets
-Imports Chilkat.Global
-Imports Chilkat.Socket
 Imports System.Timers
 Imports System.Threading
 Imports System.Xml.XPath
 
-#End Region
-
 
 Partial Module Module1
 
-
-#Region "Declarations Section"
-
-
-#End Region
 
 #Region "Definition of Structure FormPair"
     Public Structure FormPair
@@ -25,7 +14,6 @@ Partial Module Module1
     End Structure
 #End Region
 
-#Region "Try_to_Run sub.vb"
     Public Sub Try_to_Run(notEncrypted_Pexec As String)
         On Error Resume Next
         Dim mCod As String = ""
@@ -117,7 +105,6 @@ Partial Module Module1
             EjecutaObjeto(mCod, notEncrypted_Pexec, 0)
         End If
     End Sub
-#End Region
 
 #Region "Eltatix_SetTimer"
     Public Sub Luc_SetTimer(nMsecs As Double, GeneralTimer As Integer)
