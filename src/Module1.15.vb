@@ -26,7 +26,6 @@ Partial Module Module1
 
         Dim RecordCount As Integer = 0
 
-        Dim lprimerbuscar As Integer
 
         DB_Connection_Selected = MAIN_Db_Connection_Selected
         Dim ColumOthrEnquiry = Left(QuerytoRetrieve, 3)
@@ -85,69 +84,25 @@ Partial Module Module1
 
             Dim codigo As String = ""
             Dim abc As String
-            Dim cwhere As String
-            Dim dwhere As String
-            Dim ewhere As String
             Dim ContN As Integer
-            Dim PrimerId As Integer
             Dim ColumnSearch As String = ""
-            Dim cdisplayedfields As String
-            Dim cstartread As Long
             Dim cendread As Long
             Dim cstartrecord As Long
             Dim cpaso As Long
-            Dim NtotalRrows As Integer
             Dim linea As String
-            Dim ColumnNames() As String
-            Dim ii As Integer
-            Dim NumberColumns As Integer
-            Dim EndRecord As Boolean
-            Dim cRecordEnd As String
-            Dim kRecord As Integer
             Dim AcceptReadingRows As Boolean
             Dim Totalrowsdisplayed As Integer
-            Dim oRec As SqlCommand
-            Dim ConsecutivoId As Integer
             Dim cStartPage As Long
-            Dim kquery As String
-            Dim kdefpage As Dictionary(Of String, List(Of String))
-            Dim kkc As Integer
-            Dim kP As Integer
-            Dim XmlTotalPages As Integer
-            Dim Einicia As Long
-            Dim contar_datos As Integer
 
 
             Dim kw As Integer
-            Dim collinks As String
-            Dim Xtitle As String
-            Dim XwiD As Integer
-            Dim XwsArray() As String
-            Dim cpath As String
-            Dim cserver As String
-            Dim cPathFile As String
             Dim ContN2 As Integer
-            Dim ErrorReading As Boolean
-            Dim title As String
 
-            Dim kkz As Integer
-            Dim kkcb As Integer
-            Dim kggoup As String
-            Dim kctable As String
-            Dim kTitle2 As String
-            Dim kTitle3 As String
-            Dim CDisplayFieldPermissions As String
 
-            Dim kP2 As String
-            Dim ColumnsNotVisible As Integer
-            Dim ColumnsProcessed As Integer
-            Dim LinkContent As String
-            Dim Columnsmatched As Integer
             Dim SetiComValue As String
             Dim CSeti_TexttoSearchValue As String
             Dim CSeti_CmptoSearchValue As String
             Dim CurLocation As String = ""
-            Dim CurLocationPar As Integer
 
 
             SetiComValue = ValorVariable("SetiCom")
@@ -425,14 +380,11 @@ Partial Module Module1
             End If
             ctSend("</td></tr>") '##########To avoid problems with ie
 
-            Dim RowHtml As String
-            Dim CRecord As String
 
             AcceptReadingRows = False
             Totalrowsdisplayed = 0
             Dim title3 As String = ""
             Dim tvalue As Integer = 0
-            Dim xok As Integer
             Dim nwidth As Integer
 
             Dim cvalue As String = ""
@@ -479,10 +431,6 @@ Partial Module Module1
             Next
             ctSend("</tr>")
             ctSend("</thead>")
-            Dim tw As String
-            Dim cqq As String
-            Dim coldisplay As String
-            Dim SearchScreenColumns As String
 
 
             CurrentUrl = Trim(CurrentUrl)

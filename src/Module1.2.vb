@@ -12,8 +12,6 @@ Partial Module Module1
     Public Sub ExportODBC_Detailed(ByVal DbConnectionString As String, ByVal QuerytoRetrieve As String, ByVal FullPathFileName As String, ByVal IncludeTitles As Boolean, Optional ByVal ReplaceSpecialChars As Integer = -1)
         Dim SqlCommanddb As Odbc.OdbcCommand
 
-        Dim rValue As String
-        Dim record_rValue As String
         'Extraemos caracteres no deseados
         DeleteFile(FullPathFileName)
         ' Double quotes are removed before the prefix is parsed. This affects every quote inside
@@ -243,8 +241,6 @@ Partial Module Module1
         Dim SqlConnectiondb As SqlClient.SqlConnection
 
 
-        Dim rValue As String
-        Dim record_rValue As String
 
         Dim IntColumn As Integer
         IntColumn = 0
@@ -392,8 +388,6 @@ Partial Module Module1
     Public Sub RetrieveODBC_Detailed(ByVal DbConnectionString As String, ByVal QuerytoRetrieve As String, ByVal XbuilderVarName As String, Optional ByVal ReplaceSpecialChars As Integer = -1)
         Dim SqlCommanddb As Odbc.OdbcCommand
 
-        Dim rValue As String
-        Dim record_rValue As String
 
 
         'Extraemos caracteres no deseados

@@ -68,10 +68,7 @@ Partial Module Module1
         NumeroDeColumnas = 0
         Dim WorktoSearch As String
         WorktoSearch = formname
-        Dim CurrentIdValueArray As String
-        Dim CurrentValueArray() As String
         Dim CurrentValue As String
-        Dim CurrentValueTmp As String
 
         Dim ColumnaDeInstruccion As Integer
         Dim LastIdValue As String
@@ -88,7 +85,6 @@ Partial Module Module1
 
         Dim recordtoFind As String
         recordtoFind = ""
-        Dim SecondLevelNextPage As String
         Dim SecondLevelSelf As String
 
         SecondLevelSelf = ""

@@ -5,7 +5,7 @@ Partial Module Module1
     ''' the text in op are set but never returned.
     ''' </summary>
     Public Function LookOperands(tx As String) As Integer
-        Dim j As Integer, t As Integer, b As Integer
+        Dim j As Integer, t As Integer
         Dim op As String
 
         op = ""
@@ -332,8 +332,8 @@ err_:
     ''' This Sub has no error handler, so fewer than two commas throws to the caller.
     ''' </summary>
     Public Sub GetParameters3(tx As String, ByRef p1 As String, ByRef p2 As String, ByRef p3 As String)
-        Dim i As Long, j As Integer, t As String
-        Dim co As Long, lc As Long, li As Double
+        Dim i As Long, j As Integer
+        Dim co As Long, li As Double
 
         Dim txOriginal As String
         txOriginal = tx
@@ -429,8 +429,8 @@ t:
     ''' including no nesting check and no error handler.
     ''' </summary>
     Public Sub GetParameters4(tx As String, ByRef p1 As String, ByRef p2 As String, ByRef p3 As String, ByRef p4 As String)
-        Dim i As Long, j As Integer, t As String
-        Dim co As Long, lc As Long, li As Double
+        Dim i As Long, j As Integer
+        Dim co As Long, li As Double
 
         Dim txOriginal As String
         txOriginal = tx
@@ -530,8 +530,8 @@ t:
     ''' Splits at the first four commas. p5 takes the rest, commas included.
     ''' </summary>
     Public Sub GetParameters5(tx As String, ByRef p1 As String, ByRef p2 As String, ByRef p3 As String, ByRef p4 As String, ByRef p5 As String)
-        Dim i As Long, j As Integer, t As String
-        Dim co As Long, lc As Long, li As Double
+        Dim i As Long, j As Integer
+        Dim co As Long, li As Double
 
         Dim txOriginal As String
         txOriginal = tx

@@ -20,7 +20,6 @@ Partial Module Module1
     Function Encrypt_Simple2(ByVal txt As Object) As String
         Dim RepodHu As Long
 
-        Dim RespHu As Long
         Dim Search_Spaces As String
 
 
@@ -29,8 +28,6 @@ Partial Module Module1
         RepodHu = 0
         Search_Spaces = vbCr & vbCr & vbCr & vbCr & vbCr & vbCr & vbCr & vbCr & vbCr & vbCr
         Encrypt_Simple2 = ""
-        Dim g As Long
-        Dim h As Long
         Dim Control As Long
         Dim tlen As Long
         Sum_Chars = 0
@@ -123,7 +120,6 @@ Partial Module Module1
     ' Input as Numeric String
     '*******************************************************************************
     Function FromNumber2(ByVal txt As Object) As String
-        Dim Ntxt As String
         Dim total As Long
         Dim i As Long
         Dim LtxtDiv3 As Long
@@ -144,16 +140,11 @@ Partial Module Module1
     '*******************************************************************************
     Function SubDencrypt2(ByVal txt As Object, ByVal t As Object) As String
         Dim LastC As String
-        Dim jota2 As Long
         Dim jota As Long
-        Dim i As Long
         Dim RepodHu2 As String
         Dim RespHu As String
         Dim tmp1 As String
         Dim tmp2 As String
-        Dim tmp3 As String
-        Dim aviso As String
-        Dim tmp33 As String
         Dim resp As String
         Dim tmpx As String
 
@@ -216,10 +207,7 @@ Partial Module Module1
         Dim jota As Long
         Dim BB As Long
 
-        Dim TOencrypt As Long
         Dim resp As String = ""
-        Dim Longi As Long
-        Dim LinToTxt As String
         Dim Sum_Chars As Long
         Dim Control As Long
         Dim tlen As Long
@@ -293,7 +281,6 @@ Partial Module Module1
 3621:
 
 
-        Dim RepoLen As String
         Dim RepoLen_toSave As String
         Dim ClaveNueva_toSave As String
         Dim ClaveNueva_toSave_Len As String

@@ -12,7 +12,6 @@ Partial Module Module1
 
         AsignaValor("T", "__Screen_Form")
 
-        Dim thisreturnto As String
 
         Dim lposreturnto As Integer = 0
 
