@@ -346,31 +346,29 @@ Partial Module Module1
 
     End Function
 
-'*******************************************************************************
-' Function ToNumber
-'*******************************************************************************
-Function ToNumber(ByVal txt As String) As String
-    On Error Resume Next
-    '   **** Changes 3 places putting numbers
-    Dim toltxt As String
-    Dim total As Double
-    Dim i As Double
+    '*******************************************************************************
+    ' Function ToNumber
+    '*******************************************************************************
+    Function ToNumber(ByVal txt As String) As String
+        On Error Resume Next
+        '   **** Changes 3 places putting numbers
+        Dim toltxt As String
+        Dim i As Double
 
-    ToNumber = ""
+        ToNumber = ""
 
-    For i = 1 To Len(txt)
-        toltxt = Trim(" " & Asc(Mid(txt, i, 1)))
-        toltxt = StrDup(3, "0") + toltxt
-        ToNumber = ToNumber + Right(toltxt, 3)
-    Next i
+        For i = 1 To Len(txt)
+            toltxt = Trim(" " & Asc(Mid(txt, i, 1)))
+            toltxt = StrDup(3, "0") + toltxt
+            ToNumber = ToNumber + Right(toltxt, 3)
+        Next i
 
-End Function
+    End Function
 
     Function FromNumber(ByVal txt As String) As String
         On Error Resume Next
         '   **** Changes 3 places putting numbers
         Dim toltxt As String
-        Dim total As Double
         Dim i As Double
         Dim LtxtDiv3 As Double
 

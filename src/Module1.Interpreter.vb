@@ -10,8 +10,7 @@ Partial Module Module1
         Dim _gl_Source(0) As String, _gl_Label_Line(0) As Long, _gl_Counter As Long = 0
         RunTimeMsecs = Timer
         ProgramObj = Replace(ProgramObj, vbCrLf, vbCr)
-        Dim _Next_Label_Index As Integer = 0
-        Dim _label_name As String = "", _linea As String = "", _linea_err As String = "", _labelvalue As String = "", _Temp_Line As Integer = 0
+        Dim _Temp_Line As Integer = 0
         Dim _folder As String, _Filename As String, _RunTimeDbls As Double = 0, sError As String = ""
 
         If ShowSourceCode Then
@@ -584,7 +583,6 @@ storeout:
         sError = Replace_Strings_and_Arrobas(sError)
 
         Dim _Luc_Command As String
-        Dim _InDebug As Integer = 0
         Dim _Part1 As String, _Part2 As String, _Part3 As String
         Dim _Part4 As String, _Part5 As String, _Part6 As String, _Part7 As String, _Part8 As String, _Part9 As String
         Dim _Part10 As String, _Part11 As String, _Part12 As String, _Part13 As String, _Part14 As String, _Part15 As String
@@ -704,7 +702,7 @@ not_function:
                 sError = Trim(Right(sError, Len(sError) - Len("__PDF_TEXT_FLOW")))
                 sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
                 Dim tf As Integer = oPDF.create_textflow(sError, PDF_text_flow_options)
-                Dim result As String = oPDF.fit_textflow(tf, PDF_lastX, PDF_lastY, PDFWidth - PDF_lastX - PDF_right_margin, PDF_lastY + (PDFHeight - PDF_lastY - 50), PDF_fit_optlist)
+                oPDF.fit_textflow(tf, PDF_lastX, PDF_lastY, PDFWidth - PDF_lastX - PDF_right_margin, PDF_lastY + (PDFHeight - PDF_lastY - 50), PDF_fit_optlist)
             Case "__PDF_SETLINEWIDTH"
                 sError = Trim(Right(sError, Len(sError) - Len("__PDF_SETLINEWIDTH")))
                 sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))

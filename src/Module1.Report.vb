@@ -10,7 +10,6 @@ Partial Module Module1
 
         Dim source As String = RandomCod()
         Dim SourceForm As String = Replace(source, "-", "")
-        Dim lineNumber As Integer = -1
         Dim ProcessOperation As String = ValorVariable("SetiCom")
 
         AsignaValor("T", "__Screen_Form")
@@ -213,7 +212,6 @@ Partial Module Module1
                 Dim ValorActual As String = ""
                 Dim aux = ValorVariable("Cmp_" & tmpField)
                 ValorActual = aux
-                Dim ValorActual2 As String = ""
                 Select Case auxL
                     Case "="
                         If auxComments <> "" Then

@@ -6,7 +6,6 @@ Partial Module Module1
         Dim TheRandomForm As String
         TheRandomForm = Replace(RandomCod(), "-", "")
 
-        Dim TheFirstColumnNumericType As Integer = -1
 
         Dim SetiCom As String = ValorVariable("SetiCom")
 

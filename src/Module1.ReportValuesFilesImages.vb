@@ -597,7 +597,6 @@ Partial Module Module1
 
             Dim newWidth As Integer = bmp.Width
             Dim newHeight As Integer = bmp.Height
-            Dim proportion As Double = Double.Parse(bmp.Width) / Double.Parse(bmp.Height)
 
 
 

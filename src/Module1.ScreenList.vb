@@ -66,23 +66,14 @@ Partial Module Module1
             End Try
             TableInfo = objDrSource.GetSchemaTable()
 
-            Dim orden As Integer = 0
-            Dim OrderBySystemRowID As String = ScreenInstance
-            Dim paso As String = ""
-            Dim actualizar As String = ""
-            Dim NotVisibleColumns As Integer = 0
             Dim ct As Integer = 0
             Dim coltitle As String
             Dim colwidth As Integer
             Dim coltype2 As String
 
             Dim colprecission As Integer
-            Dim contadorcolumnas As Integer = 0
-            Dim contapaso As Integer = 0
-            Dim col_se_mostrara As String = ""
             ctSend("<table><tr>")
 
-            Dim codigo As String = ""
             Dim abc As String
             Dim ContN As Integer
             Dim ColumnSearch As String = ""
@@ -383,13 +374,11 @@ Partial Module Module1
 
             AcceptReadingRows = False
             Totalrowsdisplayed = 0
-            Dim title3 As String = ""
             Dim tvalue As Integer = 0
             Dim nwidth As Integer
 
             Dim cvalue As String = ""
 
-            Dim content As Integer = 0
 
 
             ctSend("</table>")
@@ -459,7 +448,6 @@ Partial Module Module1
 
             Dim ColumnR As Boolean = False
             Dim Postext As String = ""
-            Dim Position As Integer = 0
 
 
             Do

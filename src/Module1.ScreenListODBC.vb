@@ -48,9 +48,6 @@ Partial Module Module1 'inicio de public_module
         End Try
         Dim Dl As DataTable = dr.GetSchemaTable()
         Dim i As Integer = 0
-        Dim FormId As String = RNDStr
-        Dim WhereColumn As String = ""
-        Dim WhereValue As String = ""
         Dim MaxCharInDisplayListColumn As Integer = 0
         Dim CurrentColumnSize As Integer
         Dim CurrentColumnDataType As String
@@ -58,7 +55,6 @@ Partial Module Module1 'inicio de public_module
         Dim ColumnCount As Integer = 0
         ctSend("<table><tr>")
         Dim CurrentColumn As String
-        Dim WhereConnector As String = ""
         ColumnCount = 0
         Dim FirstColumn As String = ""
         Dim CurrentCommand As String = ValorVariable("SetiCom")

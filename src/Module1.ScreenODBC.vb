@@ -4,7 +4,6 @@ Partial Module Module1
 
     Sub ScreenODBCShow()
         Dim j As Integer = -1
-        Dim z As Integer = -1
         Dim _Marquee_Message As String = ""
 
         Dim SDest As String = Replace(RandomCod(), "-", "")
@@ -115,7 +114,6 @@ Partial Module Module1
             prev = InStr(tt, ",", CompareMethod.Binary)
             If prev <> 0 Then tt = Trim(Left(tt, prev - 1))
 
-            Dim Nextloop As String = SetiCom
             Select Case SetiCom
                 Case "1"
                     Cmp_CSeti_TexttoSearch_Pattern = Replace(ValorVariable("CSeti_TexttoSearch"), "'", "''")

@@ -273,7 +273,6 @@ Partial Module Module1
             Dim Head As String
             Dim Value As String
 
-            Dim encoding As New System.Text.UTF8Encoding()
 
             Dim req As New Chilkat.HttpRequest()
             req.HttpVerb = "POST"
