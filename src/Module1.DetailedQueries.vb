@@ -46,10 +46,8 @@ Partial Module Module1
             DbConnectionString = DB_Connection_Server(DB_Connection_Selected)
         End If
 
-        Dim Record_Count As Long
         Dim Fields_Count As Integer
 
-        Record_Count = 0
         Rec_Structure = ""
         Dim SqlConnectiondb As New Odbc.OdbcConnection
 
@@ -75,11 +73,9 @@ Partial Module Module1
         End Try
 
         If Not WarningError Then
-            Dim TotalRecords As Long, RecCount As Long
             Dim ColumnName As String
             Dim dummyvalue As String
             Dim ERROr_exit As Integer
-            TotalRecords = 0
 
             SqlCommanddb = New Odbc.OdbcCommand(QuerytoRetrieve, SqlConnectiondb)
 
@@ -116,7 +112,6 @@ Partial Module Module1
                 Do
                     ' RecCount starts at the Long default of 0, so the first row is 1. It is also
                     ' incremented on the final end-detection pass.
-                    RecCount = RecCount + 1
 
                     Try
                         Fields_Count = 0
@@ -156,7 +151,6 @@ Partial Module Module1
                         ' The pass that detects the end of rows still appends this line break, so
                         ' the file ends with an empty line.
                         Rec_Structure = Rec_Structure & vbCrLf
-                        Record_Count = Record_Count + 1
                     Catch xError2 As Exception
                         ' Any unexpected failure while handling a row stops the whole row loop and is
                         ' reported as the query's error.
@@ -164,7 +158,6 @@ Partial Module Module1
                         Throw
                     Finally
                         If ERROr_exit = 0 Then
-                            TotalRecords = TotalRecords + 1
                         End If
                     End Try
 

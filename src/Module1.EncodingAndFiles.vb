@@ -42,12 +42,9 @@ Partial Module Module1
         If txt <> "" Then
 
             Dim BB As Long
-            Dim ToEncrypt As Long
-            Dim jota As Long
             Dim LinToTxt As String
             Dim LinTo_Encod As String
 
-            jota = Len(txt)
             tlen = Len(txt)
             BB = 10 - Int(10 * ((tlen / 10) - Int(tlen / 10)) + 0.0001)
 
@@ -58,7 +55,6 @@ Partial Module Module1
                 RepodHu = Val(Right(CStr(Asc(Left(txt, 1))) & "", 1))
             End If
 
-            ToEncrypt = Len(txt) / 10
             For tlen = 1 To Len(txt) / 10
 
                 LinToTxt = Mid(txt, (((tlen - 1) * 10) + 1), 10)
@@ -120,7 +116,6 @@ Partial Module Module1
     ' Input as Numeric String
     '*******************************************************************************
     Function FromNumber2(ByVal txt As Object) As String
-        Dim total As Long
         Dim i As Long
         Dim LtxtDiv3 As Long
 
@@ -128,7 +123,6 @@ Partial Module Module1
 
         LtxtDiv3 = (Len(txt) / 3)
         For i = 1 To LtxtDiv3
-            total = total + 1
             FromNumber2 = FromNumber2 & Chr(Mid(txt, (3 * (i - 1)) + 1, 3))
         Next i
 
@@ -139,7 +133,6 @@ Partial Module Module1
     ' Output as AlphaNumeric String
     '*******************************************************************************
     Function SubDencrypt2(ByVal txt As Object, ByVal t As Object) As String
-        Dim LastC As String
         Dim jota As Long
         Dim RepodHu2 As String
         Dim RespHu As String
@@ -149,7 +142,6 @@ Partial Module Module1
         Dim tmpx As String
 
         SubDencrypt2 = ""
-        LastC = ""
 
         RepodHu2 = Right(txt, 4)
         Dim tmps As String
@@ -210,7 +202,6 @@ Partial Module Module1
         Dim resp As String = ""
         Dim Sum_Chars As Long
         Dim Control As Long
-        Dim tlen As Long
         Dim sum As Long
 
         If Len(txt) <= 20 Then
@@ -235,12 +226,10 @@ Partial Module Module1
                     resp = resp + SubDencrypt2(Mid(txt, (((jota - 1) * 22) + 1), 22), False)
                 End If
             Next jota
-            tlen = 0
             jota = 1
             Control = Len(resp)
             sum = 0
             Do While jota <= Control
-                tlen = tlen + 1
                 sum = sum + Asc(Mid(resp, jota, 1))
                 jota = jota + 1
             Loop

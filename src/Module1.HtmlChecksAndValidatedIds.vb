@@ -23,7 +23,6 @@ Partial Module Module1
         Dim text2 As String = ""
         Dim valuebis As String
         Dim pos As Double
-        Dim contador As Integer = 0
         text2 = ""
 
         Do
@@ -36,7 +35,6 @@ Partial Module Module1
         Do
             pos = InStr(value, " ")
             If pos <> 0 Then
-                contador = contador + 1
                 valuebis = Trim(Left(value, pos))
                 If Left(Trim(valuebis), 1) = "<" Then
                     If InStr(1, "·<br· ·<b· ·<i· ·<u· ·<sqot· ·</b· ·</i· ·</u·", "·" & valuebis & "·", vbTextCompare) = 0 Then
@@ -47,7 +45,6 @@ Partial Module Module1
                 value = Right(value, Len(value) - pos)
             Else
                 If value <> "" Then
-                    contador = contador + 1
                     valuebis = value
                     If Left(Trim(valuebis), 1) = "<" Then
                         If InStr(1, "·<br· ·<b· ·<i· ·<u· ·<sqot· ·</b· ·</i· ·</u·", "·" & valuebis & "·", vbTextCompare) = 0 Then
@@ -149,9 +146,7 @@ Partial Module Module1
         Dim SetiCom As String
         Dim CSeti_TexttoSearch As String
         Dim CSeti_CmptoSearch As String
-        Dim CSeti_FindValue As String
         Dim TableName As String
-        Dim CampoWhere As String
         Dim query_n As String
 
         c_Table_name = ValorVariable("__Screen_TableName_Key")
@@ -171,19 +166,13 @@ Partial Module Module1
 
         'Solving case of more than one key in the table
         Dim k As Integer = 0
-        Dim MoreKeys As String
-        CampoWhere = ""
-        MoreKeys = ""
         k = InStr(c_Table_name, ",")
         If k <> 0 Then
-            MoreKeys = Right(c_Table_name, Len(c_Table_name) - k)
             c_Table_name = Left(c_Table_name, k - 1)
         End If
 
-        CampoWhere = "Id"
 
         SetiCom = ValorVariable("SetiCom")
-        CSeti_FindValue = ""
         CSeti_TexttoSearch = ""
         CSeti_CmptoSearch = ""
         Cmd = ""
@@ -207,8 +196,6 @@ Partial Module Module1
                     CSeti_TexttoSearch = "*"
                 End If
                 If SetiCom = "1" Or SetiCom = "1b" Then
-                    CampoWhere = CSeti_CmptoSearch
-                    CSeti_FindValue = CSeti_TexttoSearch
                     If CSeti_TexttoSearch = "*" Then
                         Cmd = "Select * from " & c_Table_name & " order by " & CSeti_CmptoSearch
                         Cmd_Query = "Select count(*) as n from " & c_Table_name
@@ -217,8 +204,6 @@ Partial Module Module1
                         Cmd_Query = "Select count(*) as n from " & c_Table_name & " where " & CSeti_CmptoSearch & "=?"
                     End If
                 ElseIf SetiCom = "2" Then
-                    CampoWhere = CSeti_CmptoSearch
-                    CSeti_FindValue = CSeti_TexttoSearch
                     If CSeti_TexttoSearch = "*" Then
                         Cmd = "Select * from " & c_Table_name & " order by " & CSeti_CmptoSearch
                         Cmd_Query = "Select count(*) as n from " & c_Table_name
@@ -274,9 +259,7 @@ Partial Module Module1
         Dim SetiCom As String
         Dim CSeti_TexttoSearch As String
         Dim CSeti_CmptoSearch As String
-        Dim CSeti_FindValue As String
         Dim TableName As String
-        Dim CampoWhere As String
         Dim query_n As String
 
         c_Table_name = ValorVariable("__Screen_TableName_Key")
@@ -299,19 +282,13 @@ Partial Module Module1
         End If
         'Solving case of more than one key in the table
         Dim k As Integer = 0
-        Dim MoreKeys As String
-        CampoWhere = ""
-        MoreKeys = ""
         k = InStr(c_Table_name, ",")
         If k <> 0 Then
-            MoreKeys = Right(c_Table_name, Len(c_Table_name) - k)
             c_Table_name = Left(c_Table_name, k - 1)
         End If
 
-        CampoWhere = "Id"
 
         SetiCom = ValorVariable("SetiCom")
-        CSeti_FindValue = ""
         CSeti_TexttoSearch = ""
         CSeti_CmptoSearch = ""
         Cmd = ""
@@ -335,8 +312,6 @@ Partial Module Module1
                     CSeti_TexttoSearch = "*"
                 End If
                 If SetiCom = "1" Or SetiCom = "1b" Then
-                    CampoWhere = CSeti_CmptoSearch
-                    CSeti_FindValue = CSeti_TexttoSearch
                     If ValorVariable("CSeti_FindQuery") = "" Then
                         If CSeti_TexttoSearch = "*" Then
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then
@@ -375,8 +350,6 @@ Partial Module Module1
                         End If
                     End If
                 ElseIf SetiCom = "2" Then
-                    CampoWhere = CSeti_CmptoSearch
-                    CSeti_FindValue = CSeti_TexttoSearch
                     If ValorVariable("CSeti_FindQuery") = "" Then
                         If CSeti_TexttoSearch = "*" Then
                             If ValorVariable("Cseti_FindQuery_Order") <> "" Then

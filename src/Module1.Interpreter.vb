@@ -11,7 +11,7 @@ Partial Module Module1
         RunTimeMsecs = Timer
         ProgramObj = Replace(ProgramObj, vbCrLf, vbCr)
         Dim _Temp_Line As Integer = 0
-        Dim _folder As String, _Filename As String, _RunTimeDbls As Double = 0, sError As String = ""
+        Dim _folder As String, _Filename As String, sError As String = ""
 
         If ShowSourceCode Then
             ctSend(Display_Html_Content(ProgramObj, "Page Name:" & Programa, "Source Code Without Processing"))
@@ -548,7 +548,6 @@ Partial Module Module1
             GoTo Prog__Exit
         End If
         _Int_Program_Counter = _gl_Counter
-        _RunTimeDbls = Timer
         If _Int_Program_Counter = 0 Then GoTo Prog__Exit
         _gl_Counter = 0
 NextCompiledLine:

@@ -329,7 +329,6 @@ Partial Module Module1
                         Dim Directory_File As String
                         Dim Found As Integer = 0
                         Dim Source_File As String = FileName_Original
-                        Dim Directory_Result As String = ""
                         If InStr(Source_File, "\") <> 0 Then
 
                             Found = -1
@@ -340,7 +339,6 @@ Partial Module Module1
                                 nx = InStr(Source_File, "\")
                                 If nx <> 0 Then
                                     Try
-                                        Directory_Result = Directory_Result & "[" & Directory_File & Left(Source_File, nx - 1) & "]"
                                         MkDir(Directory_File & Left(Source_File, nx - 1))
                                     Catch ex As Exception
                                     End Try
@@ -348,7 +346,6 @@ Partial Module Module1
                                     Source_File = Right(Source_File, Len(Source_File) - nx)
                                 Else
                                     Try
-                                        Directory_Result = Directory_Result & "[" & Directory_File & Source_File & "]"
                                         MkDir(Directory_File & Source_File)
                                     Catch ex As Exception
                                     End Try

@@ -1,14 +1,12 @@
 Partial Module Module1
 
     ''' <summary>
-    ''' Reports only whether tx holds any known operator: 0 for none, -1 for any. The code in t and
-    ''' the text in op are set but never returned.
+    ''' Reports only whether tx holds any known operator: 0 for none, -1 for any. The code in t is
+    ''' set but never returned.
     ''' </summary>
     Public Function LookOperands(tx As String) As Integer
         Dim j As Integer, t As Integer
-        Dim op As String
 
-        op = ""
         t = 0
 
         ' The order of the checks decides which code t gets. Two-character operators such as "||",
@@ -17,62 +15,53 @@ Partial Module Module1
         j = InStr(tx, "||")
         If j <> 0 Then
             t = 7
-            op = "||"
             GoTo salir
         End If
         j = InStr(tx, "&&")
         If j <> 0 Then
             t = 8
-            op = "&&"
             GoTo salir
         End If
 
         j = InStr(tx, "+")
         If j <> 0 Then
             t = 1
-            op = "+"
             GoTo salir
         End If
 
         j = InStr(tx, "..")
         If j <> 0 Then
             t = 1
-            op = ".."
             GoTo salir
         End If
 
         j = InStr(tx, "-")
         If j <> 0 Then
             t = 2
-            op = "-"
             GoTo salir
         End If
 
         j = InStr(tx, "/")
         If j <> 0 Then
             t = 3
-            op = "/"
             GoTo salir
         End If
 
         j = InStr(tx, "*")
         If j <> 0 Then
             t = 4
-            op = "*"
             GoTo salir
         End If
 
         j = InStr(tx, "^")
         If j <> 0 Then
             t = 5
-            op = "^"
             GoTo salir
         End If
 
         j = InStr(tx, "~")
         If j <> 0 Then
             t = 6
-            op = "~"
             GoTo salir
         End If
 
@@ -80,7 +69,6 @@ Partial Module Module1
             j = InStr(tx, "==")
             If j <> 0 Then
                 t = 14
-                op = "=="
                 GoTo salir
             End If
         End If
@@ -90,7 +78,6 @@ Partial Module Module1
             j = InStr(tx, ">=")
             If j <> 0 Then
                 t = 12
-                op = ">="
                 GoTo salir
             End If
         End If
@@ -99,7 +86,6 @@ Partial Module Module1
             j = InStr(tx, "<=")
             If j <> 0 Then
                 t = 13
-                op = "<="
                 GoTo salir
             End If
         End If
@@ -108,7 +94,6 @@ Partial Module Module1
             j = InStr(tx, "<>")
             If j <> 0 Then
                 t = 15
-                op = "<>"
                 GoTo salir
             End If
         End If
@@ -116,14 +101,12 @@ Partial Module Module1
         j = InStr(tx, ">")
         If j <> 0 Then
             t = 10
-            op = ">"
             GoTo salir
         End If
 
         j = InStr(tx, "<")
         If j <> 0 Then
             t = 11
-            op = "<"
             GoTo salir
         End If
 
@@ -215,11 +198,9 @@ err_:
         Dim txOriginal As String
         txOriginal = tx
 
-        Dim strs(0) As String, strsi As Integer, strsa As Integer, strsf As Integer, strsStr As String
+        Dim strs(0) As String, strsi As Integer, strsStr As String
 
         strsi = 0
-        strsa = 0
-        strsf = 0
         strsStr = ""
 
         'Isola Parametri "..."
@@ -338,11 +319,9 @@ err_:
         Dim txOriginal As String
         txOriginal = tx
 
-        Dim strs(0) As String, strsi As Integer, strsa As Integer, strsf As Integer, strsStr As String
+        Dim strs(0) As String, strsi As Integer, strsStr As String
 
         strsi = 0
-        strsa = 0
-        strsf = 0
         strsStr = ""
 
         'Isola Parametros "..."
@@ -435,11 +414,9 @@ t:
         Dim txOriginal As String
         txOriginal = tx
 
-        Dim strs(0) As String, strsi As Integer, strsa As Integer, strsf As Integer, strsStr As String
+        Dim strs(0) As String, strsi As Integer, strsStr As String
 
         strsi = 0
-        strsa = 0
-        strsf = 0
         strsStr = ""
 
         'Isola Parametros "..."
@@ -536,11 +513,9 @@ t:
         Dim txOriginal As String
         txOriginal = tx
 
-        Dim strs(0) As String, strsi As Integer, strsa As Integer, strsf As Integer, strsStr As String
+        Dim strs(0) As String, strsi As Integer, strsStr As String
 
         strsi = 0
-        strsa = 0
-        strsf = 0
         strsStr = ""
 
         'Isola Parametros "..."

@@ -102,26 +102,17 @@ Partial Module Module1
         Dim error_no As Int32
         error_no = 0
 
-        Dim FORMName As String
         Dim FORM_Action As String
-        Dim Cod_Error As String
-        Dim input_size As Int32
 
-        FORMName = FORM_Random_Code
         FORM_Action = ""
-        Cod_Error = ""
         Dim screen_colSpan As Int32
 
-        input_size = 0
-        Dim Col_Counter As Int32
         Dim Col_Size As Int32
-        Col_Counter = 0
 
         Dim schemaRow As DataRow
         Dim dataTypeName As String
         Dim numericPrecision As Int32
 
-        Dim GenericForm_CmptoSearch As String
         Dim GenericForm_Display_Com As String
         Dim GenericForm_Display_Value As String
         Dim GenericForm_Field1_Value As String
@@ -135,9 +126,7 @@ Partial Module Module1
 
         Fields_to_Display = -1
 
-        GenericForm_CmptoSearch = ""
 
-        Col_Counter = 0
         GenericForm_Field1_val = ""
 
         GenericForm_Display_Com = ValorVariable("SetiCom")
@@ -223,7 +212,6 @@ Partial Module Module1
         End If
         Dim Window_Displayed_Rows As Int32
         Dim Field1_Width As String
-        Dim Current_Record As Int32
         Dim Current_Column_Name As String
         Dim CurRow As Int32
         Dim Row_Cell_Value As String
@@ -248,7 +236,6 @@ Partial Module Module1
 
 
 Report_Only_Result:
-        Current_Record = 0
         Field1_Width = ""
         CurRow = 0
         Row_Cell_Value = ""
@@ -307,8 +294,6 @@ Get_Record:
             Catch
                 Row_Cell_Value = ""
             End Try
-            Dim Data_t As String
-            Data_t = ""
             CurRow = 0
             Dim myCol As String
             myCol = ""

@@ -64,15 +64,9 @@ Partial Module Module1
         Dim FieldDisplayNumericlen As Integer
         Dim FieldDisplaylen As Integer
 
-        Dim NumeroDeColumnas As Integer
-        NumeroDeColumnas = 0
-        Dim WorktoSearch As String
-        WorktoSearch = formname
         Dim CurrentValue As String
 
-        Dim ColumnaDeInstruccion As Integer
         Dim LastIdValue As String
-        ColumnaDeInstruccion = 0
         LastIdValue = ""
         Dim SetiCom As String
         SetiCom = ValorVariable("SetiCom")
@@ -83,8 +77,6 @@ Partial Module Module1
         Dim CSeti_CmptoSearch As String
         CSeti_CmptoSearch = ValorVariable("CSeti_CmptoSearch")
 
-        Dim recordtoFind As String
-        recordtoFind = ""
         Dim SecondLevelSelf As String
 
         SecondLevelSelf = ""
@@ -195,14 +187,10 @@ Reportheader:
         End If
 
         Dim dc As Integer
-        Dim lastid As String
         Dim rowc As Integer
-        Dim rowid As String
 
         dc = 0
-        lastid = ""
         rowc = 0
-        rowid = ""
         ctSend("<table id='report_data' border='1'>")
         ctSend("<thead>")
         ctSend("<tr>")
@@ -281,7 +269,6 @@ NextColumn:
                     hyperlink = ""
                 End Try
 
-                recordtoFind = ""
                 ColumnsinResult = 0
                 CurrentValue = ""
 

@@ -465,17 +465,6 @@ Partial Module Module1
         AsignaValor("", "WarningErrorMessage")
         Try
             Dim bmp As New Bitmap(FileName)
-            Dim FileNamePlain As String
-            FileNamePlain = ""
-            Dim PosDot As Integer
-            PosDot = 0
-            PosDot = InStrRev(FileName, ".")
-            If PosDot Then
-                FileNamePlain = Left(FileName, PosDot - 1)
-            Else
-                FileNamePlain = FileName
-
-            End If
 
             Dim newWidth As Integer = bmp.Width
             Dim newHeight As Integer = bmp.Height
@@ -536,17 +525,6 @@ Partial Module Module1
         AsignaValor("", "WarningErrorMessage")
         Try
             Dim bmp As New Bitmap(FileName)
-            Dim FileNamePlain As String
-            FileNamePlain = ""
-            Dim PosDot As Integer
-            PosDot = 0
-            PosDot = InStrRev(FileName, ".")
-            If PosDot Then
-                FileNamePlain = Left(FileName, PosDot - 1)
-            Else
-                FileNamePlain = FileName
-
-            End If
 
             Dim img As New Bitmap(bmp, FixedWidth, FixedHeight)
             AsignaValor(Str(FixedWidth), "newWidth")
@@ -583,17 +561,6 @@ Partial Module Module1
         AsignaValor("", "WarningErrorMessage")
         Try
             Dim bmp As New Bitmap(FileName)
-            Dim FileNamePlain As String
-            FileNamePlain = ""
-            Dim PosDot As Integer
-            PosDot = 0
-            PosDot = InStrRev(FileName, ".")
-            If PosDot Then
-                FileNamePlain = Left(FileName, PosDot - 1)
-            Else
-                FileNamePlain = FileName
-
-            End If
 
             Dim newWidth As Integer = bmp.Width
             Dim newHeight As Integer = bmp.Height

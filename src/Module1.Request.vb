@@ -493,7 +493,6 @@ Partial Friend Module Module1
         ' On the first call tPair has no bounds, so UBound fails, the error is skipped and lbnd
         ' stays 0. Pairs then fill slots 1 and up, and slot 0 stays empty.
         Dim lbnd As Long = UBound(tPair)
-        Dim l As Long = 1
         sTmp = sData
         ' The first pass only counts items so the array can be grown once. It must split exactly
         ' as the second pass does, or slots go unfilled. Example: "a=1&b=2" counts 2.
@@ -529,7 +528,6 @@ Partial Friend Module Module1
         If tpe = 0 Then Exit Sub
         ReDim Preserve tPair(lbnd + tpe)
 
-        l = 1
 
         For i = lbnd + 1 To UBound(tPair)
             namex2 = ""

@@ -52,15 +52,12 @@ Partial Module Module1
         Else
             TableNamePosition = InStr(TableName, ",")
             Dim FieldName As String = ""
-            Dim FieldTitle As String = ""
             If TableNamePosition <> 0 Then
                 FieldName = Right(TableName, Len(TableName) - TableNamePosition)
-                FieldTitle = FieldName
                 TableName = Left(TableName, TableNamePosition - 1)
             End If
 
             FieldName = "Id"
-            FieldTitle = FieldName
 
             Dim CmtoSearch As String = ""
             CmtoSearch = ValorVariable("Cmp_" & FieldName)
@@ -897,14 +894,13 @@ LNK_Screen_Retrieve:
                             Else
                                 zv_Commands = "=" & ":" & zv_field_name & ":"
                             End If
-                            Dim tmp_string As String = "", zv_html_start As String = "", zv_html_end As String = ""
+                            Dim tmp_string As String = "", zv_html_start As String = ""
                             TableNamePosition = InStr(zv_Commands, ":")
                             tmp_string = Left(zv_Commands, TableNamePosition - 1)
                             zv_Commands = Right(zv_Commands, Len(zv_Commands) - TableNamePosition)
                             TableNamePosition = InStr(zv_Commands, ":")
                             zv_html_start = Left(zv_Commands, TableNamePosition - 1)
                             zv_Commands = Right(zv_Commands, Len(zv_Commands) - TableNamePosition)
-                            zv_html_end = zv_Commands
                             If zv_field_name.ToLower = "id" Then tmp_string = "*"
 
                             zv_size = CInt(Val(ValorVariable(temp_Screen_Name & "." & zv_field_name & ".size")))

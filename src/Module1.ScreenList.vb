@@ -81,8 +81,6 @@ Partial Module Module1
             Dim cstartrecord As Long
             Dim cpaso As Long
             Dim linea As String
-            Dim AcceptReadingRows As Boolean
-            Dim Totalrowsdisplayed As Integer
             Dim cStartPage As Long
 
 
@@ -372,8 +370,6 @@ Partial Module Module1
             ctSend("</td></tr>") '##########To avoid problems with ie
 
 
-            AcceptReadingRows = False
-            Totalrowsdisplayed = 0
             Dim tvalue As Integer = 0
             Dim nwidth As Integer
 

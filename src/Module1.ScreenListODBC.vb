@@ -265,7 +265,6 @@ Partial Module Module1 'inicio de public_module
         End If
         ctSend("</td></tr>")
         Dim RowCount As Integer = 0
-        Dim CurrentRow As String = ""
         Dim LineCount As Integer = 0
         'Main RowSet Processing ============================================================================================
         ctSend("</table>")
@@ -314,7 +313,6 @@ Partial Module Module1 'inicio de public_module
             LineCount = LineCount + 1
             Try
                 dr.Read()
-                CurrentRow = ""
                 ColumnCount = 0
                 Dim CurrentColumnValue As String = ""
                 If LineCount >= LowerLimit And LineCount <= UpperLimit Then

@@ -55,14 +55,11 @@ Partial Module Module1
 
         prev = InStr(ScreenTable, ",", CompareMethod.Binary)
         Dim DefaultFldKey As String = ""
-        Dim DefaultFldSearch As String = ""
         If prev <> 0 Then
             DefaultFldKey = Right(ScreenTable, Len(ScreenTable) - prev)
-            DefaultFldSearch = DefaultFldKey
             ScreenTable = Left(ScreenTable, prev - 1)
         End If
         DefaultFldKey = "Id"
-        DefaultFldSearch = DefaultFldKey
 
 
         Dim IUpdate_Cmp_Id As String = ""

@@ -446,8 +446,7 @@ Partial Module Module1
                         strAttachments = ""
                     End If
 
-                    Dim aa As String
-                    aa = Email.AddFileAttachment(Fic)
+                    Email.AddFileAttachment(Fic)
                     If Email.LastMethodSuccess <> 1 Then
                         Debug.Print(Email.LastErrorText)
                         Throw New Exception(Email.LastErrorText)

@@ -383,7 +383,6 @@ Partial Module Module1
 
         Else
 
-            Dim Total_Recs As Long = 0
             Rec_Structure = ""
 
             Dim myAux_Connection As SqlConnection = New SqlConnection()
@@ -409,7 +408,6 @@ Partial Module Module1
 
             If Not WarningError Then
 
-                Dim RecID As Long = 0
                 Dim myAux_Command As SqlCommand = New SqlCommand(QuerytoRetrieve, myAux_Connection)
                 Try
                     Dim myAux_dataReader As SqlDataReader
@@ -445,10 +443,8 @@ Partial Module Module1
 
                     End If
 
-                    Dim ReadCount As Long
 
                     Do
-                        ReadCount = ReadCount + 1
 
                         Try
                             AuxVar = 0
@@ -490,7 +486,6 @@ Partial Module Module1
 
                             Rec_Structure = Rec_Structure & vbCrLf
 
-                            Total_Recs = Total_Recs + 1
 
                         Catch Ex As Exception
 
@@ -499,7 +494,6 @@ Partial Module Module1
 
                         Finally
                             If Ended = 0 Then
-                                RecID = RecID + 1
 
                             End If
                         End Try
