@@ -1095,14 +1095,12 @@ label_n2:
                     '-------------------------------------------------------------------------------
                     Dim M As Integer
                     Dim REP() As String
-                    Dim XYZT_pos As Integer
-                    Dim XYZT_Contador As Integer
                     Dim Operador_cad As String
                     Dim TxTemp As String
 
                     ReDim REP(0)
                     M = 0
-                    XYZT_pos = 0 : XYZT_Contador = 0 : Operador_cad = ""
+                    Operador_cad = ""
                     If InStr(tx, Chr(255)) Then
                         Dim cp As Double
                         Dim atruena As Integer

@@ -11,7 +11,7 @@ Partial Module Module1
         RunTimeMsecs = Timer
         ProgramObj = Replace(ProgramObj, vbCrLf, vbCr)
         Dim _Temp_Line As Integer = 0
-        Dim _folder As String, _Filename As String, sError As String = ""
+        Dim _folder As String, _Filename As String, CodeLine As String = ""
 
         If ShowSourceCode Then
             ctSend(Display_Html_Content(ProgramObj, "Page Name:" & Programa, "Source Code Without Processing"))
@@ -32,39 +32,39 @@ Partial Module Module1
 
         Dim _i_goto As Long, _int_pos As Long
         Do
-            sError = ""
+            CodeLine = ""
             _int_pos = InStr(ProgramObj, vbCr)
             If _int_pos Then
-                sError = Left(ProgramObj, _int_pos - 1)
+                CodeLine = Left(ProgramObj, _int_pos - 1)
                 ProgramObj = Right(ProgramObj, Len(ProgramObj) - _int_pos)
             Else
                 If ProgramObj <> "" Then
-                    sError = ProgramObj
+                    CodeLine = ProgramObj
                     ProgramObj = ""
                 End If
             End If
-            sError = Replace(sError, "<!--", "··1·1·1··")
-            sError = Replace(sError, "-->", "··2·2·2··")
-            sError = Replace(sError, "//-->", "··3·3·3··")
-            _i_goto = InStr(sError, " -- ")
+            CodeLine = Replace(CodeLine, "<!--", "··1·1·1··")
+            CodeLine = Replace(CodeLine, "-->", "··2·2·2··")
+            CodeLine = Replace(CodeLine, "//-->", "··3·3·3··")
+            _i_goto = InStr(CodeLine, " -- ")
             If _i_goto Then
-                sError = Left(sError, _i_goto - 1)
+                CodeLine = Left(CodeLine, _i_goto - 1)
             End If
             _Max_Program_Lines = _Max_Program_Lines + 1
-            If sError Is Nothing Then sError = ""
-            If sError.Trim <> "" Then
-                If Left(sError.Trim, 3) <> "-- " Then
-                    _i_goto = InStr(sError, "-- ")
+            If CodeLine Is Nothing Then CodeLine = ""
+            If CodeLine.Trim <> "" Then
+                If Left(CodeLine.Trim, 3) <> "-- " Then
+                    _i_goto = InStr(CodeLine, "-- ")
                     If _i_goto Then
-                        sError = Left(sError, _i_goto - 1)
+                        CodeLine = Left(CodeLine, _i_goto - 1)
                     End If
-                    sError = Replace(sError, "··1·1·1··", "<!--")
-                    sError = Replace(sError, "··2·2·2··", "-->")
-                    sError = Replace(sError, "··3·3·3··", "//-->")
+                    CodeLine = Replace(CodeLine, "··1·1·1··", "<!--")
+                    CodeLine = Replace(CodeLine, "··2·2·2··", "-->")
+                    CodeLine = Replace(CodeLine, "··3·3·3··", "//-->")
                     _gl_Counter = _gl_Counter + 1
                     ReDim Preserve _gl_Source(_gl_Counter)
                     ReDim Preserve _gl_Label_Line(_gl_Counter)
-                    _gl_Source(_gl_Counter) = sError
+                    _gl_Source(_gl_Counter) = CodeLine
                     _gl_Label_Line(_gl_Counter) = _Max_Program_Lines
                 End If
             End If
@@ -77,26 +77,26 @@ Partial Module Module1
             _Condicion = 0
             _Cuantos = 0
             For _i_goto = 1 To _gl_Counter
-                sError = _gl_Source(_i_goto)
-                sError = Trim(sError)
-                If Left(UCase(sError), Len("__REPEAT")) = "__REPEAT" Then
+                CodeLine = _gl_Source(_i_goto)
+                CodeLine = Trim(CodeLine)
+                If Left(UCase(CodeLine), Len("__REPEAT")) = "__REPEAT" Then
                     _Condicion = _Condicion + 1
                     If _Repeat = "" Then
                         Randomize(Timer)
                         _Repeat = Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "") & Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "")
-                        sError = "__LINE_LABEL _REPEAT_" & _Repeat
-                        _gl_Source(_i_goto) = sError
+                        CodeLine = "__LINE_LABEL _REPEAT_" & _Repeat
+                        _gl_Source(_i_goto) = CodeLine
                     Else
                         _Cuantos = -1
                     End If
                 End If
-                If Left(UCase(sError), Len("__UNTIL ")) = "__UNTIL " Then
+                If Left(UCase(CodeLine), Len("__UNTIL ")) = "__UNTIL " Then
                     _Condicion = _Condicion - 1
                     If _Condicion = 0 Then
-                        _Until = Right(sError, Len(sError) - Len("__UNTIL "))
-                        sError = "__IF (" & _Until & ")==false __THEN_GOTO _REPEAT_" & _Repeat
+                        _Until = Right(CodeLine, Len(CodeLine) - Len("__UNTIL "))
+                        CodeLine = "__IF (" & _Until & ")==false __THEN_GOTO _REPEAT_" & _Repeat
                         _Repeat = ""
-                        _gl_Source(_i_goto) = sError
+                        _gl_Source(_i_goto) = CodeLine
                     Else
                         _Cuantos = -1
                     End If
@@ -132,12 +132,12 @@ Partial Module Module1
             _i_goto = 0
             Do
                 _i_goto = _i_goto + 1
-                sError = _gl_Source(_i_goto)
-                sError = Trim(sError)
-                If Left(UCase(sError), Len("__WHILE ")) = "__WHILE " Then
+                CodeLine = _gl_Source(_i_goto)
+                CodeLine = Trim(CodeLine)
+                If Left(UCase(CodeLine), Len("__WHILE ")) = "__WHILE " Then
                     _Condicion = _Condicion + 1
                     If _Repeat = "" Then
-                        _Until = Right(sError, Len(sError) - Len("__WHILE "))
+                        _Until = Right(CodeLine, Len(CodeLine) - Len("__WHILE "))
                         If UCase(Right(_Until, 5)) = " __DO" Then
                             _Until = Left(_Until, Len(_Until) - 5)
                         Else
@@ -148,21 +148,21 @@ Partial Module Module1
                         End If
                         Randomize(Timer)
                         _Repeat = Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "") & Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "")
-                        sError = "__LINE_LABEL _WHILE_" & _Repeat
-                        _gl_Source(_i_goto) = sError
-                        sError = "__IF (" & _Until & ")==false __THEN_GOTO _END_WHILE_" & _Repeat
-                        Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__LINE_LABEL _WHILE_" & _Repeat
+                        _gl_Source(_i_goto) = CodeLine
+                        CodeLine = "__IF (" & _Until & ")==false __THEN_GOTO _END_WHILE_" & _Repeat
+                        Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                     Else
                         _Cuantos = -1
                     End If
                 End If
-                If Left(UCase(sError), Len("__END_WHILE")) = "__END_WHILE" Then
+                If Left(UCase(CodeLine), Len("__END_WHILE")) = "__END_WHILE" Then
                     _Condicion = _Condicion - 1
                     If _Condicion = 0 Then
-                        sError = "__GOTO _WHILE_" & _Repeat
-                        _gl_Source(_i_goto) = sError
-                        sError = "__LINE_LABEL _END_WHILE_" & _Repeat
-                        Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__GOTO _WHILE_" & _Repeat
+                        _gl_Source(_i_goto) = CodeLine
+                        CodeLine = "__LINE_LABEL _END_WHILE_" & _Repeat
+                        Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                         _Repeat = ""
                     Else
                         _Cuantos = -1
@@ -205,12 +205,12 @@ Partial Module Module1
             _i_goto = 0
             Do
                 _i_goto = _i_goto + 1
-                sError = _gl_Source(_i_goto)
-                sError = Trim(sError)
-                If Left(UCase(sError), Len("__FOR ")) = "__FOR " Then
+                CodeLine = _gl_Source(_i_goto)
+                CodeLine = Trim(CodeLine)
+                If Left(UCase(CodeLine), Len("__FOR ")) = "__FOR " Then
                     _Condicion = _Condicion + 1
                     If _Repeat = "" Then
-                        _Until = Right(sError, Len(sError) - Len("__FOR "))
+                        _Until = Right(CodeLine, Len(CodeLine) - Len("__FOR "))
                         _int_pos = InStr(_Until, "=")
                         If _int_pos Then
                             _Fortime = Trim(Left(_Until, _int_pos - 1))
@@ -243,48 +243,48 @@ Partial Module Module1
                         Randomize(Timer)
                         _Repeat = Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "") & Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "")
 
-                        sError = "__LET For1_" & _Repeat & "=" & _For1
-                        _gl_Source(_i_goto) = sError
-                        sError = "__LET For2_" & _Repeat & "=" & _For2
-                        Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__LET For3_" & _Repeat & "=" & _For3
-                        Call Insert_Code_Below(_i_goto + 1, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__LET For1_" & _Repeat & "=" & _For1
+                        _gl_Source(_i_goto) = CodeLine
+                        CodeLine = "__LET For2_" & _Repeat & "=" & _For2
+                        Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__LET For3_" & _Repeat & "=" & _For3
+                        Call Insert_Code_Below(_i_goto + 1, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
 
                         _For1 = "For1_" & _Repeat
                         _For2 = "For2_" & _Repeat
                         _For3 = "For3_" & _Repeat
-                        sError = "__LET " & _Fortime & "=" & _For1
-                        Call Insert_Code_Below(_i_goto + 2, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__LET " & _Fortime & "=" & _For1
-                        Call Insert_Code_Below(_i_goto + 3, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__IF (" & _For1 & ">" & _For2 & ") and (" & _For3 & ">= 0) __THEN_GOTO _END_FOR_" & _Repeat
-                        Call Insert_Code_Below(_i_goto + 4, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__IF (" & _For1 & "<" & _For2 & ") and (" & _For3 & "<= 0) __THEN_GOTO _END_FOR_" & _Repeat
-                        Call Insert_Code_Below(_i_goto + 5, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__LET " & _Fortime & "=" & _For1
+                        Call Insert_Code_Below(_i_goto + 2, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__LET " & _Fortime & "=" & _For1
+                        Call Insert_Code_Below(_i_goto + 3, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__IF (" & _For1 & ">" & _For2 & ") and (" & _For3 & ">= 0) __THEN_GOTO _END_FOR_" & _Repeat
+                        Call Insert_Code_Below(_i_goto + 4, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__IF (" & _For1 & "<" & _For2 & ") and (" & _For3 & "<= 0) __THEN_GOTO _END_FOR_" & _Repeat
+                        Call Insert_Code_Below(_i_goto + 5, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
 
-                        sError = "__LINE_LABEL _FOR_" & _Repeat
-                        Call Insert_Code_Below(_i_goto + 6, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__LINE_LABEL _FOR_" & _Repeat
+                        Call Insert_Code_Below(_i_goto + 6, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                     Else
                         _Cuantos = -1
                     End If
                 End If
-                If Left(UCase(sError), Len("__NEXT")) = "__NEXT" Then
+                If Left(UCase(CodeLine), Len("__NEXT")) = "__NEXT" Then
                     _Condicion = _Condicion - 1
                     If _Condicion = 0 Then 'SEGUN NUEVO METODO 
-                        sError = "__LET _Step_Variable" & _Repeat & "=" & _For3
-                        _gl_Source(_i_goto) = sError
-                        sError = "__LET " & _Fortime & "=" & _Fortime & "+_Step_Variable" & _Repeat
-                        Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__IF (" & _For1 & "<" & _For2 & ") and (" & _Fortime & ">" & _For2 & ") __THEN_GOTO _END_FOR_" & _Repeat
-                        Call Insert_Code_Below(_i_goto + 1, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__IF (" & _For1 & ">" & _For2 & ") and (" & _Fortime & "<" & _For2 & ") __THEN_GOTO _END_FOR_" & _Repeat
-                        Call Insert_Code_Below(_i_goto + 2, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__IF (" & _For1 & "==" & _For2 & ") __THEN_GOTO _END_FOR_" & _Repeat
-                        Call Insert_Code_Below(_i_goto + 3, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__GOTO _FOR_" & _Repeat
-                        Call Insert_Code_Below(_i_goto + 4, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                        sError = "__LINE_LABEL _END_FOR_" & _Repeat
-                        Call Insert_Code_Below(_i_goto + 5, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__LET _Step_Variable" & _Repeat & "=" & _For3
+                        _gl_Source(_i_goto) = CodeLine
+                        CodeLine = "__LET " & _Fortime & "=" & _Fortime & "+_Step_Variable" & _Repeat
+                        Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__IF (" & _For1 & "<" & _For2 & ") and (" & _Fortime & ">" & _For2 & ") __THEN_GOTO _END_FOR_" & _Repeat
+                        Call Insert_Code_Below(_i_goto + 1, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__IF (" & _For1 & ">" & _For2 & ") and (" & _Fortime & "<" & _For2 & ") __THEN_GOTO _END_FOR_" & _Repeat
+                        Call Insert_Code_Below(_i_goto + 2, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__IF (" & _For1 & "==" & _For2 & ") __THEN_GOTO _END_FOR_" & _Repeat
+                        Call Insert_Code_Below(_i_goto + 3, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__GOTO _FOR_" & _Repeat
+                        Call Insert_Code_Below(_i_goto + 4, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__LINE_LABEL _END_FOR_" & _Repeat
+                        Call Insert_Code_Below(_i_goto + 5, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                         _Repeat = ""
                     Else
                         _Cuantos = -1
@@ -327,12 +327,12 @@ Partial Module Module1
             _i_goto = 0
             Do
                 _i_goto = _i_goto + 1
-                sError = _gl_Source(_i_goto)
-                sError = Trim(sError)
-                If Left(UCase(sError), Len("__SELECT ")) = "__SELECT " Then
+                CodeLine = _gl_Source(_i_goto)
+                CodeLine = Trim(CodeLine)
+                If Left(UCase(CodeLine), Len("__SELECT ")) = "__SELECT " Then
                     _Condicion = _Condicion + 1
                     If _Repeat = "" Then
-                        _Until = Right(sError, Len(sError) - Len("__SELECT "))
+                        _Until = Right(CodeLine, Len(CodeLine) - Len("__SELECT "))
                         Randomize(Timer)
                         _Repeat = Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "") & Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "")
                         _gl_Source(_i_goto) = ""
@@ -340,33 +340,33 @@ Partial Module Module1
                         _Cuantos = -1
                     End If
                 End If
-                If Left(UCase(sError), Len("__CASE ")) = "__CASE " Then
+                If Left(UCase(CodeLine), Len("__CASE ")) = "__CASE " Then
                     _Case_Int = _Case_Int + 1
                     If _Condicion = 1 Then
-                        _Case = Right(sError, Len(sError) - Len("__CASE "))
+                        _Case = Right(CodeLine, Len(CodeLine) - Len("__CASE "))
                         If _Case_Int > 1 Then
-                            sError = "  __GOTO _END_SELECT_" & _Repeat
-                            _gl_Source(_i_goto) = sError
-                            sError = "__END_IF"
-                            Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
-                            sError = "__IF (" & _Until & ")==(" & _Case & ") __THEN"
-                            Call Insert_Code_Below(_i_goto + 1, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                            CodeLine = "  __GOTO _END_SELECT_" & _Repeat
+                            _gl_Source(_i_goto) = CodeLine
+                            CodeLine = "__END_IF"
+                            Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
+                            CodeLine = "__IF (" & _Until & ")==(" & _Case & ") __THEN"
+                            Call Insert_Code_Below(_i_goto + 1, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                         Else
-                            sError = "__IF (" & _Until & ")==(" & _Case & ") __THEN"
-                            _gl_Source(_i_goto) = sError
+                            CodeLine = "__IF (" & _Until & ")==(" & _Case & ") __THEN"
+                            _gl_Source(_i_goto) = CodeLine
                         End If
                     End If
                 End If
-                If Left(UCase(sError), Len("__CASE_ELSE")) = "__CASE_ELSE" Then
+                If Left(UCase(CodeLine), Len("__CASE_ELSE")) = "__CASE_ELSE" Then
                     _Case_Int = _Case_Int + 1
                     If _Condicion = 1 Then
                         _CaseElse_Defined = -1
-                        _Case = Right(sError, Len(sError) - Len("__CASE_ELSE"))
+                        _Case = Right(CodeLine, Len(CodeLine) - Len("__CASE_ELSE"))
                         If _Case_Int > 1 Then
-                            sError = "  __GOTO _END_SELECT_" & _Repeat
-                            _gl_Source(_i_goto) = sError
-                            sError = "__END_IF"
-                            Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                            CodeLine = "  __GOTO _END_SELECT_" & _Repeat
+                            _gl_Source(_i_goto) = CodeLine
+                            CodeLine = "__END_IF"
+                            Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                         Else
                             FatalError = -1
                             FatalErrorMessage = "<br><br>LU-C Runtime Error - __SELECT Must have at least one __CASE [__SELECT <expression> __CASE __CASE_ELSE __END_SELECT]<br><br>"
@@ -376,20 +376,20 @@ Partial Module Module1
                         End If
                     End If
                 End If
-                If Left(UCase(sError), Len("__END_SELECT")) = "__END_SELECT" Then
+                If Left(UCase(CodeLine), Len("__END_SELECT")) = "__END_SELECT" Then
                     _Condicion = _Condicion - 1
                     If _Condicion = 0 Then
                         If _CaseElse_Defined = 0 Then
-                            sError = "  __GOTO _END_SELECT_" & _Repeat
-                            _gl_Source(_i_goto) = sError
-                            sError = "__END_IF"
-                            Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                            CodeLine = "  __GOTO _END_SELECT_" & _Repeat
+                            _gl_Source(_i_goto) = CodeLine
+                            CodeLine = "__END_IF"
+                            Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
 
-                            sError = "__LINE_LABEL _END_SELECT_" & _Repeat
-                            Call Insert_Code_Below(_i_goto + 1, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                            CodeLine = "__LINE_LABEL _END_SELECT_" & _Repeat
+                            Call Insert_Code_Below(_i_goto + 1, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                         Else
-                            sError = "__LINE_LABEL _END_SELECT_" & _Repeat
-                            _gl_Source(_i_goto) = sError
+                            CodeLine = "__LINE_LABEL _END_SELECT_" & _Repeat
+                            _gl_Source(_i_goto) = CodeLine
                         End If
                         _Repeat = ""
                         _Case_Int = 0
@@ -435,12 +435,12 @@ Partial Module Module1
             _i_goto = 0
             Do
                 _i_goto = _i_goto + 1
-                sError = _gl_Source(_i_goto)
-                sError = Trim(sError)
-                If Left(UCase(sError), Len("__IF ")) = "__IF " And InStr(UCase(sError), " __THEN_GOTO ") = 0 Then
+                CodeLine = _gl_Source(_i_goto)
+                CodeLine = Trim(CodeLine)
+                If Left(UCase(CodeLine), Len("__IF ")) = "__IF " And InStr(UCase(CodeLine), " __THEN_GOTO ") = 0 Then
                     _Condicion = _Condicion + 1
                     If _Repeat = "" Then
-                        _Until = Right(sError, Len(sError) - Len("__IF "))
+                        _Until = Right(CodeLine, Len(CodeLine) - Len("__IF "))
                         If UCase(Right(_Until, Len(" __THEN"))) = " __THEN" Then
                             _Until = Left(_Until, Len(_Until) - Len(" __THEN"))
                         Else
@@ -452,30 +452,30 @@ Partial Module Module1
                         Randomize(Timer)
                         _Repeat = Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "") & Replace(Replace(Replace(Replace(UCase(Trim(Str(Rnd(Timer)))), ".", ""), "-", ""), "+", ""), "E", "")
                         _If_ELSE_Found = 0
-                        sError = "__IF (" & _Until & ")==false __THEN_GOTO _END_IF_" & _Repeat
-                        _gl_Source(_i_goto) = sError
+                        CodeLine = "__IF (" & _Until & ")==false __THEN_GOTO _END_IF_" & _Repeat
+                        _gl_Source(_i_goto) = CodeLine
                         _gl_Label_Line_If = _i_goto
-                        sError = "__IF (" & _Until & ")==false __THEN_GOTO _ELSE_IF_" & _Repeat 'code for non else
-                        Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__IF (" & _Until & ")==false __THEN_GOTO _ELSE_IF_" & _Repeat 'code for non else
+                        Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                         _gl_Label_Line_Else = _i_goto + 1
                     Else
                         _Cuantos = -1
                     End If
                 End If
-                If Left(UCase(sError), Len("__ELSE")) = "__ELSE" Then
+                If Left(UCase(CodeLine), Len("__ELSE")) = "__ELSE" Then
                     If _Condicion = 1 Then
-                        sError = "__GOTO _END_IF_" & _Repeat
-                        _gl_Source(_i_goto) = sError
-                        sError = "__LINE_LABEL _ELSE_IF_" & _Repeat
-                        Call Insert_Code_Below(_i_goto, sError, _gl_Counter, _gl_Source, _gl_Label_Line)
+                        CodeLine = "__GOTO _END_IF_" & _Repeat
+                        _gl_Source(_i_goto) = CodeLine
+                        CodeLine = "__LINE_LABEL _ELSE_IF_" & _Repeat
+                        Call Insert_Code_Below(_i_goto, CodeLine, _gl_Counter, _gl_Source, _gl_Label_Line)
                         _If_ELSE_Found = -1
                     End If
                 End If
-                If Left(UCase(sError), Len("__END_IF")) = "__END_IF" Then
+                If Left(UCase(CodeLine), Len("__END_IF")) = "__END_IF" Then
                     _Condicion = _Condicion - 1
                     If _Condicion = 0 Then
-                        sError = "__LINE_LABEL _END_IF_" & _Repeat
-                        _gl_Source(_i_goto) = sError
+                        CodeLine = "__LINE_LABEL _END_IF_" & _Repeat
+                        _gl_Source(_i_goto) = CodeLine
                         _Repeat = ""
                         If _If_ELSE_Found Then
                             _gl_Source(_gl_Label_Line_If) = ""
@@ -508,31 +508,31 @@ Partial Module Module1
             Dim _Display_Break As String = ""
 
             For _i_goto = 1 To _gl_Counter
-                sError = _gl_Source(_i_goto)
-                sError = Replace(sError, " or ", " || ", , , vbTextCompare) 'VB TO C#
-                sError = Replace(sError, " and ", " && ", , , vbTextCompare) 'VB TO C#
-                sError = Replace(sError, ")or(", ") || (", , , vbTextCompare) 'VB TO C#
-                sError = Replace(sError, ")and(", ") && (", , , vbTextCompare) 'VB TO C#
+                CodeLine = _gl_Source(_i_goto)
+                CodeLine = Replace(CodeLine, " or ", " || ", , , vbTextCompare) 'VB TO C#
+                CodeLine = Replace(CodeLine, " and ", " && ", , , vbTextCompare) 'VB TO C#
+                CodeLine = Replace(CodeLine, ")or(", ") || (", , , vbTextCompare) 'VB TO C#
+                CodeLine = Replace(CodeLine, ")and(", ") && (", , , vbTextCompare) 'VB TO C#
 
-                sError = Replace(sError, "<>", "~=") 'VB TO C#
+                CodeLine = Replace(CodeLine, "<>", "~=") 'VB TO C#
 
-                If Left(sError, 3) = "__ " Then
-                    sError = "__LET " & Right(sError, Len(sError) - 3)
+                If Left(CodeLine, 3) = "__ " Then
+                    CodeLine = "__LET " & Right(CodeLine, Len(CodeLine) - 3)
                 End If
-                _Display_Break = _Display_Break & "Line " & Right("00000" & Trim(Str(_i_goto)), 5) & ":  " & sError & vbCr
+                _Display_Break = _Display_Break & "Line " & Right("00000" & Trim(Str(_i_goto)), 5) & ":  " & CodeLine & vbCr
             Next
             ctSend(Display_Html_Content(_Display_Break, "Page Name:" & Programa, "Source Code After (__IF __THEN __ELSE __END) (__Do __Loop), (__For __Next), (__Repeat __Until) and (__Select __Case __End_Select) and Operators Correction"))
         End If
         For _i_goto = 1 To _gl_Counter
-            sError = _gl_Source(_i_goto)
+            CodeLine = _gl_Source(_i_goto)
             _Max_Program_Lines = _gl_Label_Line(_i_goto)
-            If UCase(Left(LTrim(sError), 13)) = "__LINE_LABEL " Then
-                sError = Trim(sError)
-                If Len(sError) - Len("__LINE_LABEL ") >= 1 Then
-                    sError = UCase(Right(sError, Len(sError) - Len("__LINE_LABEL ")))
+            If UCase(Left(LTrim(CodeLine), 13)) = "__LINE_LABEL " Then
+                CodeLine = Trim(CodeLine)
+                If Len(CodeLine) - Len("__LINE_LABEL ") >= 1 Then
+                    CodeLine = UCase(Right(CodeLine, Len(CodeLine) - Len("__LINE_LABEL ")))
                     _Labels_Count = _Labels_Count + 1
                     ReDim Preserve _Labels(1, _Labels_Count)
-                    _Labels(0, _Labels_Count) = Trim(UCase(sError))
+                    _Labels(0, _Labels_Count) = Trim(UCase(CodeLine))
                     _Labels(1, _Labels_Count) = _i_goto
                     _gl_Source(_i_goto) = ""
                 Else
@@ -553,33 +553,33 @@ Partial Module Module1
 NextCompiledLine:
         If Full_Break Then Exit Sub
         _gl_Counter = _gl_Counter + 1
-        sError = _gl_Source(_gl_Counter)
+        CodeLine = _gl_Source(_gl_Counter)
         _Temp_Line = _gl_Label_Line(_gl_Counter)
-        If Left(Trim(sError), 2) <> "__" Then    'If this is not luc code just send the code...
+        If Left(Trim(CodeLine), 2) <> "__" Then    'If this is not luc code just send the code...
             If Enable_Write_Output = 0 Then
 storeout:
-                sError = ReplaceStrings_Back_in_Place(sError)
-                sError = Replace(sError, Chr(255), """")
-                If InStr(sError, Separa) <> 0 Or (InStr(sError, "[") <> 0 And InStr(sError, "]") <> 0) Then
-                    sError = Replace_Arrobas(sError)
+                CodeLine = ReplaceStrings_Back_in_Place(CodeLine)
+                CodeLine = Replace(CodeLine, Chr(255), """")
+                If InStr(CodeLine, Separa) <> 0 Or (InStr(CodeLine, "[") <> 0 And InStr(CodeLine, "]") <> 0) Then
+                    CodeLine = Replace_Arrobas(CodeLine)
                 End If
-                ctSend(sError)
+                ctSend(CodeLine)
             End If
             GoTo NextCompiledLine
         End If
-        sError = Trim(UCase(sError))   'All Lu-C Code is uppercase  '__Let variable = value
-        sError = Replace(sError, " or ", " || ", , , vbTextCompare) 'VB TO C#
-        sError = Replace(sError, " and ", " && ", , , vbTextCompare) 'VB TO C#
-        sError = Replace(sError, ")or(", ") || (", , , vbTextCompare) 'VB TO C#
-        sError = Replace(sError, ")and(", ") && (", , , vbTextCompare) 'VB TO C#
+        CodeLine = Trim(UCase(CodeLine))   'All Lu-C Code is uppercase  '__Let variable = value
+        CodeLine = Replace(CodeLine, " or ", " || ", , , vbTextCompare) 'VB TO C#
+        CodeLine = Replace(CodeLine, " and ", " && ", , , vbTextCompare) 'VB TO C#
+        CodeLine = Replace(CodeLine, ")or(", ") || (", , , vbTextCompare) 'VB TO C#
+        CodeLine = Replace(CodeLine, ")and(", ") && (", , , vbTextCompare) 'VB TO C#
 
-        sError = Replace(sError, "<>", "~=") 'VB TO C#
+        CodeLine = Replace(CodeLine, "<>", "~=") 'VB TO C#
 
-        If Left(sError, 3) = "__ " Then
-            sError = "__LET " & Right(sError, Len(sError) - 3)
+        If Left(CodeLine, 3) = "__ " Then
+            CodeLine = "__LET " & Right(CodeLine, Len(CodeLine) - 3)
         End If
 
-        sError = Replace_Strings_and_Arrobas(sError)
+        CodeLine = Replace_Strings_and_Arrobas(CodeLine)
 
         Dim _Luc_Command As String
         Dim _Part1 As String, _Part2 As String, _Part3 As String
@@ -587,42 +587,42 @@ storeout:
         Dim _Part10 As String, _Part11 As String, _Part12 As String, _Part13 As String, _Part14 As String, _Part15 As String
         Dim PDF_Creator As String, PDF_Author As String, PDF_Title As String
         Dim _If_Success As Integer
-        Dim _pos1 As Integer = InStr(sError & " ", " ")
-        Dim _pos2 As Integer = InStr(sError, "(")
-        Dim _pos3 As Integer = InStr(2, sError, "__")
+        Dim _pos1 As Integer = InStr(CodeLine & " ", " ")
+        Dim _pos2 As Integer = InStr(CodeLine, "(")
+        Dim _pos3 As Integer = InStr(2, CodeLine, "__")
         If _pos2 < _pos1 And _pos2 <> 0 Then
             If _pos2 > _pos3 And _pos3 <> 0 Then
                 GoTo not_function
             End If
             _pos1 = _pos2
-            sError = Left(sError, _pos1 - 1) & " " & Right(sError, Len(sError) - _pos1)
-            sError = sError.Trim
-            sError = Left(sError, Len(sError) - 1)
+            CodeLine = Left(CodeLine, _pos1 - 1) & " " & Right(CodeLine, Len(CodeLine) - _pos1)
+            CodeLine = CodeLine.Trim
+            CodeLine = Left(CodeLine, Len(CodeLine) - 1)
         End If
 not_function:
-        _Luc_Command = Left(sError, _pos1 - 1)
+        _Luc_Command = Left(CodeLine, _pos1 - 1)
         Select Case _Luc_Command
             Case "__TIMEOUT"
-                sError = Trim(Right(sError, Len(sError) - Len("__TIMEOUT")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                AsignaValor(Trim(Str(Val(sError))), "_TimeOutTime")
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__TIMEOUT")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                AsignaValor(Trim(Str(Val(CodeLine))), "_TimeOutTime")
                 gTimer.Stop()
-                Luc_SetTimer(Val(sError), 0)
+                Luc_SetTimer(Val(CodeLine), 0)
             Case "__PROCESS_AT_SERVER"
-                sError = Trim(Right(sError, Len(sError) - Len("__PROCESS_AT_SERVER")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                Call Process_at_Server(Trim(sError))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PROCESS_AT_SERVER")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                Call Process_at_Server(Trim(CodeLine))
             Case "__LET"
-                sError = Trim(Right(sError, Len(sError) - Len("__LET ")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__LET ")))
                 GoTo __let_command_break
             Case "__RUN"
-                sError = Trim(Right(sError, Len(sError) - Len("__RUN")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                If Trim(sError) <> "" Then
-                    Call Try_to_Run(sError)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__RUN")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                If Trim(CodeLine) <> "" Then
+                    Call Try_to_Run(CodeLine)
                 End If
             Case "__IF"
-                sError = Trim(Right(sError, Len(sError) - Len("__IF")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__IF")))
                 GoTo Evaluate_a_line_of_code
             Case "__DISPLAY_FATAL_ERRORS"
                 Display_Fatal_Errors = -1
@@ -632,35 +632,35 @@ not_function:
             Case "__DISABLE_WRITE_OUTPUT"
                 Enable_Write_Output = 0
             Case "__WRITE"
-                sError = Trim(Right(sError, Len(sError) - Len("__WRITE")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                Call ctSend_Raw(sError)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__WRITE")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                Call ctSend_Raw(CodeLine)
             Case "__WRITE_LF"
-                sError = Trim(Right(sError, Len(sError) - Len("__WRITE_LF")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                Call ctSend_Raw(sError & vbLf)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__WRITE_LF")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                Call ctSend_Raw(CodeLine & vbLf)
             Case "__WRITE_CRLF"
-                sError = Trim(Right(sError, Len(sError) - Len("__WRITE_CRLF")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                Call ctSend_Raw(sError & vbCrLf)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__WRITE_CRLF")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                Call ctSend_Raw(CodeLine & vbCrLf)
             Case "__BREAK"
                 GoTo Prog__Exit
             Case "__FULL_BREAK"
                 Full_Break = -1
                 GoTo Prog__Exit
             Case "__GOTO"
-                sError = Trim(Right(sError, Len(sError) - Len("__GOTO")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__GOTO")))
                 GoTo _God__
             Case "__CLEARRESULT"
-                sError = Trim(Right(sError, Len(sError) - Len("__CLEARRESULT")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__CLEARRESULT")))
                 temp_HtmlResult = ""
             Case "__REPLACERESULT"
-                sError = Trim(Right(sError, Len(sError) - Len("__REPLACERESULT")))
-                _pos1 = InStr(sError, ",")
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__REPLACERESULT")))
+                _pos1 = InStr(CodeLine, ",")
                 If Not _pos1 = 0 Then
-                    _Part1 = Left(sError, _pos1 - 1)
-                    sError = Right(sError, Len(sError) - _pos1)
-                    _Part2 = sError
+                    _Part1 = Left(CodeLine, _pos1 - 1)
+                    CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
+                    _Part2 = CodeLine
                     _Part1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part1)))
                     _Part2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part2)))
                     _Part1 = Replace(_Part1, "``", """")
@@ -668,48 +668,48 @@ not_function:
                     temp_HtmlResult = Replace(temp_HtmlResult, _Part1, _Part2, , , vbTextCompare)
                 End If
             Case "__METAREFRESH"
-                sError = Trim(Right(sError, Len(sError) - Len("__METAREFRESH")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__METAREFRESH")))
                 GoTo __Meta_Refresh
             Case "__SENDEMAIL"
-                sError = Trim(Right(sError, Len(sError) - Len("__SENDEMAIL")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SENDEMAIL")))
                 GoTo __Send_Email
             Case "__PDF_CREATE"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_CREATE")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_CREATE")))
                 GoTo __PDF_Create
             Case "__PDF_CLOSE"
                 oPDF.end_page_ext("")
                 oPDF.end_document("")
                 oPDF = Nothing
             Case "__PDF_TEXT"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_TEXT")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                oPDF.show(sError)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_TEXT")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                oPDF.show(CodeLine)
                 oPDF.continue_text("")
             Case "__PDF_TEXT_FLOW_FIT_OPTIONS"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_TEXT_FLOW_FIT_OPTIONS")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                PDF_fit_optlist = sError
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_TEXT_FLOW_FIT_OPTIONS")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                PDF_fit_optlist = CodeLine
             Case "__PDF_TEXT_FLOW_OPTIONS"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_TEXT_FLOW_OPTIONS")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                PDF_text_flow_options = sError
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_TEXT_FLOW_OPTIONS")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                PDF_text_flow_options = CodeLine
             Case "__PDF_RIGHT_MARGIN"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_RIGHT_MARGIN")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                PDF_right_margin = Val(sError)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_RIGHT_MARGIN")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                PDF_right_margin = Val(CodeLine)
             Case "__PDF_TEXT_FLOW"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_TEXT_FLOW")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                Dim tf As Integer = oPDF.create_textflow(sError, PDF_text_flow_options)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_TEXT_FLOW")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                Dim tf As Integer = oPDF.create_textflow(CodeLine, PDF_text_flow_options)
                 oPDF.fit_textflow(tf, PDF_lastX, PDF_lastY, PDFWidth - PDF_lastX - PDF_right_margin, PDF_lastY + (PDFHeight - PDF_lastY - 50), PDF_fit_optlist)
             Case "__PDF_SETLINEWIDTH"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_SETLINEWIDTH")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                oPDF.setlinewidth(Val(sError))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_SETLINEWIDTH")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                oPDF.setlinewidth(Val(CodeLine))
             Case "__PDF_ROTATE"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_ROTATE")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                oPDF.rotate(Val(sError))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_ROTATE")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                oPDF.rotate(Val(CodeLine))
             Case "__PDF_FILL"
                 oPDF.fill()
             Case "__PDF_FONTDEFAULT"
@@ -717,15 +717,15 @@ not_function:
                 PDF_last_font = "Calibri"
                 PDF_last_fontsize = 11
             Case "__PDF_FONT"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_FONT")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_FONT")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
                 If PDF_Prm1 = "" Then
                     PDF_Prm1 = "Calibri"
                 End If
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm2 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm2 = CodeLine
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
                 oPDF.setfont(oPDF.load_font(PDF_Prm1, "unicode", ""), Val(PDF_Prm2))
                 PDF_last_font = PDF_Prm1
@@ -733,40 +733,40 @@ not_function:
             Case "__PDF_STROKE"
                 oPDF.stroke()
             Case "__PDF_SHOW"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_SHOW")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_SHOW")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_i = InStr(sError, ",")
-                PDF_Prm2 = Left(sError, PDF_i - 1)
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm2 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm3 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm3 = CodeLine
                 PDF_Prm3 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm3)))
                 ctSend("<embed src=" & Chr(34) & PDF_Prm1 & Chr(34) & " type=" & Chr(34) & "application/pdf" & Chr(34) & " width=" & Chr(34) & PDF_Prm2 & "%" & Chr(34) & " height=" & Chr(34) & PDF_Prm3 & "px" & Chr(34) & " />")
             Case "__PDF_POS"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_POS")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_POS")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm2 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm2 = CodeLine
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
                 oPDF.set_text_pos(Val(PDF_Prm1), Val(PDF_Prm2))
                 PDF_lastX = Val(PDF_Prm1)
                 PDF_lastY = Val(PDF_Prm2)
             Case "__PDF_PAGEBREAK"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_PAGEBREAK")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_PAGEBREAK")))
                 oPDF.end_page_ext("")
                 oPDF.begin_page_ext(PDFWidth, PDFHeight, PDFOptions)
                 oPDF.setfont(oPDF.load_font(PDF_last_font, "unicode", ""), PDF_last_fontsize)
-                PDF_i = InStr(sError, ",")
+                PDF_i = InStr(CodeLine, ",")
                 If PDF_i <> 0 Then
-                    PDF_Prm1 = Left(sError, PDF_i - 1)
+                    PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                     PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                    sError = Right(sError, Len(sError) - PDF_i)
-                    PDF_Prm2 = sError
+                    CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                    PDF_Prm2 = CodeLine
                     PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
                     oPDF.set_text_pos(Val(PDF_Prm1), Val(PDF_Prm2))
                     PDF_lastX = Val(PDF_Prm1)
@@ -777,60 +777,60 @@ not_function:
                     PDF_lastY = 50
                 End If
             Case "__PDF_MOVETO"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_MOVETO")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_MOVETO")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm2 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm2 = CodeLine
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
                 oPDF.moveto(Val(PDF_Prm1), Val(PDF_Prm2))
             Case "__PDF_LINETO"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_LINETO")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_LINETO")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm2 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm2 = CodeLine
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
                 oPDF.lineto(Val(PDF_Prm1), Val(PDF_Prm2))
             Case "__PDF_SCALE"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_SCALE")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_SCALE")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm2 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm2 = CodeLine
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
                 oPDF.scale(Val(PDF_Prm1), Val(PDF_Prm2))
             Case "__PDF_CIRCLE"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_CIRCLE")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_CIRCLE")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_i = InStr(sError, ",")
-                PDF_Prm2 = Left(sError, PDF_i - 1)
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm2 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm3 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm3 = CodeLine
                 PDF_Prm3 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm3)))
                 oPDF.pcircle(Val(PDF_Prm1), Val(PDF_Prm2), Val(PDF_Prm3))
             Case "__PDF_IMAGE"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_IMAGE")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_IMAGE")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_i = InStr(sError, ",")
-                PDF_Prm2 = Left(sError, PDF_i - 1)
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm2 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_i = InStr(sError, ",")
-                PDF_Prm3 = Left(sError, PDF_i - 1)
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm3 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm3 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm3)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm4 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm4 = CodeLine
                 PDF_Prm4 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm4)))
                 Dim image As Long = oPDF.load_image("auto", PDF_Prm1, "")
                 If image = -1 Then
@@ -842,103 +842,103 @@ not_function:
                 oPDF.fit_image(image, Val(PDF_Prm2), Val(PDF_Prm3), PDF_Prm4)
                 oPDF.close_image(image)
             Case "__PDF_COLOR"
-                sError = Trim(Right(sError, Len(sError) - Len("__PDF_COLOR")))
-                PDF_i = InStr(sError, ",")
-                PDF_Prm1 = Left(sError, PDF_i - 1)
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PDF_COLOR")))
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm1 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm1)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_i = InStr(sError, ",")
-                PDF_Prm2 = Left(sError, PDF_i - 1)
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm2 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm2)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_i = InStr(sError, ",")
-                PDF_Prm3 = Left(sError, PDF_i - 1)
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_i = InStr(CodeLine, ",")
+                PDF_Prm3 = Left(CodeLine, PDF_i - 1)
                 PDF_Prm3 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm3)))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDF_Prm4 = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDF_Prm4 = CodeLine
                 PDF_Prm4 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Prm4)))
                 oPDF.setcolor("fillstroke", "rgb", Val(PDF_Prm1), Val(PDF_Prm2), Val(PDF_Prm3), Val(PDF_Prm4))
             Case "__LOADTEXT"
-                sError = Trim(Right(sError, Len(sError) - Len("__LOADTEXT")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__LOADTEXT")))
                 GoTo __LOADTEXT
             Case "__JSON_TO_ARRAY"
-                sError = Trim(Right(sError, Len(sError) - Len("__JSON_TO_ARRAY")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__JSON_TO_ARRAY")))
                 GoTo __JSON_To_Array
             Case "__SAVETEXT"
-                sError = Trim(Right(sError, Len(sError) - Len("__SAVETEXT")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SAVETEXT")))
                 GoTo __SAVETEXT
             Case "__SAVEBINARY"
-                sError = Trim(Right(sError, Len(sError) - Len("__SAVEBINARY")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SAVEBINARY")))
                 GoTo __SAVEBINARY
             Case "__KILL"
-                sError = Trim(Right(sError, Len(sError) - Len("__KILL")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__KILL")))
                 GoTo __KILL
             Case "__MAKEDIR"
-                sError = Trim(Right(sError, Len(sError) - Len("__MAKEDIR")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__MAKEDIR")))
                 GoTo __MAKEDIR
             Case "__REMOVEDIR"
-                sError = Trim(Right(sError, Len(sError) - Len("__REMOVEDIR")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__REMOVEDIR")))
                 GoTo __REMOVEDIR
             Case "__FILECOPY"
-                sError = Trim(Right(sError, Len(sError) - Len("__FILECOPY")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__FILECOPY")))
                 GoTo __FILECOPY
             Case "__MAXSIZEIMAGE"
-                sError = Trim(Right(sError, Len(sError) - Len("__MAXSIZEIMAGE")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__MAXSIZEIMAGE")))
                 GoTo __MAXSIZEIMAGE
             Case "__FIXEDSIZEIMAGE"
-                sError = Trim(Right(sError, Len(sError) - Len("__FIXEDSIZEIMAGE")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__FIXEDSIZEIMAGE")))
                 GoTo __FIXEDSIZEIMAGE
             Case "__FORMATIMAGE"
-                sError = Trim(Right(sError, Len(sError) - Len("__FORMATIMAGE")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__FORMATIMAGE")))
                 GoTo __FORMATIMAGE
             Case "__SCREEN_INIT"
-                sError = Trim(Right(sError, Len(sError) - Len("__SCREEN_INIT")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SCREEN_INIT")))
                 GoTo __Screen_Init
             Case "__SCREEN_MARQUEE"
-                sError = Trim(Right(sError, Len(sError) - Len("__SCREEN_MARQUEE")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                AsignaValor(Trim(sError), "__SCREEN_MARQUEE")
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SCREEN_MARQUEE")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                AsignaValor(Trim(CodeLine), "__SCREEN_MARQUEE")
             Case "__REPORT_INIT"
-                sError = Trim(Right(sError, Len(sError) - Len("__REPORT_INIT")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__REPORT_INIT")))
                 GoTo __REPORT_INIT
             Case "__SHOWSCREEN"
-                sError = Trim(Right(sError, Len(sError) - Len("__SHOWSCREEN")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SHOWSCREEN")))
                 GoTo __SHOWSCREEN
             Case "__SHOWREPORT"
-                sError = Trim(Right(sError, Len(sError) - Len("__SHOWREPORT")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SHOWREPORT")))
                 GoTo __SHOWREPORT
             Case "__SCREEN_ROW"
-                sError = Trim(sError)
-                _pos1 = InStr(sError, " ")
+                CodeLine = Trim(CodeLine)
+                _pos1 = InStr(CodeLine, " ")
                 If _pos1 Then
-                    _Part1 = Left(sError, _pos1 - 1)
-                    sError = Trim(Right(sError, Len(sError) - Len("__SCREEN_ROW")))
-                    sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                    AsignaValor(ValorVariable(_Part1) & "·" & Replace(sError, "||", "·"), _Part1)
+                    _Part1 = Left(CodeLine, _pos1 - 1)
+                    CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SCREEN_ROW")))
+                    CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                    AsignaValor(ValorVariable(_Part1) & "·" & Replace(CodeLine, "||", "·"), _Part1)
                 End If
             Case "__REPORT_ROW"
-                sError = Trim(sError)
-                _pos1 = InStr(sError, " ")
+                CodeLine = Trim(CodeLine)
+                _pos1 = InStr(CodeLine, " ")
                 If _pos1 Then
-                    _Part1 = Left(sError, _pos1 - 1)
-                    sError = Trim(Right(sError, Len(sError) - Len("__REPORT_ROW")))
-                    sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                    AsignaValor(ValorVariable(_Part1) & "·" & Replace(sError, "||", "·"), _Part1)
+                    _Part1 = Left(CodeLine, _pos1 - 1)
+                    CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__REPORT_ROW")))
+                    CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                    AsignaValor(ValorVariable(_Part1) & "·" & Replace(CodeLine, "||", "·"), _Part1)
                 End If
             Case "__REPORT_TITLE", "__REPORT_COMMANDS", "__REPORT_QUERY", "__REPORT_DISPLAYLISTWIDTH", "__REPORT_DISPLAYLISTMAXRESULTS", "__SCREEN_TITLE", "__SCREEN_COMMANDS", "__SCREEN_TABLENAME_KEY", "__SCREEN_SEARCH", "__SCREEN_NEWDEFAULTS", "__SCREEN_DISPLAYLISTWIDTH", "__SCREEN_DISPLAYLISTMAXRESULTS", "__SCREEN_OLDCMPS", "__SCREEN_TEXTAREACOLS", "__SCREEN_TEXTAREAROWS"
-                sError = Trim(sError)
-                _pos1 = InStr(sError, " ")
+                CodeLine = Trim(CodeLine)
+                _pos1 = InStr(CodeLine, " ")
                 If _pos1 Then
-                    _Part1 = Left(sError, _pos1 - 1)
-                    sError = Trim(Right(sError, Len(sError) - Len(_Luc_Command)))
-                    sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                    AsignaValor(sError, _Part1)
+                    _Part1 = Left(CodeLine, _pos1 - 1)
+                    CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len(_Luc_Command)))
+                    CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                    AsignaValor(CodeLine, _Part1)
                     If _Luc_Command = "__SCREEN_TABLENAME_KEY" Then
                         Call Calculate_Validated_Id()
                     End If
                 End If
             Case "__PRINTSTART"
-                sError = Trim(Right(sError, Len(sError) - Len("__PRINTSTART")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PRINTSTART")))
                 ctSend("<script src=" & Chr(34) & "/libs/jquery.PrintArea.js" & Chr(34) & "></script>" & vbNewLine)
                 ctSend("<script>" & vbNewLine)
                 ctSend("    $(document).ready(function(){" & vbNewLine)
@@ -952,36 +952,36 @@ not_function:
                 ctSend("</script>" & vbNewLine)
                 ctSend("<div class=" & Chr(34) & "printableArea" & Chr(34) & ">")
             Case "__PRINTEND"
-                sError = Trim(Right(sError, Len(sError) - Len("__PRINTEND")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__PRINTEND")))
                 ctSend("</div>")
             Case "__SHOWPRINTBUTTON"
-                sError = Trim(Right(sError, Len(sError) - Len("__SHOWPRINTBUTTON")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__SHOWPRINTBUTTON")))
                 ctSend("<button id=" & Chr(34) & "printButton" & Chr(34) & ">Print Report</button>")
             Case "__DB_CONNECTION_STRING"
-                sError = Trim(Right(sError, Len(sError) - Len("__DB_CONNECTION_STRING")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-                AsignaValor(Trim(sError), "__DB_Connection_String_External")
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__DB_CONNECTION_STRING")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+                AsignaValor(Trim(CodeLine), "__DB_Connection_String_External")
                 Backup_Connection_0 = DB_Connection_Server(0)
                 DB_Connection_Server(0) = ValorVariable("__DB_Connection_String_External")
             Case "__DB_CONNECTION_STRING_CLEAR"
-                sError = Trim(Right(sError, Len(sError) - Len("__DB_CONNECTION_STRING_CLEAR")))
-                sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__DB_CONNECTION_STRING_CLEAR")))
+                CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
                 AsignaValor("", "__DB_Connection_String_External")
                 DB_Connection_Server(0) = Backup_Connection_0
             Case "__EXECUTESQL"
-                sError = Trim(Right(sError, Len(sError) - Len("__EXECUTESQL")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__EXECUTESQL")))
                 GoTo __executesql
             Case "__RETRIEVESQL"
-                sError = Trim(Right(sError, Len(sError) - Len("__RETRIEVESQL")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__RETRIEVESQL")))
                 GoTo __retrievesql
             Case "__DB_LIST"
-                sError = Trim(Right(sError, Len(sError) - Len("__DB_LIST")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__DB_LIST")))
                 GoTo __db_list
             Case "__RETRIEVESQL_SIMPLE"
-                sError = Trim(Right(sError, Len(sError) - Len("__RETRIEVESQL_SIMPLE")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__RETRIEVESQL_SIMPLE")))
                 GoTo __retrievesql_simple
             Case "__EXPORTSQL"
-                sError = Trim(Right(sError, Len(sError) - Len("__EXPORTSQL")))
+                CodeLine = Trim(Right(CodeLine, Len(CodeLine) - Len("__EXPORTSQL")))
                 GoTo __exportsql
 
             Case Else
@@ -994,17 +994,17 @@ not_function:
         GoTo NextCompiledLine
 
 __let_command_break:
-        _pos1 = InStr(sError, "=")
-        _Part1 = Trim(Left(sError, _pos1 - 1))
-        _Part2 = Trim(Right(sError, Len(sError) - _pos1))
+        _pos1 = InStr(CodeLine, "=")
+        _Part1 = Trim(Left(CodeLine, _pos1 - 1))
+        _Part2 = Trim(Right(CodeLine, Len(CodeLine) - _pos1))
         _Part2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part2)))
         AsignaValor(_Part2, _Part1)
         GoTo NextCompiledLine
 
 Evaluate_a_line_of_code:
-        _pos1 = InStr(sError, " __THEN_GOTO ")
+        _pos1 = InStr(CodeLine, " __THEN_GOTO ")
         If _pos1 = 0 Then
-            _pos1 = InStr(sError, " __THEN_GOTO")
+            _pos1 = InStr(CodeLine, " __THEN_GOTO")
             If _pos1 Then
                 FatalError = -1
                 FatalErrorMessage = "LU-C Runtime Error - __THEN_GOTO -without- a valid [line_label]<br><br>Error at Line[" & Trim(Str(_Temp_Line)) & "] =" & Replace(_gl_Source(_gl_Counter), Chr(255), """")
@@ -1016,10 +1016,10 @@ Evaluate_a_line_of_code:
             ctSend(FatalErrorMessage)
             GoTo Prog__Exit
         End If
-        _Part1 = Left(sError, _pos1 - 1)
-        sError = Trim(Right(sError, Len(sError) - _pos1))
-        _pos1 = InStr(sError, " ")
-        sError = Trim(Right(sError, Len(sError) - _pos1))
+        _Part1 = Left(CodeLine, _pos1 - 1)
+        CodeLine = Trim(Right(CodeLine, Len(CodeLine) - _pos1))
+        _pos1 = InStr(CodeLine, " ")
+        CodeLine = Trim(Right(CodeLine, Len(CodeLine) - _pos1))
         _Part1 = UCase(StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part1))))
         Select Case UCase(_Part1)
             Case "FALSE", "F"
@@ -1029,22 +1029,22 @@ Evaluate_a_line_of_code:
         End Select
         _Part2 = ""
         _Part3 = ""
-        _pos1 = InStr(sError & " ", " ")
-        _Part2 = Trim(Left(sError, _pos1 - 1))
+        _pos1 = InStr(CodeLine & " ", " ")
+        _Part2 = Trim(Left(CodeLine, _pos1 - 1))
         If _Part2 = "__ELSE_GOTO" Then
             FatalError = -1
             FatalErrorMessage = "LU-C Runtime Error - __THEN_GOTO -without- a valid [line_label]<br><br>Error at Line[" & Trim(Str(_Temp_Line)) & "] =" & Replace(_gl_Source(_gl_Counter), Chr(255), """")
             ctSend(FatalErrorMessage)
             GoTo Prog__Exit
         End If
-        If Len(sError) - _pos1 >= 0 Then
-            sError = Trim(Right(sError, Len(sError) - _pos1))
-            _pos1 = InStr(" " & sError & " ", " __ELSE_GOTO ")
+        If Len(CodeLine) - _pos1 >= 0 Then
+            CodeLine = Trim(Right(CodeLine, Len(CodeLine) - _pos1))
+            _pos1 = InStr(" " & CodeLine & " ", " __ELSE_GOTO ")
             If _pos1 <> 0 Then
-                _pos1 = InStr(sError, " ")
+                _pos1 = InStr(CodeLine, " ")
                 If Not _pos1 = 0 Then
-                    sError = Trim(Right(sError, Len(sError) - _pos1))
-                    _Part3 = sError
+                    CodeLine = Trim(Right(CodeLine, Len(CodeLine) - _pos1))
+                    _Part3 = CodeLine
                 Else
                     FatalError = -1
                     FatalErrorMessage = "LU-C Runtime Error - __ELSE_GOTO -without- a valid [line_label]<br><br>Error at Line[" & Trim(Str(_Temp_Line)) & "] =" & Replace(_gl_Source(_gl_Counter), Chr(255), """")
@@ -1053,7 +1053,7 @@ Evaluate_a_line_of_code:
                 End If
             End If
         Else
-            _pos1 = InStr(" " & sError & " ", " __ELSE_GOTO ")
+            _pos1 = InStr(" " & CodeLine & " ", " __ELSE_GOTO ")
             If _pos1 <> 0 Then
                 FatalError = -1
                 FatalErrorMessage = "LU-C Runtime Error - __ELSE_GOTO -without- a valid [line_label]<br><br>Error at Line[" & Trim(Str(_Temp_Line)) & "] =" & Replace(_gl_Source(_gl_Counter), Chr(255), """")
@@ -1068,10 +1068,10 @@ Evaluate_a_line_of_code:
             GoTo Prog__Exit
         End If
         If _Status_True_False = -1 Then
-            sError = _Part2
+            CodeLine = _Part2
         Else
             If Not _Part3 = "" Then
-                sError = _Part3
+                CodeLine = _Part3
             Else
                 GoTo NextCompiledLine
             End If
@@ -1079,7 +1079,7 @@ Evaluate_a_line_of_code:
 _God__:
         If _Labels_Count Then
             For _i_goto = 1 To _Labels_Count
-                If _Labels(0, _i_goto) = sError Then
+                If _Labels(0, _i_goto) = CodeLine Then
                     _gl_Counter = _Labels(1, _i_goto)
                     GoTo NextCompiledLine
                 End If
@@ -1091,8 +1091,8 @@ _God__:
         GoTo Prog__Exit
 
 __Meta_Refresh:
-        sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-        ctSend("<META HTTP-EQUIV=Refresh CONTENT=" & Chr(34) & "0; URL=" & sError & Chr(34) & "><title>&nbsp;</title>")
+        CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+        ctSend("<META HTTP-EQUIV=Refresh CONTENT=" & Chr(34) & "0; URL=" & CodeLine & Chr(34) & "><title>&nbsp;</title>")
         GoTo NextCompiledLine
 
 __Send_Email:
@@ -1111,120 +1111,120 @@ __Send_Email:
         _Part13 = ""
         _Part14 = ""
         _Part15 = ""
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part1 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part1 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part1)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part2 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part2 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part2)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part3 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part3 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part3 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part3)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part4 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part4 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part4 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part4)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part5 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part5 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part5 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part5)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part6 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part6 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part6 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part6)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part7 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part7 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part7 = Replace(StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part7))), "··[ENTER]··", "")
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part8 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part8 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part8 = Replace(StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part8))), "··[ENTER]··", "")
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part9 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part9 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part9 = Replace(StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part9))), "··[ENTER]··", "")
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part10 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part10 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part10 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part10)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part11 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part11 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part11 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part11)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part12 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part12 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part12 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part12)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part13 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part13 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part13 = Val(StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part13))))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         If _pos1 Then
-            _Part14 = Left(sError, _pos1 - 1)
-            sError = Right(sError, Len(sError) - _pos1)
+            _Part14 = Left(CodeLine, _pos1 - 1)
+            CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
             _Part14 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part14)))
         Else
             GoTo __Send_Email_error_in_parameters
         End If
-        _Part15 = sError
-        sError = ""
+        _Part15 = CodeLine
+        CodeLine = ""
         _Part15 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part15)))
         Call SendMail(_Part1, _Part2, _Part3, _Part4, _Part5, _Part6, _Part7, _Part8, _Part9, _Part10, _Part11, _Part12, _Part13, _Part14, _Part15)
         GoTo NextCompiledLine
@@ -1234,22 +1234,22 @@ __Send_Email_error_in_parameters:
         GoTo Prog__Exit
 
 __PDF_Create:
-        PDF_i = InStr(sError, ",")
-        PDF_File_name = Left(sError, PDF_i - 1)
+        PDF_i = InStr(CodeLine, ",")
+        PDF_File_name = Left(CodeLine, PDF_i - 1)
         PDF_File_name = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_File_name)))
-        sError = Right(sError, Len(sError) - PDF_i)
-        PDF_i = InStr(sError, ",")
-        PDF_Creator = Left(sError, PDF_i - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+        PDF_i = InStr(CodeLine, ",")
+        PDF_Creator = Left(CodeLine, PDF_i - 1)
         PDF_Creator = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Creator)))
-        sError = Right(sError, Len(sError) - PDF_i)
-        PDF_i = InStr(sError, ",")
-        PDF_Author = Left(sError, PDF_i - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+        PDF_i = InStr(CodeLine, ",")
+        PDF_Author = Left(CodeLine, PDF_i - 1)
         PDF_Author = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Author)))
-        sError = Right(sError, Len(sError) - PDF_i)
-        PDF_i = InStr(sError, ",")
-        PDF_Title = Left(sError, PDF_i - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+        PDF_i = InStr(CodeLine, ",")
+        PDF_Title = Left(CodeLine, PDF_i - 1)
         PDF_Title = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDF_Title)))
-        sError = Right(sError, Len(sError) - PDF_i)
+        CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
         PDF_ret = oPDF.begin_document(PDF_File_name, "")
         If PDF_ret = -1 Then
             FatalError = -1
@@ -1260,17 +1260,17 @@ __PDF_Create:
         oPDF.set_info("Creator", PDF_Creator)
         oPDF.set_info("Author", PDF_Author)
         oPDF.set_info("Title", PDF_Title)
-        PDF_i = InStr(sError, ",")
+        PDF_i = InStr(CodeLine, ",")
         If PDF_i <> 0 Then
-            PDFWidth = Left(sError, PDF_i - 1)
+            PDFWidth = Left(CodeLine, PDF_i - 1)
             PDFWidth = Val(StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDFWidth))))
-            sError = Right(sError, Len(sError) - PDF_i)
-            PDF_i = InStr(sError, ",")
+            CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+            PDF_i = InStr(CodeLine, ",")
             If PDF_i <> 0 Then
-                PDFHeight = Left(sError, PDF_i - 1)
+                PDFHeight = Left(CodeLine, PDF_i - 1)
                 PDFHeight = Val(StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDFHeight))))
-                sError = Right(sError, Len(sError) - PDF_i)
-                PDFOptions = sError
+                CodeLine = Right(CodeLine, Len(CodeLine) - PDF_i)
+                PDFOptions = CodeLine
                 PDFOptions = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(PDFOptions)))
                 If PDFOptions = "" Then
                     PDFOptions = "topdown"
@@ -1288,12 +1288,12 @@ __PDF_Create:
         GoTo NextCompiledLine
 
 __JSON_To_Array:
-        _pos1 = InStr(sError, ",")
+        _pos1 = InStr(CodeLine, ",")
         _Part1 = ""
-        _Part1 = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _Part1 = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _Part2 = ""
-        _Part2 = sError
+        _Part2 = CodeLine
         Dim _Counter As Long = 0
         _Part1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part1)))
         _Part2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(Trim(_Part2))))
@@ -1392,73 +1392,73 @@ __JSON_To_Array:
         Call AsignaValor(Trim(Str(_Counter)), _Part2 & "_Json_Created")
         GoTo NextCompiledLine
 __LOADTEXT:
-        _pos1 = InStr(sError, ",")
-        _folder = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
-        _Filename = sError
+        _pos1 = InStr(CodeLine, ",")
+        _folder = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
+        _Filename = CodeLine
         _Filename = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Filename)))
         _folder = Trim(_folder)
         Dim text As String = ReadFromDisk(_Filename.ToString)
         Call AsignaValor(text, _folder)
         GoTo NextCompiledLine
 __SAVETEXT:
-        _pos1 = InStr(sError, ",")
-        _folder = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
-        _Filename = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
+        _pos1 = InStr(CodeLine, ",")
+        _folder = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
+        _Filename = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
         _folder = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_folder)))
         Call SavetoDisk(_Filename.ToString, _folder)
         GoTo NextCompiledLine
 __SAVEBINARY:
-        _pos1 = InStr(sError, ",")
-        _folder = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
-        _Filename = sError
+        _pos1 = InStr(CodeLine, ",")
+        _folder = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
+        _Filename = CodeLine
         _folder = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_folder)))
         _Filename = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Filename)))
         Call SaveBinarytoDisk(_Filename.ToString, _folder)
         GoTo NextCompiledLine
 __KILL:
-        sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-        Call DeleteFile(sError.ToString)
+        CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+        Call DeleteFile(CodeLine.ToString)
         GoTo NextCompiledLine
 __MAKEDIR:
-        sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-        Call MakeDir(sError.ToString)
+        CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+        Call MakeDir(CodeLine.ToString)
         GoTo NextCompiledLine
 __FILECOPY:
-        _pos1 = InStr(sError, ",")
-        _folder = Left(sError, _pos1 - 1)
-        Dim _CopyDestination As String = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _folder = Left(CodeLine, _pos1 - 1)
+        Dim _CopyDestination As String = Right(CodeLine, Len(CodeLine) - _pos1)
         _folder = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_folder)))
         _CopyDestination = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_CopyDestination)))
         FileCopy(_folder, _CopyDestination)
         GoTo NextCompiledLine
 __REMOVEDIR:
-        sError = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(sError)))
-        Call RemoveDir(sError.ToString)
+        CodeLine = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(CodeLine)))
+        Call RemoveDir(CodeLine.ToString)
         GoTo NextCompiledLine
 __MAXSIZEIMAGE:
         '__MAXSIZEIMAGE [source] [maxwidth] [maxheight] [destination] [destinationtype]
         Dim _source As String, _maxwidth As String, _maxheight As String
         Dim _destination As String, _destinationtype As String
-        _pos1 = InStr(sError, ",")
-        _source = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _source = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _source = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_source)))
-        _pos1 = InStr(sError, ",")
-        _maxwidth = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _maxwidth = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _maxwidth = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_maxwidth)))
-        _pos1 = InStr(sError, ",")
-        _maxheight = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _maxheight = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _maxheight = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_maxheight)))
-        _pos1 = InStr(sError, ",")
-        _destination = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _destination = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _destination = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destination)))
-        _destinationtype = sError
+        _destinationtype = CodeLine
         _destinationtype = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destinationtype)))
         Call MaxSizeImage(_source, _maxwidth, _maxheight, _destinationtype, _destination)
         GoTo NextCompiledLine
@@ -1466,37 +1466,37 @@ __FIXEDSIZEIMAGE:
         '__FIXEDSIZEIMAGE [source] [width] [height] [destination] [destinationtype]
         Dim _source_1 As String, _width As String, _height As String
         Dim _destination_1 As String, _destinationtype_1 As String
-        _pos1 = InStr(sError, ",")
-        _source_1 = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _source_1 = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _source_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_source_1)))
-        _pos1 = InStr(sError, ",")
-        _width = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _width = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _width = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_width)))
-        _pos1 = InStr(sError, ",")
-        _height = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _height = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _height = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_height)))
-        _pos1 = InStr(sError, ",")
-        _destination_1 = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _destination_1 = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _destination_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destination_1)))
-        _destinationtype_1 = sError
+        _destinationtype_1 = CodeLine
         _destinationtype_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destinationtype_1)))
         Call FixedSizeImage(_source_1, _width, _height, _destinationtype_1, _destination_1)
         GoTo NextCompiledLine
 __FORMATIMAGE:
         '__FORMATIMAGE [source] [destination] [destinationtype]
-        _pos1 = InStr(sError, ",")
-        _source_1 = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _source_1 = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _source_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_source_1)))
-        _pos1 = InStr(sError, ",")
-        _destination_1 = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _destination_1 = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)
         _destination_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destination_1)))
-        _destinationtype_1 = sError
+        _destinationtype_1 = CodeLine
         _destinationtype_1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_destinationtype_1)))
         Call FormatImage(_source_1, _destinationtype_1, _destination_1)
         GoTo NextCompiledLine
@@ -1536,7 +1536,7 @@ __REPORT_INIT:
         Call AsignaValor("F", "__Report_OnlyResults")
         GoTo NextCompiledLine
 __executesql:
-        _Part1 = sError
+        _Part1 = CodeLine
         _Part1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part1)))
         If ValorVariable("__DB_Connection_String_External") <> "" Then
             Call ExecuteSql(ValorVariable("__DB_Connection_String_External"), _Part1, 0)
@@ -1545,9 +1545,9 @@ __executesql:
         End If
         GoTo NextCompiledLine
 __retrievesql:
-        _pos1 = InStr(sError, ",")
-        _Part1 = Left(sError, _pos1 - 1)
-        _Part2 = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _Part1 = Left(CodeLine, _pos1 - 1)
+        _Part2 = Right(CodeLine, Len(CodeLine) - _pos1)
         _Part1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part1)))
         _Part2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part2)))
         If ValorVariable("__DB_Connection_String_External") <> "" Then
@@ -1560,9 +1560,9 @@ __retrievesql:
 
 __retrievesql_simple:
         '__RetrieveSQL_simple [sqlcmd] [result_name]
-        _pos1 = InStr(sError, ",")
-        _Part1 = Left(sError, _pos1 - 1)
-        _Part2 = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _Part1 = Left(CodeLine, _pos1 - 1)
+        _Part2 = Right(CodeLine, Len(CodeLine) - _pos1)
         _Part1 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part1)))
         _Part2 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part2)))
         If ValorVariable("__DB_Connection_String_External") <> "" Then
@@ -1574,9 +1574,9 @@ __retrievesql_simple:
 
 __db_list:
         '__DB_List [sqlcmd] [result_name]
-        _pos1 = InStr(sError, ",")
-        _Part1 = Left(sError, _pos1 - 1)
-        _Part2 = Right(sError, Len(sError) - _pos1)
+        _pos1 = InStr(CodeLine, ",")
+        _Part1 = Left(CodeLine, _pos1 - 1)
+        _Part2 = Right(CodeLine, Len(CodeLine) - _pos1)
         _pos2 = InStr(_Part2, ",")
         If _pos2 Then
         End If
@@ -1590,13 +1590,13 @@ __db_list:
         GoTo NextCompiledLine
 
 __exportsql:
-        _pos1 = InStr(sError, ",")
-        _Part1 = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)     'Sqlcmd, Filename, True/False
-        _pos1 = InStr(sError, ",")
-        _Part2 = Left(sError, _pos1 - 1)
-        sError = Right(sError, Len(sError) - _pos1)     'filename, True/false
-        _Part3 = sError                                 'True/False
+        _pos1 = InStr(CodeLine, ",")
+        _Part1 = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)     'Sqlcmd, Filename, True/False
+        _pos1 = InStr(CodeLine, ",")
+        _Part2 = Left(CodeLine, _pos1 - 1)
+        CodeLine = Right(CodeLine, Len(CodeLine) - _pos1)     'filename, True/false
+        _Part3 = CodeLine                                 'True/False
         _Part3 = StripPlaceholderMarkers(ComputaOperacion(Replace_Strings_and_Arrobas(_Part3)))
         If _Part3.Trim.ToUpper = "TRUE" Then
             _If_Success = -1
@@ -1620,7 +1620,7 @@ Prog__Exit:
 
 Err_Program:
         If inDebug Then MsgBox("Completed [" & Programa & "] with error:" & ErrorToString())
-        sError = RTrim(sError)
+        CodeLine = RTrim(CodeLine)
         _Temp_Line = _gl_Label_Line(_gl_Counter)
         FatalError = -1
         FatalErrorMessage = "LU-C Runtime Error - Err.Description =" & ErrorToString() & "<br><br>Error at Line[" & Trim(Str(_Temp_Line)) & "] =" & Replace(_gl_Source(_gl_Counter), Chr(255), """")

@@ -100,22 +100,22 @@ Partial Module Module1
             Dim nsequence As Integer = 0
             For nsequence = 0 To 99
                 tmp_settings = SettingsIni
-                Dim nmv As Integer
+                Dim nPos As Integer
                 If nsequence = 0 Then
-                    nmv = InStr(tmp_settings, "<add key=*DB_Connection_Server* value=*", vbTextCompare)
-                    If nmv <> 0 Then
-                        tmp_settings = Right(tmp_settings, Len(tmp_settings) - nmv - (Len("<add key=*DB_Connection_Server* value=*") - 1))
-                        nmv = InStr(tmp_settings, "*")
-                        DB_Connection_Server(nsequence) = Left(tmp_settings, nmv - 1)
-                        tmp_settings = Right(tmp_settings, Len(tmp_settings) - nmv)
+                    nPos = InStr(tmp_settings, "<add key=*DB_Connection_Server* value=*", vbTextCompare)
+                    If nPos <> 0 Then
+                        tmp_settings = Right(tmp_settings, Len(tmp_settings) - nPos - (Len("<add key=*DB_Connection_Server* value=*") - 1))
+                        nPos = InStr(tmp_settings, "*")
+                        DB_Connection_Server(nsequence) = Left(tmp_settings, nPos - 1)
+                        tmp_settings = Right(tmp_settings, Len(tmp_settings) - nPos)
                     End If
                 Else
-                    nmv = InStr(tmp_settings, "<add key=*DB_Connection_Server" & Right("0" & Trim(Str(nsequence)), 2) & "* value=*", vbTextCompare)
-                    If nmv <> 0 Then
-                        tmp_settings = Right(tmp_settings, Len(tmp_settings) - nmv - (Len("<add key=*DB_Connection_Server" & Right("0" & Trim(Str(nsequence)), 2) & "* value=*") - 1))
-                        nmv = InStr(tmp_settings, "*")
-                        DB_Connection_Server(nsequence) = Left(tmp_settings, nmv - 1)
-                        tmp_settings = Right(tmp_settings, Len(tmp_settings) - nmv)
+                    nPos = InStr(tmp_settings, "<add key=*DB_Connection_Server" & Right("0" & Trim(Str(nsequence)), 2) & "* value=*", vbTextCompare)
+                    If nPos <> 0 Then
+                        tmp_settings = Right(tmp_settings, Len(tmp_settings) - nPos - (Len("<add key=*DB_Connection_Server" & Right("0" & Trim(Str(nsequence)), 2) & "* value=*") - 1))
+                        nPos = InStr(tmp_settings, "*")
+                        DB_Connection_Server(nsequence) = Left(tmp_settings, nPos - 1)
+                        tmp_settings = Right(tmp_settings, Len(tmp_settings) - nPos)
                     End If
                 End If
             Next

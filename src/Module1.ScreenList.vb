@@ -205,7 +205,7 @@ Partial Module Module1
             If InStr(1, linea, "FindSp,", CompareMethod.Text) <> 0 Then ctSend("<A href='javascript:doSubmitSetiDisplayList(Seti_" & ScreenInstance & ",2)' ONMOUSEOVER=""document.images.UIQVZ.src='/findsp2.gif'"" ONMOUSEOUT=""document.images.UIQVZ.src='/findsp.gif'""><IMG border=0 NAME=UIQVZ SRC=""/findsp.gif"" width='59' height='19'></A>&nbsp;")
 
             Dim CurrentUrl4 As String
-            Dim zwww As Integer
+            Dim QMLoc As Integer
 
 
             CurrentUrl4 = ""
@@ -214,8 +214,8 @@ Partial Module Module1
             Else
                 CurrentUrl4 = CurrentUrl
             End If
-            zwww = InStrRev(CurrentUrl4, "?")
-            If zwww <> 0 Then CurrentUrl4 = Left(CurrentUrl4, zwww - 1)
+            QMLoc = InStrRev(CurrentUrl4, "?")
+            If QMLoc <> 0 Then CurrentUrl4 = Left(CurrentUrl4, QMLoc - 1)
 
 
             ctSend("<A href='" & CurrentUrl4 & "'")

@@ -151,8 +151,8 @@ Partial Module Module1 'inicio de public_module
         If InStr(1, tempu, "FindSp,", vbTextCompare) <> 0 Then ctSend("<A href='javascript:doSubmitSetiDisplayList(Seti_" & RNDStr & ",2)' ONMOUSEOVER=" & Chr(34) & "document.images.UIQVZ.src='/findsp2.gif'" & Chr(34) & " ONMOUSEOUT=" & Chr(34) & "document.images.UIQVZ.src='/findsp.gif'" & Chr(34) & "><IMG border=0 NAME=UIQVZ SRC=" & Chr(34) & "/findsp.gif" & Chr(34) & " width='59' height='19'></A>&nbsp;")
         Dim tempCurrentUrl As String = ""
         If Strings.Right(CurrentUrl, 1) = "?" Then tempCurrentUrl = Strings.Left(CurrentUrl, CurrentUrl.Length - 1) Else tempCurrentUrl = CurrentUrl
-        Dim xyz As Integer = InStrRev(tempCurrentUrl, "?")
-        If xyz <> 0 Then tempCurrentUrl = Left(tempCurrentUrl, xyz - 1)
+        Dim QMLoc As Integer = InStrRev(tempCurrentUrl, "?")
+        If QMLoc <> 0 Then tempCurrentUrl = Left(tempCurrentUrl, QMLoc - 1)
         ctSend("<A href='" & tempCurrentUrl & "'")
         ctSend("ONMOUSEOVER=" & Chr(34) & "document.images.YBHVQ.src='/home2.gif'" & Chr(34) & " ")
         ctSend("ONMOUSEOUT=" & Chr(34) & "document.images.YBHVQ.src='/home.gif'" & Chr(34))
@@ -290,13 +290,13 @@ Partial Module Module1 'inicio de public_module
         ctSend("</thead>")
         CurrentUrl = Trim(CurrentUrl)
         CurrentUrl = Replace(CurrentUrl, "/?", "?")
-        xyz = InStr(CurrentUrl, "/?")
-        If xyz <> 0 Then
-            CurrentUrl = Left(CurrentUrl, xyz + 1)
+        QMLoc = InStr(CurrentUrl, "/?")
+        If QMLoc <> 0 Then
+            CurrentUrl = Left(CurrentUrl, QMLoc + 1)
         Else
-            xyz = InStr(CurrentUrl, "?")
-            If xyz <> 0 Then
-                CurrentUrl = Left(CurrentUrl, xyz - 1) & "?"
+            QMLoc = InStr(CurrentUrl, "?")
+            If QMLoc <> 0 Then
+                CurrentUrl = Left(CurrentUrl, QMLoc - 1) & "?"
             Else
                 If Strings.Right(CurrentUrl, 1) <> "/" Then 'Check for ending "?" in URL
                     CurrentUrl = CurrentUrl & "?"

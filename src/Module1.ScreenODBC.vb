@@ -416,9 +416,9 @@ post_Newsinsert:
                     QueryToRetrieve = "Select * from " & ScreenTable & " where " & DefaultFldKey & "=?"
                     Dim crcm As OdbcCommand = New OdbcCommand(QueryToRetrieve, crTCn)
                     crcm.Parameters.AddWithValue("", IUpdate_Cmp_Id)
-                    Dim driwho As OdbcDataReader = crcm.ExecuteReader()
+                    Dim RowReader As OdbcDataReader = crcm.ExecuteReader()
                     Dim dTb As DataTable
-                    dTb = driwho.GetSchemaTable()
+                    dTb = RowReader.GetSchemaTable()
 
                     For Each oRow As DataRow In dTb.Rows
                         ' Display the values in each column.
@@ -439,8 +439,8 @@ post_Newsinsert:
 
                     query = "Update " & ScreenTable & " Set "
 
-                    If driwho.HasRows = True Then
-                        driwho.Read()
+                    If RowReader.HasRows = True Then
+                        RowReader.Read()
                         query_reversed = "Update " & ScreenTable & " Set "
                     End If
 
@@ -470,7 +470,7 @@ post_Newsinsert:
                         If InStr(1, "BIGINT INT SMALLINT TINYINT BIT DECIMAL NUMERIC MONEY SMALLMONEY FLOAT REAL BYTE CURRENCY DECIMAL DOUBLE INT16 INT32 INT64 SBYTE SINGLE UINT16 UINT32 UINT64 VARNUMERIC", ValorVariable("temp." & cmpfield & ".type"), CompareMethod.Text) Then
                             fldsize = Val(ValorVariable("temp." & cmpfield & ".numericprecision"))
                             If Trim(writetofield) = "" Or writetofield = "Select ..." Or writetofield = "Seleccionar ..." Or writetofield = "Seleccione ..." Then writetofield = "0"
-                            If driwho.HasRows = True Then writetofield_reversed = If(IsDBNull(driwho.Item(cmpfield)), "NULL", driwho.Item(cmpfield))
+                            If RowReader.HasRows = True Then writetofield_reversed = If(IsDBNull(RowReader.Item(cmpfield)), "NULL", RowReader.Item(cmpfield))
                         Else
 
                             If InStr(1, "DATETIME SMALLDATETIME DATE DATETIME2 DateTimeOffset", ValorVariable("temp." & cmpfield & ".type"), CompareMethod.Text) Then
@@ -483,7 +483,7 @@ post_Newsinsert:
                             Else
                                 writetofield = Replace_Html_Entities(Left(writetofield, fldsize))
                             End If
-                            If driwho.HasRows = True Then writetofield_reversed = "N'" & driwho.Item(cmpfield) & "'"
+                            If RowReader.HasRows = True Then writetofield_reversed = "N'" & RowReader.Item(cmpfield) & "'"
                         End If
 
                         DefaultFldKey = "id"
@@ -491,7 +491,7 @@ post_Newsinsert:
 
                         query = query & cmpfield & "=?,"
                         UpdateValues.Add(Replace(Replace(writetofield, Chr(13) & Chr(10), "··[ENTER]··"), Chr(13), "··[ENTER]··"))
-                        If driwho.HasRows = True Then query_reversed = query_reversed & cmpfield & "=" & writetofield_reversed & ","
+                        If RowReader.HasRows = True Then query_reversed = query_reversed & cmpfield & "=" & writetofield_reversed & ","
 NxtCmp:
                     Loop While tthis <> ""
                     query = Left(query, Len(query) - 1)
@@ -500,7 +500,7 @@ NxtCmp:
                     query = query & " where " & DefaultFldKey & "=?"
                     UpdateValues.Add(IUpdate_Cmp_Id)
 
-                    If driwho.HasRows = True Then
+                    If RowReader.HasRows = True Then
                         query_reversed = Left(query_reversed, Len(query_reversed) - 1)
                         query_reversed = query_reversed & " where " & DefaultFldKey & "='" & Replace(IUpdate_Cmp_Id, "'", "''") & "'"
                         AsignaValor(query_reversed, "QueryToRestore") ' originally reversed used modif to avoid confusion

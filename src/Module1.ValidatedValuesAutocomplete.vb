@@ -63,7 +63,7 @@ Partial Module Module1
         cnDatabaseTable.Open()
 
         Dim _End As Integer = 0
-        Dim DataGridView_DataEntry_SourceCode_GetFirstRowName As String = ""
+        Dim FirstColumnName As String = ""
         Dim cmdDbTable_SearchRows As String = ""
 
         Dim AddIDField As Integer = 0
@@ -97,7 +97,7 @@ Partial Module Module1
             Dim _TEMP_ROW As Integer = 0
             For Each row As DataRow In schemaTable.Rows
                 _TEMP_ROW = _TEMP_ROW + 1
-                DataGridView_DataEntry_SourceCode_GetFirstRowName = row.Item(schemaTable.Columns("ColumnName")).ToString
+                FirstColumnName = row.Item(schemaTable.Columns("ColumnName")).ToString
                 If false_noIDfield <> 0 Then
                     If _TEMP_ROW = 3 Then Exit For
                 Else
@@ -105,27 +105,27 @@ Partial Module Module1
                 End If
             Next
             If false_noIDfield <> 0 Then
-                If _TEMP_ROW <= 2 Then DataGridView_DataEntry_SourceCode_GetFirstRowName = ""
+                If _TEMP_ROW <= 2 Then FirstColumnName = ""
             Else
-                If _TEMP_ROW <= 3 Then DataGridView_DataEntry_SourceCode_GetFirstRowName = ""
+                If _TEMP_ROW <= 3 Then FirstColumnName = ""
             End If
 
             cmdDbTable_GetFirstRowName.Dispose()
         Catch
-            DataGridView_DataEntry_SourceCode_GetFirstRowName = ""
+            FirstColumnName = ""
         End Try
         cnDatabaseTable.Close()
         cnDatabaseTable.Open()
 
 
-        If AddIDField <> 0 And DataGridView_DataEntry_SourceCode_GetFirstRowName <> "" Then
+        If AddIDField <> 0 And FirstColumnName <> "" Then
 
 
-            cmdDbTable_SearchRows = Replace(cmdDbTable_SearchRows, "*", DataGridView_DataEntry_SourceCode_GetFirstRowName) & " order by " & DataGridView_DataEntry_SourceCode_GetFirstRowName
+            cmdDbTable_SearchRows = Replace(cmdDbTable_SearchRows, "*", FirstColumnName) & " order by " & FirstColumnName
         End If
 
         If false_noIDfield <> 0 Then
-            DataGridView_DataEntry_SourceCode_GetFirstRowName = ""
+            FirstColumnName = ""
             cmdDbTable_SearchRows = Replace(cmdDbTable_SearchRows, "Select id,", "Select ")
         End If
 
@@ -133,7 +133,7 @@ Partial Module Module1
         temp_action = temp_action & """Select ...""," 'Temp_FREE 24/05/2019
 
 
-        If DataGridView_DataEntry_SourceCode_GetFirstRowName <> "" Then
+        If FirstColumnName <> "" Then
 
             _End = 0
             Dim cmd_cmd_expression1 As New SqlCommand(cmdDbTable_SearchRows, cnDatabaseTable)
@@ -296,7 +296,7 @@ Partial Module Module1
         cnDatabaseTable.Open()
 
         Dim _End As Integer = 0
-        Dim DataGridView_DataEntry_SourceCode_GetFirstRowName As String = ""
+        Dim FirstColumnName As String = ""
         Dim cmdDbTable_SearchRows As String = ""
 
         Dim AddIDField As Integer = 0
@@ -330,7 +330,7 @@ Partial Module Module1
             Dim _TEMP_ROW As Integer = 0
             For Each row As DataRow In schemaTable.Rows
                 _TEMP_ROW = _TEMP_ROW + 1
-                DataGridView_DataEntry_SourceCode_GetFirstRowName = row.Item(schemaTable.Columns("ColumnName")).ToString
+                FirstColumnName = row.Item(schemaTable.Columns("ColumnName")).ToString
                 If false_noIDfield <> 0 Then
                     If _TEMP_ROW = 3 Then Exit For
                 Else
@@ -338,32 +338,32 @@ Partial Module Module1
                 End If
             Next
             If false_noIDfield <> 0 Then
-                If _TEMP_ROW <= 2 Then DataGridView_DataEntry_SourceCode_GetFirstRowName = ""
+                If _TEMP_ROW <= 2 Then FirstColumnName = ""
             Else
-                If _TEMP_ROW <= 3 Then DataGridView_DataEntry_SourceCode_GetFirstRowName = ""
+                If _TEMP_ROW <= 3 Then FirstColumnName = ""
             End If
 
             cmdDbTable_GetFirstRowName.Dispose()
         Catch
-            DataGridView_DataEntry_SourceCode_GetFirstRowName = ""
+            FirstColumnName = ""
         End Try
         cnDatabaseTable.Close()
         cnDatabaseTable.Open()
 
 
-        If AddIDField <> 0 And DataGridView_DataEntry_SourceCode_GetFirstRowName <> "" Then
+        If AddIDField <> 0 And FirstColumnName <> "" Then
 
 
-            cmdDbTable_SearchRows = Replace(cmdDbTable_SearchRows, "*", DataGridView_DataEntry_SourceCode_GetFirstRowName) & " order by " & DataGridView_DataEntry_SourceCode_GetFirstRowName
+            cmdDbTable_SearchRows = Replace(cmdDbTable_SearchRows, "*", FirstColumnName) & " order by " & FirstColumnName
         End If
 
         If false_noIDfield <> 0 Then
-            DataGridView_DataEntry_SourceCode_GetFirstRowName = ""
+            FirstColumnName = ""
             cmdDbTable_SearchRows = Replace(cmdDbTable_SearchRows, "Select id,", "Select ")
         End If
 
 
-        If DataGridView_DataEntry_SourceCode_GetFirstRowName <> "" Then
+        If FirstColumnName <> "" Then
 
             _End = 0
             Dim cmd_cmd_expression1 As New OdbcCommand(cmdDbTable_SearchRows, cnDatabaseTable)

@@ -172,16 +172,16 @@ Partial Module Module1
         Call AsignaValor("", "WarningErrorMessage")
         DB_Connection_Selected = 0
 
-        Dim Aux_0_2 As String = Left(QuerytoExecute, 3)
+        Dim QueryPrefix As String = Left(QuerytoExecute, 3)
 
-        If (Right(Aux_0_2, 1) = ":" Or Right(Aux_0_2, 1) = "^") And (Left(Aux_0_2, 2) >= "00" And Left(Aux_0_2, 2) <= "99") Then
+        If (Right(QueryPrefix, 1) = ":" Or Right(QueryPrefix, 1) = "^") And (Left(QueryPrefix, 2) >= "00" And Left(QueryPrefix, 2) <= "99") Then
 
-            DB_Connection_Selected = Val(Left(Aux_0_2, 2))
+            DB_Connection_Selected = Val(Left(QueryPrefix, 2))
             QuerytoExecute = Right(QuerytoExecute, Len(QuerytoExecute) - 3)
 
         Else
             DB_Connection_Selected = 0
-            If (Right(Aux_0_2, 1) = ":" Or Right(Aux_0_2, 1) = "^") Then
+            If (Right(QueryPrefix, 1) = ":" Or Right(QueryPrefix, 1) = "^") Then
 
                 QuerytoExecute = Right(QuerytoExecute, Len(QuerytoExecute) - 3)
 
@@ -264,16 +264,16 @@ Partial Module Module1
         QuerytoExecute = Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(Replace(QuerytoExecute, "~~SQuote~~", "`"), "~~DQuote~~", Chr(34)), "~~Amp~~", "&"), "~~Slash~~", "/"), "~~Colon~~", ":"), "~~HashTag~~", "#"), "~~PERC~~", "%"), "~~Open~~", "("), "~~Close~~", ")"), "~~Question~~", "?"), "~~o~~", "ó"), "~~a~~", "á"), "~~e~~", "é"), "~~i~~", "í"), "~~u~~", "ú"), "~~n~~", "ñ")
         DB_Connection_Selected = 0
 
-        Dim Aux_0_2 As String = Left(QuerytoExecute, 3)
+        Dim QueryPrefix As String = Left(QuerytoExecute, 3)
 
-        If (Right(Aux_0_2, 1) = ":" Or Right(Aux_0_2, 1) = "^") And (Left(Aux_0_2, 2) >= "00" And Left(Aux_0_2, 2) <= "99") Then
+        If (Right(QueryPrefix, 1) = ":" Or Right(QueryPrefix, 1) = "^") And (Left(QueryPrefix, 2) >= "00" And Left(QueryPrefix, 2) <= "99") Then
 
-            DB_Connection_Selected = Val(Left(Aux_0_2, 2))
+            DB_Connection_Selected = Val(Left(QueryPrefix, 2))
             QuerytoExecute = Right(QuerytoExecute, Len(QuerytoExecute) - 3)
 
         Else
             DB_Connection_Selected = 0
-            If (Right(Aux_0_2, 1) = ":" Or Right(Aux_0_2, 1) = "^") Then
+            If (Right(QueryPrefix, 1) = ":" Or Right(QueryPrefix, 1) = "^") Then
 
                 QuerytoExecute = Right(QuerytoExecute, Len(QuerytoExecute) - 3)
 
@@ -357,15 +357,15 @@ Partial Module Module1
 
         DB_Connection_Selected = 0
 
-        Dim Aux_0_2 As String = Left(QuerytoRetrieve, 3)
+        Dim QueryPrefix As String = Left(QuerytoRetrieve, 3)
 
-        If (Right(Aux_0_2, 1) = ":" Or Right(Aux_0_2, 1) = "^") And (Left(Aux_0_2, 2) >= "00" And Left(Aux_0_2, 2) <= "99") Then
+        If (Right(QueryPrefix, 1) = ":" Or Right(QueryPrefix, 1) = "^") And (Left(QueryPrefix, 2) >= "00" And Left(QueryPrefix, 2) <= "99") Then
 
-            DB_Connection_Selected = Val(Left(Aux_0_2, 2))
+            DB_Connection_Selected = Val(Left(QueryPrefix, 2))
             QuerytoRetrieve = Right(QuerytoRetrieve, Len(QuerytoRetrieve) - 3)
         Else
             DB_Connection_Selected = 0
-            If (Right(Aux_0_2, 1) = ":" Or Right(Aux_0_2, 1) = "^") Then
+            If (Right(QueryPrefix, 1) = ":" Or Right(QueryPrefix, 1) = "^") Then
 
                 QuerytoRetrieve = Right(QuerytoRetrieve, Len(QuerytoRetrieve) - 3)
             End If
