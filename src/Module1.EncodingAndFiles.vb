@@ -165,7 +165,7 @@ Partial Module Module1
 
         RespHu = ""
         For jota = 1 To 15
-            v = CStr(Right("00" & Asc(Mid(tmps, jota, 1)), 2))
+            v = Right("00" & Asc(Mid(tmps, jota, 1)), 2)
 
             resp = resp & v
         Next jota

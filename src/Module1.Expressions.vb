@@ -1334,8 +1334,8 @@ Operador_Encontrado:
                                 Dim Logico2 As Integer
                                 Dim resultado As Integer
 
-                                If ValorOpe1 = "True" Then Logico1 = CInt(-1) Else Logico1 = CInt(0)
-                                If ValorOpe2 = "True" Then Logico2 = CInt(-1) Else Logico2 = CInt(0)
+                                If ValorOpe1 = "True" Then Logico1 = -1 Else Logico1 = 0
+                                If ValorOpe2 = "True" Then Logico2 = -1 Else Logico2 = 0
 
                                 resultado = Logico1 Or Logico2
 
@@ -1357,8 +1357,8 @@ Operador_Encontrado:
                                 Dim Logico2 As Integer
                                 Dim resultado As Integer
 
-                                If ValorOpe1 = "True" Then Logico1 = CInt(-1) Else Logico1 = CInt(0)
-                                If ValorOpe2 = "True" Then Logico2 = CInt(-1) Else Logico2 = CInt(0)
+                                If ValorOpe1 = "True" Then Logico1 = -1 Else Logico1 = 0
+                                If ValorOpe2 = "True" Then Logico2 = -1 Else Logico2 = 0
 
                                 resultado = Logico1 And Logico2
 
