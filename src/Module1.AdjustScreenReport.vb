@@ -1,8 +1,4 @@
-Imports System.Runtime.InteropServices
-Imports System.Data.OleDb
 Imports System.Net
-
-
 
 Partial Module Module1
 

@@ -1,6 +1,3 @@
-Imports System.Data.OleDb
-Imports Microsoft.VisualBasic
-Imports System.Security.Cryptography
 Partial Module Module1
 
     Public Function CountCharacter(ByVal [value] As String, ByVal ch As Char) As Integer

@@ -1,7 +1,3 @@
-Imports Chilkat
-Imports System.Runtime.CompilerServices
-Imports System.Runtime.InteropServices
-
 Partial Module Module1
 #Region "FUNCIONES ODBC DETAILED"
     ''' <summary>

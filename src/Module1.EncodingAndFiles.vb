@@ -1,10 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-
 Imports System.IO
-Imports Microsoft.VisualBasic.DateAndTime
-Imports Microsoft.VisualBasic.FileIO
 
 Partial Module Module1
 

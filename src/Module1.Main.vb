@@ -1,5 +1,3 @@
-Imports PDFlib_com
-
 Partial Module Module1
 
     Private Sub Run_End_Of_CGI()

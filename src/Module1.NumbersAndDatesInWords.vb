@@ -1,10 +1,3 @@
-Imports System.Security.Cryptography
-Imports Microsoft.Win32
-Imports System.Drawing.Imaging
-Imports System.Net.Mail
-Imports System.Drawing.Printing
-Imports System.Math
-
 Partial Module Module1
 
 

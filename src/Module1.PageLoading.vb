@@ -1,8 +1,4 @@
-Imports System.Net.Sockets
 Imports System.Timers
-Imports System.Threading
-Imports System.Xml.XPath
-
 
 Partial Module Module1
 

@@ -1,7 +1,3 @@
-Imports System.Data.Odbc
-
-Imports System.Security.Cryptography
-
 Imports System.Net
 
 Partial Module Module1

@@ -1,8 +1,5 @@
 Imports System.IO 'Para FileStream
-Imports System.Data.OleDb
 Imports System.Text
-Imports System.Array
-Imports Chilkat
 
 Partial Friend Module Module1
 

@@ -1,8 +1,5 @@
-Imports System.Drawing
 Imports System.Data.SqlClient
 Imports System.Net
-Imports System.Text
-Imports Chilkat
 
 Partial Module Module1
 

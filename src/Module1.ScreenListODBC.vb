@@ -1,8 +1,4 @@
-Imports System.Data.OleDb
 Imports System.Data.Odbc
-Imports System.Text
-Imports System.Security.Cryptography
-Imports System.Data.SqlClient
 Imports System.Net
 Partial Module Module1 'inicio de public_module
     Public Sub DisplayODBCList(ByVal TotalRows As Integer, ByVal QuerytoRetrieve As String, ByVal CurrentUrl As String)

@@ -1,12 +1,5 @@
-Imports System
-Imports System.Data
 Imports System.Data.Odbc          'libreria per database ODBC
 Imports System.Data.SqlClient     'libreria per database SQL
-
-Imports System.Data.OleDb
-Imports System.Security.Cryptography
-Imports Chilkat
-
 
 Partial Module Module1
 

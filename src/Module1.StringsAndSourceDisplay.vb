@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports Chilkat
-
 Partial Module Module1
 
     Public Function ReplaceStrings(Source As String) As String

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Math
 
 Partial Module Module1
 

@@ -1,8 +1,5 @@
-Imports System.IO.Ports
-Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports System.Data.Odbc
-Imports System.Drawing.Printing
 
 Partial Module Module1
 

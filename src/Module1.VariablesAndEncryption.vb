@@ -1,15 +1,3 @@
-Imports ConsoleApplication2.Module1
-Imports System.Security.Cryptography
-
-Imports System.Data.SqlClient
-Imports System.Data.OleDb
-Imports System.IO
-Imports System.Web.HttpServerUtility
-Imports System.Web.UI
-Imports System.Text
-Imports System.Web.Mail
-Imports System.Drawing.Imaging
-
 Partial Module Module1
     '---Variables para codificar las claves de acceso---
 

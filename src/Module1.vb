@@ -1,25 +1,5 @@
 Imports System.Data.SqlClient
-Imports System.Data.OleDb
 Imports System.Data.Odbc
-Imports System.Security.Cryptography
-Imports System.IO.Compression
-Imports System.Xml.XPath
-Imports System.Drawing.Bitmap
-Imports System.Drawing.Imaging
-Imports Microsoft.VisualBasic.FileIO
-Imports Microsoft.VisualBasic.FileIO.FileSystem
-Imports System.Runtime.InteropServices
-Imports System.Runtime.InteropServices.ComTypes
-Imports System.Threading
-Imports System.Timers
-Imports System.Xml.Serialization
-Imports System.Data.Common
-Imports Chilkat
-Imports System.Security.Authentication
-Imports System.Security.Cryptography.X509Certificates
-Imports System.Drawing.Drawing2D
-
-
 
 Partial Module Module1
 
