@@ -32,8 +32,8 @@ Partial Module Module1
 
         '[a][b][c] --> select 'a' as n union all select 'b' as n union all select 'c' as n order by n
         Value1 = TableName
-        Value1 = Replace(Value1, Chr(13), "")
-        Value1 = Replace(Value1, Chr(10), "")
+        Value1 = Replace(Value1, vbCr, "")
+        Value1 = Replace(Value1, vbLf, "")
         Value1 = Trim(Value1)
         If Left(Value1, 1) = "[" And Right(Value1, 1) = "]" Then
             ' Repeated because each pass drops only one space next to a bracket, so "]   [" needs
@@ -161,10 +161,10 @@ Partial Module Module1
 
                     ' The line-break marker may be stored as raw middle dots or as their HTML
                     ' entities. Both become CRLF before encoding.
-                    Value1 = Replace(Value1, "··[ENTER]··", Chr(13) & Chr(10))
-                    Value1 = Replace(Value1, "&#183;&#183;[ENTER]&#183;&#183;", Chr(13) & Chr(10))
-                    Value2 = Replace(Value2, "··[ENTER]··", Chr(13) & Chr(10))
-                    Value2 = Replace(Value2, "&#183;&#183;[ENTER]&#183;&#183;", Chr(13) & Chr(10))
+                    Value1 = Replace(Value1, "··[ENTER]··", vbCrLf)
+                    Value1 = Replace(Value1, "&#183;&#183;[ENTER]&#183;&#183;", vbCrLf)
+                    Value2 = Replace(Value2, "··[ENTER]··", vbCrLf)
+                    Value2 = Replace(Value2, "&#183;&#183;[ENTER]&#183;&#183;", vbCrLf)
 
                     ' The match is against the stored value before HTML encoding.
                     If CurrentValue = Value1 Then
@@ -213,8 +213,8 @@ Partial Module Module1
             ' A single non-empty cell is treated as the list source itself. A bracketed list in it
             ' becomes a union query, and anything else is run as SQL as it stands.
             If Value1 <> "" And RecordCountCheck = 1 Then
-                Value1 = Replace(Value1, Chr(13), "")
-                Value1 = Replace(Value1, Chr(10), "")
+                Value1 = Replace(Value1, vbCr, "")
+                Value1 = Replace(Value1, vbLf, "")
                 Value1 = Trim(Value1)
                 If Left(Value1, 1) = "[" And Right(Value1, 1) = "]" Then
                     Do
@@ -236,8 +236,8 @@ Partial Module Module1
                 Try
                     objReader.Read()
                     Value1 = objReader(0).ToString
-                    Value1 = Replace(Value1, "··[ENTER]··", Chr(13) & Chr(10))
-                    Value1 = Replace(Value1, "&#183;&#183;[ENTER]&#183;&#183;", Chr(13) & Chr(10))
+                    Value1 = Replace(Value1, "··[ENTER]··", vbCrLf)
+                    Value1 = Replace(Value1, "&#183;&#183;[ENTER]&#183;&#183;", vbCrLf)
 
                     ' With "...|..." in the text, only the part after it is compared with
                     ' CurrentValue. For "Red...|...R", InStr gives 4 and Len 11, so Right takes 11

@@ -490,7 +490,7 @@ post_Newsinsert:
                         If cmpfield.ToLower = DefaultFldKey Then GoTo NxtCmp
 
                         query = query & cmpfield & "=?,"
-                        UpdateValues.Add(Replace(Replace(writetofield, Chr(13) & Chr(10), "··[ENTER]··"), Chr(13), "··[ENTER]··"))
+                        UpdateValues.Add(Replace(Replace(writetofield, vbCrLf, "··[ENTER]··"), vbCr, "··[ENTER]··"))
                         If RowReader.HasRows = True Then query_reversed = query_reversed & cmpfield & "=" & writetofield_reversed & ","
 NxtCmp:
                     Loop While tthis <> ""
