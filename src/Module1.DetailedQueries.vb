@@ -106,9 +106,6 @@ Partial Module Module1
                 End If
 
                 Do
-                    ' RecCount starts at the Long default of 0, so the first row is 1. It is also
-                    ' incremented on the final end-detection pass.
-
                     Try
                         Fields_Count = 0
                         Dim EndLoop As Integer = 0
